@@ -1,0 +1,103 @@
+Option Strict Off
+Option Explicit On
+
+Imports System.Math
+Imports Fnet
+
+Partial Public Class clsSolver
+
+#Region "Data Properties"
+
+#End Region
+
+#Region "Calculation Methods"
+
+    Public Sub Init_Pressures()
+
+        On Error Resume Next
+
+        Dim myPipe As clsPipe
+        Dim myUnitOp As IUnitOp
+        Dim I As Integer
+        Dim MinimumAcceptedPressure As Double
+        Dim thisPSV As clsPsv
+        Dim thisVLV As clsVlv
+
+        ' During Jacobian evaluation, once pressures are marked complete, the starting values are
+        ' kept so they are not reset.
+        If Me.InJacobian = True And Me.CompletedPressures = True Then Exit Sub
+
+        MinimumAcceptedPressure = Me.AtmosphericPressure
+        ' A set scenario pressure replaces atmospheric pressure even when it is lower; InitPres
+        ' can then only raise the floor. Example: atmospheric 1.013, no scenario pressure,
+        ' InitPres 5 gives 5.
+        If Not Scenarios.Active.Pressure = ErrorVal Then MinimumAcceptedPressure = Scenarios.Active.Pressure
+        If Me.InitPres > MinimumAcceptedPressure Then MinimumAcceptedPressure = Me.InitPres
+
+        For Each myUnitOp In CalcSeq
+            Select Case myUnitOp.ItemType
+                Case FnetGlobal.FnetObjects.Pipe
+                    myPipe = CType(myUnitOp, clsPipe)
+                    With myPipe
+                        ' The extended solver starts every pipe at the common floor; other modes
+                        ' start each pipe at its own Pguess.
+                        If Me.LoopAnalyser = SolutionModes.ExtendedSolver Then
+                            .SegRes.PresProp(0) = MinimumAcceptedPressure
+                            .SegRes.PresProp(1) = MinimumAcceptedPressure
+                        Else
+                            .SegRes.PresProp(0) = .SegRes.Pguess
+                            .SegRes.PresProp(1) = .SegRes.Pguess
+                        End If
+                        .SegRes.Velocity(0) = 0
+                        .SegRes.Velocity(1) = 0
+                        ' ErrorVal marks speed of sound as not yet calculated.
+                        .SegRes.SpeedOfSound(0) = ErrorVal
+                        .SegRes.SpeedOfSound(1) = ErrorVal
+                        .InitPseg(MinimumAcceptedPressure)
+                    End With
+                Case FnetGlobal.FnetObjects.VSplit, FnetGlobal.FnetObjects.Comp, FnetGlobal.FnetObjects.VMixer
+                    myUnitOp.PresBody = MinimumAcceptedPressure
+                    myUnitOp.VelBody = 0
+                    myUnitOp.DenBody = ErrorVal
+                    myUnitOp.SonicBody = ErrorVal
+                Case FnetGlobal.FnetObjects.HMixer, FnetGlobal.FnetObjects.HSplit
+                    myUnitOp.PresBody = MinimumAcceptedPressure
+                    myUnitOp.VelBody = 0
+                    myUnitOp.DenBody = ErrorVal
+                    myUnitOp.SonicBody = ErrorVal
+                Case FnetGlobal.FnetObjects.Psv
+                    thisPSV = CType(myUnitOp, clsPsv)
+                    thisPSV.SourceData.PresCalc = MinimumAcceptedPressure
+                Case FnetGlobal.FnetObjects.Valve
+                    thisVLV = CType(myUnitOp, clsVlv)
+                    thisVLV.SourceData.PresCalc = MinimumAcceptedPressure
+
+            End Select
+        Next myUnitOp
+
+    End Sub
+
+    ''' <summary>
+    ''' Returns -2 if the solver is stopped during balancing, otherwise 0.
+    ''' </summary>
+    Public Function BalanceConvergant(ByRef Inner As Integer) As Short
+
+        On Error Resume Next
+        Dim myUnitOp As IUnitOp
+        Dim FlipFlag As Boolean
+
+        For Each myUnitOp In CalcSeq
+            FlipFlag = False
+            myUnitOp.Balance(FlipFlag)
+            ' Checked after every unit, so a stop takes effect before the next unit balances.
+            If Me.Active = False Then
+                BalanceConvergant = -2
+                Exit Function
+            End If
+        Next myUnitOp
+
+    End Function
+
+#End Region
+
+End Class
