@@ -33,8 +33,8 @@ Imports System.Runtime.InteropServices
         On Error GoTo Errh
         System.Windows.Forms.Application.DoEvents()
         System.Windows.Forms.Application.DoEvents()
-        Initialise()
-        Filer.NewFile()
+        modIface.Initialise()
+        Filer.NewFile(False)
         Solver = modGlobal.Solver.Solver
         PreferencesRef = Preferences.myPreferencesRef
         Components = New IComponents

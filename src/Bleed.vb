@@ -171,7 +171,7 @@ Public Class IBleeds
             Count = 0
             For Each o In Nodes
                 '> See if we are collecting array of Bleeds
-                If o.ItemType = GenericObject.ObjectTypes.MO_Bleed Then
+                If o.ItemType = ObjectTypeConstants.objFlowBleed Then
                     Count = CShort(Count + 1)
                 End If
             Next o
@@ -212,7 +212,7 @@ Public Class IBleeds
             Count = 0
             For Each myO In Nodes
                 '> See if are collecting array of Bleeds
-                If myO.ItemType = GenericObject.ObjectTypes.MO_Bleed Then
+                If myO.ItemType = ObjectTypeConstants.objFlowBleed Then
                     Count = CShort(Count + 1)
                 End If
                 If Count = indx Then Exit For

@@ -206,4 +206,45 @@ Public Class Enums
         fntYes = 1
     End Enum
 
+    Public Enum fntSolverWarning
+        fnwDeltaPInput = 10
+        fnwHeatBalanceFailure = 11
+        fnwPhysPropFailure = 12
+    End Enum
+
+    Public Enum fntEnergyKinetic
+        fntEnergyKineticVelocity = 0
+        fntEnergyKineticZero = 1
+        fntEnergyKineticDiameter = 2
+    End Enum
+
+    Public Enum NodeStatisPressureBasis
+        StaticPressure = 0
+        TotalPressure = 1
+    End Enum
+
+    Public Enum EnterpriseConstants
+        EntStdInputNo = 0
+        EntStaticPressure = 0
+        EntIgnNo = 0
+        EntIgnYes = 1
+        EnumPipeLoss_SizeChangeLoss = 1
+        EnumVLEIncomp_SourceSizeChange = 4
+    End Enum
+
+    Public Enum SolverStates
+        ConvergedState = 0
+        IterateState = -1
+        StoppedState = -2
+        CantSolve = -2
+        NoLoop = -3
+        BadStartState = -3
+        LocalMinState = -4
+    End Enum
+
+    Public Enum SolutionModes
+        StandardSolver = 0
+        ExtendedSolver = 1
+    End Enum
+
 End Class

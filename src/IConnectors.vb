@@ -9,7 +9,7 @@ Public Class IConnectors
             Dim lu As IUnitOp
             Dim PN As Short = 0
             For Each lu In Nodes
-                If lu.ItemType = UID.ConnectorCUT Then PN += 1
+                If lu.ItemType = ObjectTypeConstants.objConnector Then PN += 1
             Next
             Count = PN
         End Get
@@ -44,7 +44,7 @@ Public Class IConnectors
 
             PN = 0
             For Each lu In Nodes
-                If lu.ItemType = UID.ConnectorCUT Then PN += 1
+                If lu.ItemType = ObjectTypeConstants.objConnector Then PN += 1
                 If PN = indx Then Exit For
             Next
 

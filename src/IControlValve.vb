@@ -202,9 +202,9 @@ SubError:
             Err.Raise(-2147220302, "Flarenet.ReliefValve", "Scenario Does Not Exist")
         End If
         tmpSrc.Calculate(True, True, False)
-        Initialise()
+        modFittings.Initialise()
         tmpSrc.CalculateInletPresDrop(True, myVlv, True)
-        Terminate()
+        modFittings.Terminate()
     End Sub
     Public Sub SetName(ByRef myName As String)
         Dim idx As Integer, newidx As Integer, ConIdx As Integer

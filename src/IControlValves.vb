@@ -35,7 +35,7 @@ Public Class IControlValves
             Dim Count As Short
             Count = 0
             For Each tmpOp In Nodes
-                If tmpOp.ItemType = FNETCONST.ITEM_TYPE_CONTROLVALVE Then
+                If tmpOp.ItemType = ObjectTypeConstants.objControlValve Then
                     Count = Count + 1
                 End If
                 If Count = indx Then Exit For
@@ -55,7 +55,7 @@ Public Class IControlValves
             Dim tmpOp As IUnitOp
             Dim cnt As Short
             For Each tmpOp In Nodes
-                If tmpOp.ItemType = FNETCONST.ITEM_TYPE_CONTROLVALVE Then
+                If tmpOp.ItemType = ObjectTypeConstants.objControlValve Then
                     cnt = cnt + 1
                 End If
             Next

@@ -34,7 +34,7 @@ Public Class IHorizontalSeparators
             Dim Count As Short
             Count = 0
             For Each tmpOp In Nodes
-                If tmpOp.ItemType = FNETCONST.ITEM_TYPE_HORIZONTAL_SEPARATOR Then
+                If tmpOp.ItemType = ObjectTypeConstants.objHsep Then
                     Count = Count + 1
                 End If
                 If Count = indx Then Exit For
@@ -53,7 +53,7 @@ Public Class IHorizontalSeparators
             Dim tmpOp As IUnitOp
             Dim cnt As Short
             For Each tmpOp In Nodes
-                If tmpOp.ItemType = FNETCONST.ITEM_TYPE_HORIZONTAL_SEPARATOR Then
+                If tmpOp.ItemType = ObjectTypeConstants.objHsep Then
                     cnt = cnt + 1
                 End If
             Next

@@ -197,11 +197,11 @@ FnetErrHandler:
             If tmpSrc Is Nothing Then Err.Raise(vbObjectError + 1202, "Flarenet.ReliefValve", "Scenario Does Not Exist", "", 0)
 
             tmpSrc.Calculate(True, True, False)
-            Initialise()
+            modFittings.Initialise()
             ' The inlet pressure-drop calculation runs between Initialise and Terminate, after the
             ' main Calculate.
             tmpSrc.CalculateInletPresDrop(True, myPsv, True)
-            Terminate()
+            modFittings.Terminate()
         End With
     End Sub
 

@@ -10,7 +10,7 @@ Public Class IReliefValves
             Dim UnitOp As IUnitOp
             Count = 0
             For Each UnitOp In Nodes
-                If UnitOp.ItemType = fntCircuit.cPsv Then
+                If UnitOp.ItemType = ObjectTypeConstants.objReliefValve Then
                     Count = Count + 1
                 End If
             Next
@@ -48,7 +48,7 @@ Public Class IReliefValves
             ' Position is 1-based among relief valves only. indx 0 returns Nothing.
             i = 0
             For Each UnitOp In Nodes
-                If UnitOp.ItemType = fntCircuit.cPsv Then
+                If UnitOp.ItemType = ObjectTypeConstants.objReliefValve Then
                     i = i + 1
                 End If
                 If i = indx Then

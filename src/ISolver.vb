@@ -25,7 +25,7 @@ Public Class ISolver
             ' ignored.
             On Error Resume Next
             If valid() Then
-                If Not mySolver.Active() Then
+                If Not mySolver.Active Then
                     mySolver.StartMe(True, Topology)
                 End If
             End If

@@ -79,13 +79,13 @@ Public Class ITee
 
         ' -32767 marks a free connection slot. The tee end must be free, and the pipe end must
         ' have no object and an index of -32767.
-        If myTee.Connection(ConnectionIdx) <> -32767 Then
+        If myTee.ConIndex(ConnectionIdx) <> -32767 Then
             Err.Raise(-2147220613, "Flarenet.Pipe", "Connection Index Not Free")
             Exit Sub
         End If
 
         Dim Pipe As IUnitOp = Pipes.OnKey(Pipekey)
-        If Not Pipe.ConObject(PipeConnectionIdx) Is Nothing Or Pipe.Connection(PipeConnectionIdx) <> -32767 Then
+        If Not Pipe.ConObject(PipeConnectionIdx) Is Nothing Or Pipe.ConIndex(PipeConnectionIdx) <> -32767 Then
             Err.Raise(-2147220611, "Flarenet.Pipe", "Target Connection Not Free")
             Exit Sub
         End If
@@ -107,7 +107,7 @@ Set_err:
     Public Sub Connect(ByRef ConnectionIdx As Enums.fntNodeEnd, ByRef Pipe As IPipe, ByRef PipeConnectionIdx As Enums.fntPipeEnd)
 
         On Error GoTo Connect_err
-        If myTee.Connection(ConnectionIdx) <> -32767 Then
+        If myTee.ConIndex(ConnectionIdx) <> -32767 Then
             Err.Raise(-2147219013, "Flarenet.Tee", "Connection Index Not Free")
             Exit Sub
         End If

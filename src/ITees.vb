@@ -11,7 +11,7 @@ Public Class ITees
 
             i = 0
             For Each myNode In Nodes
-                If myNode.ItemType = Enums.fntObjectType.fnxNNode Then i = i + 1
+                If myNode.ItemType = ObjectTypeConstants.objTee Then i = i + 1
             Next
             Count = i
         End Get
@@ -46,7 +46,7 @@ Public Class ITees
             ' indx is the 1-based position among tees only, skipping other node types. Returns
             ' Nothing when there are no tees.
             For Each myNode In Nodes
-                If myNode.ItemType = Enums.fntObjectType.fnxNNode Then i = i + 1
+                If myNode.ItemType = ObjectTypeConstants.objTee Then i = i + 1
                 If i = indx Then Exit For
             Next
 

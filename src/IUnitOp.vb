@@ -27,6 +27,7 @@ Public Interface IUnitOp
     ReadOnly Property ItemDescription() As String
     Property itemName() As String
     Function ItemType() As Integer
+    Function Ignored() As Short
     Property Location() As String
 
     Function Pressure() As Boolean

@@ -230,6 +230,9 @@ ErrorHandler:
     ''' Seeds the test flow at the attached pipe end once. It returns True only when it sets a
     ''' value, and an already-seeded end is left alone.
     ''' </summary>
+    Public Function SourceBalance(ByRef obj As IUnitOp, ByRef LoopSys As Boolean) As Short
+        Throw New NotImplementedException("SourceBalance is written by the issue [SOLVER]")
+    End Function
     Public Function SourceTestBalanceConvergant(ByRef obj As IUnitOp) As Boolean
 
         On Error Resume Next

@@ -913,6 +913,9 @@ Partial Public Class clsBleed
         modIface.ConClear([ObjectName], ConCount, lclConnections)
     End Sub
 
+    Public Sub ConSet(ByVal Index As Integer, ByRef Item As IUnitOp, ByVal ItemIndex As Integer)
+        modIface.ConSet(Index, Item, ItemIndex, Me, lclConnections)
+    End Sub
     Public Sub ConKill(ByRef Name As String)
         modIface.ConKill(Name, ConCount, lclConnections)
 
@@ -1184,10 +1187,16 @@ Partial Public Class clsBleed
         Me.TestPressure()
     End Sub
 
-    Public Function clsUnitOp_Ignored() As Short
+    Public Function clsUnitOp_Ignored() As Short Implements IUnitOp.Ignored
         Return Ignored
     End Function
     'UPGRADE_WARNING: Implements method IUnitOp.Balance may require marshalling attributes to be passed as an argument in this Sub signature. Click for more: 'ms.help?keyword=6BA9B8D2-2A32-4B6E-8D36-44949974A5B4'
+    Public Function Balance(ByRef LoopSys As Boolean) As Short
+        Throw New NotImplementedException("Balance is written by the issue [SOLVER]")
+    End Function
+    Public Function BalanceLoop(Optional ByVal Mode As Short = 0) As Boolean Implements IUnitOp.BalanceLoop
+        Throw New NotImplementedException("BalanceLoop is written by the issue [LOOPS]")
+    End Function
     Public Function clsUnitOp_Balance(ByRef LoopFlag As Boolean) As Short Implements IUnitOp.Balance
         Return Me.Balance(LoopFlag)
     End Function

@@ -105,10 +105,10 @@ Public Class clsComponents
                 End With
             Next
             For Each Nd As IUnitOp In Nodes
-                If Nd.ItemType() = UnitOpType.uVSep Then
+                If Nd.ItemType() = ObjectTypeConstants.objVsep Then
                     Dim VS As clsVSep = CType(Nd, clsVSep)
                     Call VS.NoVapourComposition.AddComponent()
-                ElseIf Nd.ItemType() = UnitOpType.uHSep Then
+                ElseIf Nd.ItemType() = ObjectTypeConstants.objHsep Then
                     Dim HS As clsHSep = CType(Nd, clsHSep)
                     Call HS.NoVapourComposition.AddComponent()
                 End If
@@ -194,10 +194,10 @@ Public Class clsComponents
                 End With
             Next
             For Each Nd As IUnitOp In Nodes
-                If Nd.ItemType() = UnitOpType.uVSep Then
+                If Nd.ItemType() = ObjectTypeConstants.objVsep Then
                     Dim VS As clsVSep = CType(Nd, clsVSep)
                     Call VS.NoVapourComposition.DeleteComponent(Key)
-                ElseIf Nd.ItemType() = UnitOpType.uHSep Then
+                ElseIf Nd.ItemType() = ObjectTypeConstants.objHsep Then
                     Dim HS As clsHSep = CType(Nd, clsHSep)
                     Call HS.NoVapourComposition.DeleteComponent(Key)
                 End If
@@ -241,10 +241,10 @@ Public Class clsComponents
                 End With
             Next
             For Each Nd As IUnitOp In Nodes
-                If Nd.ItemType() = UnitOpType.uVSep Then
+                If Nd.ItemType() = ObjectTypeConstants.objVsep Then
                     Dim VS As clsVSep = CType(Nd, clsVSep)
                     Call VS.NoVapourComposition.DeleteAllComponent()
-                ElseIf Nd.ItemType() = UnitOpType.uHSep Then
+                ElseIf Nd.ItemType() = ObjectTypeConstants.objHsep Then
                     Dim HS As clsHSep = CType(Nd, clsHSep)
                     Call HS.NoVapourComposition.DeleteAllComponent()
                 End If

@@ -942,6 +942,9 @@ Partial Public Class clsCon
     End Sub
 
 
+    Public Sub ConSet(ByVal Index As Integer, ByRef Item As IUnitOp, ByVal ItemIndex As Integer)
+        modIface.ConSet(Index, Item, ItemIndex, Me, lclConnections)
+    End Sub
     Public Sub ConKill(ByRef Name As String)
         On Error Resume Next
 
@@ -1290,11 +1293,17 @@ Partial Public Class clsCon
         TestPressure()
     End Sub
 
-    Public Function Ignored1() As Short
+    Public Function Ignored1() As Short Implements IUnitOp.Ignored
         Ignored1 = Ignored
 
     End Function
 
+    Public Function Balance(ByRef LoopSys As Boolean) As Short
+        Throw New NotImplementedException("Balance is written by the issue [SOLVER]")
+    End Function
+    Public Function BalanceLoop(Optional ByVal Mode As Short = 0) As Boolean Implements IUnitOp.BalanceLoop
+        Throw New NotImplementedException("BalanceLoop is written by the issue [LOOPS]")
+    End Function
     Public Function clsUnitOp_Balance(ByRef LoopFlag As Boolean) As Short Implements IUnitOp.Balance
         clsUnitOp_Balance = Balance(LoopFlag)
     End Function

@@ -65,6 +65,17 @@ Partial Public Class clsHSep
 
 
 #Region "Class Handlers"
+    Private Sub Class_Initialize_Renamed()
+        Throw New NotImplementedException("Class_Initialize_Renamed is written by the issue [NETWORK]")
+    End Sub
+
+    Private Sub CreateNoFlowVapour()
+        Throw New NotImplementedException("CreateNoFlowVapour is written by the issue [NETWORK]")
+    End Sub
+
+    Private Function PressureCalcMixer() As Double
+        Throw New NotImplementedException("PressureCalcMixer is written by the issue [SOLVER]")
+    End Function
     Sub New()
         Call Class_Initialize_Renamed()
 
@@ -351,7 +362,7 @@ skip:
         End Get
     End Property
 
-    Private ReadOnly Property ConName_Interface(ByVal Index As Integer) As String Implements IUnitOp.ConName
+    Private ReadOnly Property ConName_Interface(ByVal Index As Integer) As String
         Get
             ConName_Interface = ConName(Index)
         End Get
@@ -365,7 +376,7 @@ skip:
         End Set
 
     End Property
-    Private ReadOnly Property ConUsed_Interface(ByVal Index As Integer) As Boolean Implements IUnitOp.ConUsed
+    Private ReadOnly Property ConUsed_Interface(ByVal Index As Integer) As Boolean
         Get
             ConUsed_Interface = ConUsed(Index)
         End Get
@@ -859,6 +870,9 @@ skip:
         End Set
     End Property
 
+    Public Sub ConSet(ByVal Index As Integer, ByRef Item As IUnitOp, ByVal ItemIndex As Integer)
+        modIface.ConSet(Index, Item, ItemIndex, Me, lclConnections)
+    End Sub
     Public Sub ConKill(ByRef Name As String)
         ' dependent on re-establish connections rather than calling object destroy
         On Error Resume Next
@@ -1222,6 +1236,12 @@ skip:
         Return Ignored
     End Function
 
+    Public Function Balance(ByRef LoopSys As Boolean) As Short
+        Throw New NotImplementedException("Balance is written by the issue [SOLVER]")
+    End Function
+    Public Function BalanceLoop(Optional ByVal Mode As Short = 0) As Boolean Implements IUnitOp.BalanceLoop
+        Throw New NotImplementedException("BalanceLoop is written by the issue [LOOPS]")
+    End Function
     Public Function clsUnitOp_Balance(ByRef LoopFlag As Boolean) As Short Implements IUnitOp.Balance
         Return Balance(LoopFlag)
     End Function

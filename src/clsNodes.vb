@@ -184,7 +184,7 @@ Public Class clsNodes
         ' The item leaves the main collection last, because the lines above read it.
         lclCol.Remove(Key)
         ' Lets Windows Forms process pending messages before returning.
-        Application.DoEvents()
+        System.Windows.Forms.Application.DoEvents()
 
     End Sub
     ''' <summary>

@@ -318,6 +318,9 @@ Partial Public Class clsOrifice
     End Property
 
 
+    Private Function clsUnitOp_Ignored() As Short Implements IUnitOp.Ignored
+        Return Ignored
+    End Function
     Property Ignored() As Short
         'DESCRIPTION:   Set and get the Ignore flag (which indicates the item
         '               should not be used in analysis.)
@@ -952,6 +955,9 @@ Partial Public Class clsOrifice
 
     End Sub
 
+    Public Sub ConSet(ByVal Index As Integer, ByRef Item As IUnitOp, ByVal ItemIndex As Integer)
+        modIface.ConSet(Index, Item, ItemIndex, Me, lclConnections)
+    End Sub
     Sub ConKill(ByRef Name As String)
         Dim count As Integer = ConCount
         modIface.ConKill(Name, count, lclConnections)
@@ -1492,6 +1498,12 @@ Partial Public Class clsOrifice
     Public Sub clsUnitOp_TestPressure() Implements IUnitOp.TestPressure
         TestPressure()
     End Sub
+    Public Function Balance(ByRef LoopSys As Boolean) As Short
+        Throw New NotImplementedException("Balance is written by the issue [SOLVER]")
+    End Function
+    Public Function BalanceLoop(Optional ByVal Mode As Short = 0) As Boolean Implements IUnitOp.BalanceLoop
+        Throw New NotImplementedException("BalanceLoop is written by the issue [LOOPS]")
+    End Function
     Public Function clsUnitOp_Balance(ByRef LoopFlag As Boolean) As Short Implements IUnitOp.Balance
         clsUnitOp_Balance = Balance(LoopFlag)
     End Function

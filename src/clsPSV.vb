@@ -167,7 +167,7 @@ Err0:
     ''' Builds one clsSourceData per scenario. CurScen is 1-based and is also used to index
     ''' ScenData.
     ''' </summary>
-    Public Sub AddToScenarios(ByRef Flag As Boolean, Optional ByRef ScenData As Object = Nothing)
+    Public Sub AddToScenarios(Optional ByRef Flag As Boolean = False, Optional ByRef ScenData As Object = Nothing)
         On Error Resume Next
         Dim CurScen As Integer
         Dim OneSrc As clsSourceData
@@ -588,7 +588,7 @@ Err0:
         End Get
     End Property
 
-    Private ReadOnly Property ConName2(Index As Integer) As String Implements IUnitOp.ConName
+    Private ReadOnly Property ConName2(Index As Integer) As String
         Get
             Return Me.ConName(Index)
         End Get
@@ -604,7 +604,7 @@ Err0:
         End Set
     End Property
 
-    Private ReadOnly Property ConUsed2(Index As Integer) As Boolean Implements IUnitOp.ConUsed
+    Private ReadOnly Property ConUsed2(Index As Integer) As Boolean
         Get
             Return ConUsed(Index)
         End Get
@@ -1134,6 +1134,9 @@ Err0:
 #End Region
 #Region "Methods"
 
+    Public Sub ConSet(ByVal Index As Integer, ByRef Item As IUnitOp, ByVal ItemIndex As Integer)
+        modIface.ConSet(Index, Item, ItemIndex, Me, lclConnections)
+    End Sub
     Public Sub ConKill(ByRef Name As String)
         On Error Resume Next
         modIface.ConKill(Name, Me.ConCount, lclConnections)
@@ -1316,10 +1319,13 @@ Err0:
         TestPressure()
     End Sub
 
-    Public Function Ignored() As Short
+    Public Function Ignored() As Short Implements IUnitOp.Ignored
         Return SourceData.Ignored
     End Function
 
+    Public Function BalanceLoop(Optional ByVal Mode As Short = 0) As Boolean Implements IUnitOp.BalanceLoop
+        Throw New NotImplementedException("BalanceLoop is written by the issue [LOOPS]")
+    End Function
     Public Function clsUnitOp_Balance(ByRef LoopFlag As Boolean) As Short Implements IUnitOp.Balance
         Return Balance(LoopFlag)
     End Function

@@ -484,7 +484,7 @@ Partial Public Class clsPipe
 		End Get
 	End Property
 
-	Private ReadOnly Property IUnitOp_ConName(ByVal Index As Integer) As String Implements IUnitOp.ConName
+	Private ReadOnly Property IUnitOp_ConName(ByVal Index As Integer) As String
 		Get
 			IUnitOp_ConName = ConName(Index)
 		End Get
@@ -500,7 +500,7 @@ Partial Public Class clsPipe
 		End Set
 	End Property
 
-	Private ReadOnly Property IUnitOp_ConUsed(ByVal Index As Integer) As Boolean Implements IUnitOp.ConUsed
+	Private ReadOnly Property IUnitOp_ConUsed(ByVal Index As Integer) As Boolean
 		Get
 			Return ConUsed(Index)
 		End Get
@@ -1117,6 +1117,9 @@ Partial Public Class clsPipe
 
 	End Function
 
+	Public Sub ConSet(ByVal Index As Integer, ByRef Item As IUnitOp, ByVal ItemIndex As Integer)
+		modIface.ConSet(Index, Item, ItemIndex, Me, lclConnections)
+	End Sub
 	Public Sub ConKill(ByRef Name As String)
 
 
@@ -2179,6 +2182,12 @@ Partial Public Class clsPipe
 		clsUnitOp_Ignored = Ignored
 	End Function
 
+	Public Function Balance(ByRef LoopSys As Boolean) As Short
+		Throw New NotImplementedException("Balance is written by the issue [SOLVER]")
+	End Function
+	Public Function BalanceLoop(Optional ByVal Mode As Short = 0) As Boolean Implements IUnitOp.BalanceLoop
+		Throw New NotImplementedException("BalanceLoop is written by the issue [LOOPS]")
+	End Function
 	Public Function clsUnitOp_Balance(ByRef LoopFlag As Boolean) As Short Implements IUnitOp.Balance
 		clsUnitOp_Balance = Balance(LoopFlag)
 	End Function

@@ -140,7 +140,7 @@ Public ReadOnly Property Active() As clsScenario
         Return lclActive
     End Get
 End Property
-Public Sub DirtyAll(ByRef DataFlag As Boolean, Optional ByRef ExcludeThis As Object = Nothing)
+Public Sub DirtyAll(Optional ByRef DataFlag As Boolean = True, Optional ByRef ExcludeThis As Object = Nothing)
     On Error Resume Next
     'set all scenarios to dirty and clear the flow paths of the sources
 

@@ -440,7 +440,7 @@ Public Class clsSegRes
     ''' i is the end (0..1) and j is the phase slot (0..4). The result is Nothing unless phase
     ''' properties were created.
     ''' </summary>
-    Public Property Phase(ByVal i As Short, ByVal j As Short) As clsPhase
+    Public Property Phase(ByVal i As Short, Optional ByVal j As Short = 0) As clsPhase
         Get
             Phase = lclPhase(i, j)
         End Get

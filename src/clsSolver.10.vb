@@ -46,7 +46,7 @@ Partial Public Class clsSolver
         For Each Unt In CalcSeq
             I = I + 1
             If Unt.IsTear Then
-                If Unt.ItemType = EnumObjectTypes.vntPipe Then
+                If Unt.ItemType = ObjectTypeConstants.ObjPipe Then
                     Pipe = Unt
                     LogFile.Add(String.Format("{0:000}", I) & " : Tear :" & Left(Pipe.ViewName & New String(" "c, 30), 30) & " : " & String.Format("{0:0.0}", Pipe.SegRes.TestFlow(0)))
                 Else
@@ -68,7 +68,7 @@ Partial Public Class clsSolver
         TotalSeps = 0
         For Each Unt In CalcSeq
             With Unt
-                If .ItemType = EnumObjectTypes.vntSeparator Or .ItemType = EnumObjectTypes.vntTank Then TotalSeps = TotalSeps + 1
+                If .ItemType = ObjectTypeConstants.objVsep Or .ItemType = ObjectTypeConstants.objHsep Then TotalSeps = TotalSeps + 1
             End With
         Next Unt
 
@@ -81,7 +81,7 @@ Partial Public Class clsSolver
                 ' The scan stops at the first unit that has three connections and is a tear. DS
                 ' counts the separators and tanks that come before it.
                 If .ConCount = 3 Then If .IsTear Then Exit For
-                If .ItemType = EnumObjectTypes.vntSeparator Or .ItemType = EnumObjectTypes.vntTank Then
+                If .ItemType = ObjectTypeConstants.objVsep Or .ItemType = ObjectTypeConstants.objHsep Then
                     DS = DS + 1
                     AnalyseSeparatorsInLoops = II
                 End If
@@ -95,7 +95,7 @@ Partial Public Class clsSolver
             Unt = CalcSeq(II)
             With Unt
                 If .ConCount = 3 Then If .IsTear Then Exit For
-                If .ItemType = EnumObjectTypes.vntSeparator Or .ItemType = EnumObjectTypes.vntTank Then
+                If .ItemType = ObjectTypeConstants.objVsep Or .ItemType = ObjectTypeConstants.objHsep Then
                     SepsEnd = SepsEnd + 1
                 End If
             End With

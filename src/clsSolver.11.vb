@@ -15,6 +15,7 @@ Partial Public Class clsSolver
         On Error Resume Next
         Static D(9, 9) As Double
         Static X1(N - 1) As Double
+        Dim H, F1, F2, DS, Est, Est1, Est2, Err1, StepS, stepSs As Double
         '
         'get step sizes
         StepS = 1.4
@@ -107,6 +108,7 @@ Partial Public Class clsSolver
 
         On Error Resume Next
         Dim EquationStartIndex As Integer
+        Dim s As String
         '
         EquationStartIndex = TearPipes.Count
         '
@@ -182,7 +184,7 @@ Partial Public Class clsSolver
         lok = True
         '
         For Each tpm In CalcSeq
-            If tpm.ItemType = fntElement.fnTee Then
+            If tpm.ItemType = ObjectTypeConstants.objTee Then
                 tp = tpm
                 If tp.istee Then
                     If Math.Abs(tp.Error_Renamed) >= lim Then
@@ -220,7 +222,7 @@ Partial Public Class clsSolver
         On Error Resume Next
         'warning list with progress errors
         For Each tpm In CalcSeq
-            If tpm.ItemType = fntElement.fnTee Then
+            If tpm.ItemType = ObjectTypeConstants.objTee Then
                 tp = tpm
                 If tp.istee Then
                     ' Error_Renamed is a fraction, so it is shown times 100 as a percent to match
@@ -263,7 +265,7 @@ Partial Public Class clsSolver
         '
         For Each piM In CalcSeq
             With piM
-                If .ItemType = fntElement.fnPipe Then
+                If .ItemType = ObjectTypeConstants.ObjPipe Then
                     pip = piM
                     ' -32767 marks a pipe with no estimate. Only tear pipes get one, taken from
                     ' their current MolarFlow.
@@ -288,7 +290,6 @@ Partial Public Class clsSolver
 
         Dim i As Short
         Dim pip As clsPipe
-        Dim pin As clsPipeNode
         Dim v As Short
         Dim p As IUnitOp
         Dim p2 As IUnitOp
@@ -322,7 +323,7 @@ Partial Public Class clsSolver
         '
         'reset pipe flow estimates
         For Each p In CalcSeq
-            If p.ItemType = fntElement.fnPipe Then
+            If p.ItemType = ObjectTypeConstants.ObjPipe Then
                 pip = p
                 ' -32767 means not yet calculated, and the later checks compare against this exact
                 ' value.
@@ -389,7 +390,7 @@ L2:
         For Each p In CalcSeq
             ' Non-tear pipes are blanked, then those already balanced get their computed flow
             ' back. The rest are left for PartialAnalyser to estimate.
-            If p.ItemType = fntElement.fnPipe Then
+            If p.ItemType = ObjectTypeConstants.ObjPipe Then
                 pip = p
                 If pip.IsTear = False Then
                     pip.SegRes.TestFlow(0) = -32767.0#
@@ -399,7 +400,7 @@ L2:
         Next p
         '
         For Each p In Lst
-            If p.ItemType = fntElement.fnPipe Then
+            If p.ItemType = ObjectTypeConstants.ObjPipe Then
                 pip = p
                 pip.SegRes.TestFlow(0) = pip.SegRes.MolarFlow
                 pip.SegRes.TestFlow(1) = pip.SegRes.MolarFlow
@@ -465,7 +466,7 @@ L2:
                 PresOperationCounter += 1
                 For Each p In Lst
                     Cooperate()
-                    If (p.ItemType = fntElement.fnTip) Then
+                    If (p.ItemType = ObjectTypeConstants.objTip) Then
                         pip = p.ConObject(0)
                         ' p(0) selects the TestFlow end and also sets which sign counts as inflow.
                         ' A negative flow at end 1 or a positive flow at end 0 ends the balance,
@@ -598,7 +599,6 @@ L2:
         Dim Nodes(0 To 1) As clsPipe
         Dim Nvars(0 To 1) As Integer
         '
-        Dim NewNode As clsPipeNode
         Dim NodeCon As Short
         Dim aa As Double
         Dim bb As Double
@@ -613,7 +613,7 @@ L2:
             Select Case p.ItemType
 
                 ' Tips, path junctions and pumps take no part in the pipe-node equations.
-                Case fntElement.fnTip, fntElement.fnPathJunction, fntElement.fnPump
+                Case ObjectTypeConstants.objTip
                 Case Else
                     lst.Add(p, p.Key, , )
             End Select
@@ -628,7 +628,7 @@ L2:
         PipeEq = 0
         NodeEq = 0
         For Each p In lst
-            If p.ItemType = fntElement.fnPipe Then
+            If p.ItemType = ObjectTypeConstants.ObjPipe Then
                 p.SeqNode = PipeEq
                 lst2.Add(p, , , )
                 PipeEq = PipeEq + 1
@@ -719,7 +719,7 @@ L100:
         f = 10000000000.0#
         BranchCount = 0
         For Each p In CalcSeq
-            If p.ItemType = fntElement.fnTee Then
+            If p.ItemType = ObjectTypeConstants.objTee Then
                 Tp = p
                 If Tp.istee Then
                     BranchCount = BranchCount + 1
@@ -729,7 +729,7 @@ L100:
                         End If
                     Next I
                 End If
-            ElseIf p.ItemType = fntElement.fntHydSep Then
+            ElseIf p.ItemType = ObjectTypeConstants.objHsep Then
                 HSp = p
                 If HSp.IsTear Then
                     BranchCount = BranchCount + 1

@@ -284,9 +284,9 @@ Public Class ChokeResult
     ''' </remarks>
     Public Sub AnalyzeChokeType(unitop As IUnitOp)
         ' Order matters: source units win first, then the inlet-line marker, then the pipe checks.
-        If unitop.ItemType = UnitopType.Source Then
+        If unitop.ItemType = ObjectTypeConstants.objControlValve Then
             mType = ChokeType.SourceChoke
-        ElseIf unitop.ItemType = UnitopType.PSource Then
+        ElseIf unitop.ItemType = ObjectTypeConstants.objReliefValve Then
             mType = ChokeType.SourceChoke
         Else
             If mInlet.Contains("28C6E0AF-33E0-47EC-915B-E658D8F30F49") Or mOutlet.Contains("28C6E0AF-33E0-47EC-915B-E658D8F30F49") Then
@@ -300,7 +300,7 @@ Public Class ChokeResult
                 End If
                 'check if this is an external choke at pipe joint
                 'if the inlet of this pipe is connected to a unitop and the mach is 1.0, then not in the middle of the pipe
-                If Me.Inlet.Equals(unitop.ViewName) AndAlso Not unitop.ItemType = UnitopType.Pipe Then
+                If Me.Inlet.Equals(unitop.ViewName) AndAlso Not unitop.ItemType = ObjectTypeConstants.ObjPipe Then
                     mType = ChokeType.InternalBodyChoke
                 Else
                     ' Otherwise look for a connected pipe named as the inlet. Its Mach number at
@@ -308,7 +308,7 @@ Public Class ChokeResult
                     For i = 0 To unitop.ConCount - 1
                         Dim uo = unitop.ConObject(i)
                         If Not uo Is Nothing Then
-                            If uo.ItemType <> UnitopType.Pipe Then Continue For
+                            If uo.ItemType <> ObjectTypeConstants.ObjPipe Then Continue For
                             If Me.Inlet.Equals(uo.ViewName) Then
                                 Dim ind = -32767
                                 ' If both pipe ends touch this unit, end 1 wins.

@@ -3,6 +3,9 @@ Option Explicit On
 
 Partial Public Class clsSolver
 	
+	Private Const HEAD As Short = 1
+	Private Const TAIL As Short = -1
+	Private Const FREE As Short = 0
 	''' <summary>
 	''' Orders every pipe and node for calculation, picks tear nodes in loops and seeds their test
 	''' flows. iMode 1 sets gblCannotIgnore for the run; iMode 2 also determines flow paths when no
@@ -74,19 +77,19 @@ Partial Public Class clsSolver
 				With co
 					.AnalysisDir = 0
 					Select Case co.ItemType
-						Case UnitOpType.TEE
+						Case ObjectTypeConstants.objTee
 							.Analysed = False
 							.CanCalc = False
 							.TestDone = False
 							.IsTear = False
 							x = CType(co, clsTee)
 							x.QrDamp = False
-						Case UnitOpType.BALANCER
+						Case ObjectTypeConstants.objHsep
 							.Analysed = False
 							.CanCalc = False
 							.TestDone = False
 							.IsTear = False
-						Case UnitOpType.REGULATOR
+						Case ObjectTypeConstants.objTip
 							.Analysed = False
 							.CanCalc = False
 							.TestDone = False
@@ -144,7 +147,7 @@ Partial Public Class clsSolver
 			' Regulators start the tail list, and sources and boundary pressures start the head
 			' list; every later placement spreads out from these.
 			For Each co In posnodes
-				If co.ItemType() = UnitOpType.REGULATOR Then
+				If co.ItemType() = ObjectTypeConstants.objTip Then
 					co.AnalysisDir = TAIL
 					TailList.Add(co, co.itemName)
 					posnodes.Remove(co.itemName)
@@ -155,7 +158,7 @@ Partial Public Class clsSolver
 			Next co
             Dim HeadList As New Microsoft.VisualBasic.Collection
 			For Each co In posnodes
-				If co.ItemType() = UnitOpType.SOURCE Or co.ItemType() = UnitOpType.BOUDARYP Then
+				If co.ItemType() = ObjectTypeConstants.objControlValve Or co.ItemType() = ObjectTypeConstants.objReliefValve Then
 					co.AnalysisDir = HEAD
 					HeadList.Add(co, co.itemName)
 					posnodes.Remove(co.itemName)
@@ -808,7 +811,7 @@ Partial Public Class clsSolver
 		NoFlowOut = True
 
 		For Each TUnit In CalcSeq
-			If TUnit.ItemType() = UnitOpType.BOUDARYP Or TUnit.ItemType() = UnitOpType.SOURCE Then
+			If TUnit.ItemType() = ObjectTypeConstants.objReliefValve Or TUnit.ItemType() = ObjectTypeConstants.objControlValve Then
 				If TUnit.SourceData.MassFlow > 0 Then NoFlowOut = False
 			End If
 		Next TUnit

@@ -55,7 +55,7 @@ Partial Public Class clsSolver
         MessageUpdate(2, "Basis", "Length Multiplier = " & String.Format("{0:0.00}", LengthMultiplier))
         MessageUpdate(2, "Basis", "Calculation Mode = " & lstCalcMode(Mode))
 
-        If RatedFlow = Enums.fntUnknown.fntEnabled Then
+        If RatedFlow = Enums.fntYesNo.fntYes Then
 
             MessageUpdate(2, "Basis", "Rated Flow For Tailpipes = Enabled")
 
@@ -75,7 +75,7 @@ Partial Public Class clsSolver
 
         End If
 
-        If RatedFlowNodes = Enums.fntUnknown.fntEnabled Then
+        If RatedFlowNodes = Enums.fntYesNo.fntYes Then
 
             MessageUpdate(2, "Basis", "Rated Flow For Nodes Attached To Tailpipes = Enabled")
 
@@ -85,7 +85,7 @@ Partial Public Class clsSolver
 
         End If
 
-        If RatedFlowInlet = Enums.fntUnknown.fntEnabled Then
+        If RatedFlowInlet = Enums.fntYesNo.fntYes Then
 
             MessageUpdate(2, "Basis", "Rated Flow For Inlet Pipes = Enabled")
 
@@ -97,7 +97,7 @@ Partial Public Class clsSolver
 
         MessageUpdate(2, "Basis", "Inlet Pipe Pressure Drop Warning At " & String.Format("{0:0.0}", MassTol) & " " & "%")
 
-        If HeatTransfer = Enums.fntUnknown.fntEnabled Then
+        If HeatTransfer = Enums.fntYesNo.fntYes Then
 
             MessageUpdate(2, "Basis", "Heat Transfer Calculations = Enabled")
 
@@ -106,7 +106,7 @@ Partial Public Class clsSolver
             MessageUpdate(2, "Basis", "Heat Transfer Calculations = Disabled")
 
         End If
-        If RadiativeExternal = Enums.fntUnknown.fntEnabled Then
+        If RadiativeExternal = Enums.fntYesNo.fntYes Then
 
             MessageUpdate(2, "Basis", "Radiative External Heat Transfer Coefficient = Enabled")
 
@@ -116,7 +116,7 @@ Partial Public Class clsSolver
 
         End If
 
-        If CalcIgnoredSources = Enums.fntUnknown.fntEnabled Then
+        If CalcIgnoredSources = Enums.fntYesNo.fntYes Then
 
             MessageUpdate(2, "Basis", "Calculations For Ignored Sources = Enabled")
 
@@ -126,7 +126,7 @@ Partial Public Class clsSolver
 
         End If
 
-        If IgnoreSourceSizeChangeWhenSizing = Enums.fntUnknown.fntEnabled Then
+        If IgnoreSourceSizeChangeWhenSizing = Enums.fntYesNo.fntYes Then
 
             MessageUpdate(2, "Basis", "Source To Pipe Size Changes Ignored in Design Mode = Enabled")
 
@@ -136,7 +136,7 @@ Partial Public Class clsSolver
 
         End If
 
-        If UseKineticEnergy = Enums.fntUnknown.fntEnabled Then
+        If UseKineticEnergy = Enums.fntYesNo.fntYes Then
 
             MessageUpdate(2, "Basis", "Kinetic Energy Used In Energy Balance = Enabled")
 
@@ -156,7 +156,7 @@ Partial Public Class clsSolver
 
             End Select
 
-            If IgnoreSepKineticEnergy = Enums.fntUnknown.fntEnabled Then
+            If IgnoreSepKineticEnergy = Enums.fntYesNo.fntYes Then
 
                 MessageUpdate(2, "Basis", "Ignore Kinetic Energy In Energy Balance For Separators = Enabled")
 
@@ -304,13 +304,13 @@ Partial Public Class clsSolver
 
                 For Each objUnit In CalcSeqs(Index)
 
-                    If objUnit.ItemType = Enums.fntUnitOp.fntSource Then
+                    If objUnit.ItemType = ObjectTypeConstants.objReliefValve Or objUnit.ItemType = ObjectTypeConstants.objControlValve Then
                         SourceCount = SourceCount + 1
                     End If
 
                 Next objUnit
 
-                If IsLoopCalc(Index) = True And LoopMethod = Enums.fntLoopMethod.fntLoopForce Then ' loop calculation
+                If IsLoopCalc(Index) = True And LoopMethod = Enums.fntLoopSolver.fntConvergent Then ' loop calculation
                     ' The forced loop method handles exactly two sources and one loop. Any other
                     ' shape aborts before solving, but DoneScenario still restores the current
                     ' scenario.
@@ -323,14 +323,14 @@ Partial Public Class clsSolver
                     End If
                 End If
                 ' if the network is looped/split and KO drums are present in the loops
-                If IsLoopCalc(Index) = True And LoopMethod <> Enums.fntLoopMethod.fntLoopForce And BadSepCount(Index) > 0 And CBool(Multiphase) Then
+                If IsLoopCalc(Index) = True And LoopMethod <> Enums.fntLoopSolver.fntConvergent And BadSepCount(Index) > 0 And CBool(Multiphase) Then
 
                     DiagnosticMessage("Networks where KO drums are present within a loop may not converge for multi-phase systems", Enums.fntMsgType.fntError, 1, 1)
                     RateIndexedScenario = False
 
                 End If
 
-                If IsLoopCalc(Index) = True And LoopMethod = Enums.fntLoopMethod.fntLoopForce Then ' loop calculation
+                If IsLoopCalc(Index) = True And LoopMethod = Enums.fntLoopSolver.fntConvergent Then ' loop calculation
                     DiagnosticMessage("Tear Pipe Flow Estimates Ignored", Enums.fntMsgType.fntMessage, 1, 1)
 
                 End If
@@ -339,20 +339,20 @@ Partial Public Class clsSolver
 
                 For Each objUnit In CalcSeqs(Index)
 
-                    If objUnit.ItemType = Enums.fntUnitOp.fntFlowBleed Then
+                    If objUnit.ItemType = ObjectTypeConstants.objFlowBleed Then
                         FlowBleedCount = FlowBleedCount + 1
                     End If
 
                 Next objUnit
 
-                If IsLoopCalc(Index) = True And LoopMethod <> Enums.fntLoopMethod.fntLoopForce And FlowBleedCount > 0 Then ' loop calculation
+                If IsLoopCalc(Index) = True And LoopMethod <> Enums.fntLoopSolver.fntConvergent And FlowBleedCount > 0 Then ' loop calculation
                     DiagnosticMessage("Only pressure drop is supported in flow bleeds when the flow bleeds are part of a looped/split Networks", Enums.fntMsgType.fntMessage, 1, 1)
 
                 End If
 
                 ' TotalSeps is not per scenario, so this flag depends on the whole network, not on
                 ' this scenario's loops.
-                If TotalSeps > 0 And LoopMethod <> Enums.fntLoopMethod.fntLoopForce Then
+                If TotalSeps > 0 And LoopMethod <> Enums.fntLoopSolver.fntConvergent Then
                     LoopWithSeparators = True
                 End If
 
@@ -395,7 +395,7 @@ Partial Public Class clsSolver
 
                         Select Case objUnitOp.ItemType
 
-                            Case Enums.fntUnitOp.fntTee
+                            Case ObjectTypeConstants.objTee
 
                                 objTee = objUnitOp
 
@@ -403,7 +403,7 @@ Partial Public Class clsSolver
                                 objTee.BalEnd = BalEnds(Index)(NoReturn)
                                 objTee.TearEnd = TearEnds(Index)(NoReturn)
 
-                            Case Enums.fntUnitOp.fntHSep
+                            Case ObjectTypeConstants.objHsep
 
                                 objHSep = objUnitOp
 
@@ -451,7 +451,7 @@ Partial Public Class clsSolver
                 If IsLoopCalc(Index) = False Then
                     Conver = SolvePressures_Convergant()
                 Else
-                    If LoopMethod = Enums.fntLoopMethod.fntLoopForce Then
+                    If LoopMethod = Enums.fntLoopSolver.fntConvergent Then
                         Conver = SolvePressures_SimpleSplit()
                     Else
                         Conver = SolvePressures_Complex()
@@ -467,29 +467,29 @@ Partial Public Class clsSolver
                 If Active = True Then
                     ' With KeepBad enabled, a non-converged solution still gets post-processing
                     ' and is marked Done.
-                    If Conver = True Or KeepBad = Enums.fntUnknown.fntEnabled Then
+                    If Conver = True Or KeepBad = Enums.fntYesNo.fntYes Then
 
                         For Each objUnit In CalcSeq
 
                             Select Case objUnit.ItemType
 
-                                Case Enums.fntUnitOp.fntPipe
+                                Case ObjectTypeConstants.ObjPipe
                                     objPipe = objUnit
                                     ' A value of -32767 in the inlet pressure marks a pipe with no
                                     ' calculated result. RhoV2, MachNo and Noise are skipped for
                                     ' such pipes.
-                                    If objPipe.SegRes.PresProp(Enums.fntEnd.fntInEnd) <> -32767 Then objPipe.RhoV2()
-                                    If objPipe.SegRes.PresProp(Enums.fntEnd.fntInEnd) <> -32767 Then objPipe.MachNo()
-                                    If objPipe.SegRes.PresProp(Enums.fntEnd.fntInEnd) <> -32767 Then objPipe.Noise()
+                                    If objPipe.SegRes.PresProp(Enums.fntPipeEnd.fntUpstream) <> -32767 Then objPipe.RhoV2()
+                                    If objPipe.SegRes.PresProp(Enums.fntPipeEnd.fntUpstream) <> -32767 Then objPipe.MachNo()
+                                    If objPipe.SegRes.PresProp(Enums.fntPipeEnd.fntUpstream) <> -32767 Then objPipe.Noise()
 
-                                Case Enums.fntUnitOp.fntPsv
+                                Case ObjectTypeConstants.objReliefValve
                                     ' PSV and valve pressures are recomputed only when Enthalpy is
                                     ' not the zero setting.
                                     If Enthalpy <> 0 Then
                                         objPsv = objUnit
                                         objPsv.Pressure()
                                     End If
-                                Case Enums.fntUnitOp.fntValve
+                                Case ObjectTypeConstants.objControlValve
                                     If Enthalpy <> 0 Then
 
                                         objVlv = objUnit
@@ -522,7 +522,7 @@ Partial Public Class clsSolver
 
                     If Active = False Then GoTo DoneScenario
 
-                    If Conver = True Or KeepBad = Enums.fntUnknown.fntEnabled Then
+                    If Conver = True Or KeepBad = Enums.fntYesNo.fntYes Then
 
                         ' Done is set only for a converged result or when KeepBad keeps a failed
                         ' one.
@@ -565,7 +565,7 @@ DoneScenario:
         ' Valves and PSVs are tried first so the other units can use their results on the later
         ' passes.
         For Each objUnitOp In CalcSeq
-            If objUnitOp.ItemType = Enums.fntUnitOp.fntValve Or objUnitOp.ItemType = Enums.fntUnitOp.fntPsv Then
+            If objUnitOp.ItemType = ObjectTypeConstants.objControlValve Or objUnitOp.ItemType = ObjectTypeConstants.objReliefValve Then
                 If objUnitOp.CalculateSPL = True Then objUnitOp.SPLDone = True
             End If
         Next
@@ -596,17 +596,17 @@ DoneScenario:
         For Each objUnitOp In CalcSeq
             ' Pipes, PSVs and valves get no message here. Flares are reported as choked at the
             ' exit, and every other unit as choked inside the node.
-            If objUnitOp.ItemType = Enums.fntUnitOp.fntPipe Then
+            If objUnitOp.ItemType = ObjectTypeConstants.ObjPipe Then
                 'do nothing
 
-            ElseIf objUnitOp.ItemType = Enums.fntUnitOp.fntPsv Then
+            ElseIf objUnitOp.ItemType = ObjectTypeConstants.objReliefValve Then
                 'do nothing
 
-            ElseIf objUnitOp.ItemType = Enums.fntUnitOp.fntValve Then
+            ElseIf objUnitOp.ItemType = ObjectTypeConstants.objControlValve Then
                 'do nothing
 
 
-            ElseIf objUnitOp.ItemType = Enums.fntUnitOp.fntFlare Then
+            ElseIf objUnitOp.ItemType = ObjectTypeConstants.objTip Then
 
                 If mChokeStatusTracker.getInvisibleChokes(objUnitOp.ViewName).Count > 0 Then
                     MessageUpdate(Enums.fntMsgType.fntWarning, "ChokedFlow", "Choked Flow detected at exit of following flaretip: " + objUnitOp.ViewName + " in Scenario: " + modGlobal.GetFrameworkCurrentScenarioName)
@@ -648,7 +648,7 @@ DoneScenario:
         ' Warns for each orifice whose diameter exceeds its connecting pipes. The warning does not
         ' stop the run.
         For Each objUnitOp In CalcSeq
-            If objUnitOp.ItemType = Enums.fntUnitOp.fntOrifice Then
+            If objUnitOp.ItemType = ObjectTypeConstants.objOrificePlate Then
                 Dim objOrifice As clsOrifice
                 objOrifice = objUnitOp
                 If objOrifice.isValidOrifice() = False Then

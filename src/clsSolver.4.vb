@@ -36,7 +36,7 @@ Partial Public Class clsSolver
 
         For Each myUnitOp In CalcSeq
             Select Case myUnitOp.ItemType
-                Case FnetGlobal.FnetObjects.Pipe
+                Case ObjectTypeConstants.ObjPipe
                     myPipe = CType(myUnitOp, clsPipe)
                     With myPipe
                         ' The extended solver starts every pipe at the common floor; other modes
@@ -55,20 +55,20 @@ Partial Public Class clsSolver
                         .SegRes.SpeedOfSound(1) = ErrorVal
                         .InitPseg(MinimumAcceptedPressure)
                     End With
-                Case FnetGlobal.FnetObjects.VSplit, FnetGlobal.FnetObjects.Comp, FnetGlobal.FnetObjects.VMixer
+                Case ObjectTypeConstants.objVsep, ObjectTypeConstants.objTee, ObjectTypeConstants.objOrificePlate
                     myUnitOp.PresBody = MinimumAcceptedPressure
                     myUnitOp.VelBody = 0
                     myUnitOp.DenBody = ErrorVal
                     myUnitOp.SonicBody = ErrorVal
-                Case FnetGlobal.FnetObjects.HMixer, FnetGlobal.FnetObjects.HSplit
+                Case ObjectTypeConstants.objHsep, ObjectTypeConstants.objTip
                     myUnitOp.PresBody = MinimumAcceptedPressure
                     myUnitOp.VelBody = 0
                     myUnitOp.DenBody = ErrorVal
                     myUnitOp.SonicBody = ErrorVal
-                Case FnetGlobal.FnetObjects.Psv
+                Case ObjectTypeConstants.objReliefValve
                     thisPSV = CType(myUnitOp, clsPsv)
                     thisPSV.SourceData.PresCalc = MinimumAcceptedPressure
-                Case FnetGlobal.FnetObjects.Valve
+                Case ObjectTypeConstants.objControlValve
                     thisVLV = CType(myUnitOp, clsVlv)
                     thisVLV.SourceData.PresCalc = MinimumAcceptedPressure
 
@@ -80,6 +80,9 @@ Partial Public Class clsSolver
     ''' <summary>
     ''' Returns -2 if the solver is stopped during balancing, otherwise 0.
     ''' </summary>
+    Private Sub Inner_Convergant(ByRef Guess() As Double, ByRef ErrorOut As Double, ByVal PenFact As Double)
+        Throw New NotImplementedException("Inner_Convergant is written by the issue [SOLVER]")
+    End Sub
     Public Function BalanceConvergant(ByRef Inner As Integer) As Short
 
         On Error Resume Next

@@ -32,7 +32,7 @@ Partial Public Class clsSolver
 
         For Each U In PresSeq
             With U
-                If (U.ItemType <> ItemTypes.Splitter And U.ItemType <> ItemTypes.Recycle) Or Enthalpy = 0 Then .Pressure()
+                .Pressure()
             End With
             Cooperate()
             If Active = False Then
@@ -47,6 +47,9 @@ Partial Public Class clsSolver
 
     ' $ENCODE-END$
 
+    Private Sub InnerLoop(ByRef iter As Short, ByRef x() As Double, ByRef F() As Double)
+        Throw New NotImplementedException("InnerLoop is written by the issue [LOOPS]")
+    End Sub
     Public Function Pressure_Loop(ByRef Penalty As Double) As Short
 
         ' A runtime error resumes at the next statement, so an exception in one unit does not end
@@ -92,16 +95,12 @@ Partial Public Class clsSolver
                 If Not FailedUnits(i) Then
 
                     With U
-                        ' Splitters and recycles are skipped whenever Enthalpy is non-zero. They
-                        ' are never marked or counted, so they do not affect Fails.
-                        If (.ItemType <> ItemTypes.Splitter And .ItemType <> ItemTypes.Recycle) Or Enthalpy = 0 Then
                             Finished = .Pressure
                             If Not Finished Then
                                 Fails = Fails + 1
                             Else
                                 FailedUnits(i) = True
                             End If
-                        End If
                     End With
 
                     If Not Active Then GoTo Kick
@@ -238,7 +237,7 @@ Kick:
                                     " : Split = " & String.Format("{0:0.000000}", Guess(0)) & _
                                     " : Error = " & String.Format("{0:0.00000e+000}", Error2), _
                                     fntMsgType.fntMessage, EchoLoops, 1)
-        StatusUpdate(StatusBars.Loop2, String.Format("{0:0}", 1) & " : Obj Func = " & String.Format("{0:0.00000e+000}", Error2))
+        StatusUpdate(Enums.StatusPanelIndex.sbOuterLoopStatus, String.Format("{0:0}", 1) & " : Obj Func = " & String.Format("{0:0.00000e+000}", Error2))
 
         'Get second error value.
         SplitError(0) = 0.99999999
@@ -254,7 +253,7 @@ Kick:
                                     " : Error = " & String.Format("{0:0.00000e+000}", Error4), _
                                     fntMsgType.fntMessage, EchoLoops, 1)
 
-        StatusUpdate(StatusBars.Loop2, String.Format("{0:0}", 2) & " : Obj Func = " & String.Format("{0:0.00000e+000}", Error4))
+        StatusUpdate(Enums.StatusPanelIndex.sbOuterLoopStatus, String.Format("{0:0}", 2) & " : Obj Func = " & String.Format("{0:0.00000e+000}", Error4))
 
         ' Errors of the same sign at both ends mean no root is bracketed, so the search stops and
         ' the function returns False.
@@ -383,12 +382,12 @@ Kick:
                                         " : Error = " & String.Format("{0:0.00000e+000}", Error4), _
                                         fntMsgType.fntMessage, EchoLoops, 1)
 
-            StatusUpdate(StatusBars.Loop2, String.Format("{0:0}", i) & " : Obj Func = " & String.Format("{0:0.00000e+000}", Error4))
+            StatusUpdate(Enums.StatusPanelIndex.sbOuterLoopStatus, String.Format("{0:0}", i) & " : Obj Func = " & String.Format("{0:0.00000e+000}", Error4))
 
         Next i
 
 Lab1:
-        StatusUpdate(StatusBars.Loop2, "")
+        StatusUpdate(Enums.StatusPanelIndex.sbOuterLoopStatus, "")
 
         ' Failed is True only after a convergence test passed. LoopErrors runs for both outcomes.
         If Not Failed Or Aborted Then
@@ -472,18 +471,18 @@ Lab1:
             Minimisation = False
 
             Select Case LoopMethod
-                Case SolveMethods.Newton
+                Case Enums.fntLoopSolver.fntNewton
                     Status = NewtonLoop(PreviousFlow, BestError, N, DF, LoopCount, Delta, UpperFlow, LowerFlow)
-                Case SolveMethods.Broyden
+                Case Enums.fntLoopSolver.fntBroyden
                     Status = BroydenLoop(PreviousFlow, BestError, N, DF, LoopCount, Delta, UpperFlow, LowerFlow)
-                Case SolveMethods.MinProj
+                Case Enums.fntLoopSolver.fntConjugateGradient
                     Minimisation = True
                     Status = MinLoop(1, PreviousFlow, BestError, N, DF, LoopCount, Delta, UpperFlow, LowerFlow)
-                Case SolveMethods.MinQP
+                Case Enums.fntLoopSolver.fntQuasiNewton
                     Minimisation = True
                     Status = MinLoop(2, PreviousFlow, BestError, N, DF, LoopCount, Delta, UpperFlow, LowerFlow)
 
-                Case SolveMethods.OneStep
+                Case Enums.fntLoopSolver.fntOneStep
                     Status = OneStep(PreviousFlow)
 
             End Select
@@ -491,7 +490,7 @@ Lab1:
             Minimisation = False
 
         End If
-        StatusUpdate(StatusBars.Loop2, "")
+        StatusUpdate(Enums.StatusPanelIndex.sbOuterLoopStatus, "")
 
         ' Estimates are updated after success when UpdateEstimates is above 0, but after failure
         ' only when it is 2. A stopped run always erases results, and a failed one only when
@@ -516,7 +515,7 @@ Lab1:
             Select Case Status
 
                 Case SolverStates.IterateState
-                    If LoopMethod <> SolveMethods.OneStep Then TraceUpdate("Outer Loop Failure")
+                    If LoopMethod <> Enums.fntLoopSolver.fntOneStep Then TraceUpdate("Outer Loop Failure")
 
                 Case SolverStates.BadStartState
 

@@ -406,7 +406,7 @@ Partial Public Class clsSolver
 
             For Each cUnit In CalcSeq
 
-                If cUnit.ItemType = ObjectType.Tee Then
+                If cUnit.ItemType = ObjectTypeConstants.objTee Then
                     SolveTee = cUnit
                     If SolveTee.istee Then
 
@@ -419,7 +419,7 @@ Partial Public Class clsSolver
                         DiagnosticMessage(Msg, Enums.fntMsgType.fntMessage, EchoLoops, 1)
 
                     End If
-                ElseIf cUnit.ItemType = ObjectType.VP Then
+                ElseIf cUnit.ItemType = ObjectTypeConstants.objHsep Then
                     SolveSep = cUnit
                     If SolveSep.IsTear Then
 

@@ -410,8 +410,8 @@ Partial Public Class clsSolver
             objUniverse(j).Excluded = False
             ' An ignored source counts as ignored only while CalcIgnoredSources is disabled, so
             ' neighbours are not cut for touching it when ignored sources are being calculated.
-            If (Nodes(j + 1).ItemType() = fntNodeTypes.fntSourceNode) Or (Nodes(j + 1).ItemType() = fntNodeTypes.fntSourceNodeNet) Then
-                If CalcIgnoredSources = flgDisabled Then
+            If (Nodes(j + 1).ItemType() = ObjectTypeConstants.objReliefValve) Or (Nodes(j + 1).ItemType() = ObjectTypeConstants.objControlValve) Then
+                If CalcIgnoredSources = Enums.fntYesNo.fntNo Then
                     objUniverse(j).Ignored = Nodes((j + 1)).SourceData.Ignored
                 Else
                     objUniverse(j).Ignored = False
@@ -431,7 +431,7 @@ Partial Public Class clsSolver
             objUniverse(j).Ignored = Pipes(SrcNo + 1).Ignored
             objUniverse(j).obj = Pipes(SrcNo + 1)
             ' fntunknownType marks pipes, and the result loops use it to tell pipes from nodes.
-            objUniverse(j).ObjType = fntNodeTypes.fntunknownType
+            objUniverse(j).ObjType = ObjectTypeConstants.ObjPipe
             ' A pipe always has two ends.
             objUniverse(j).ConCount = 2
             objUniverse(j).SeePressure = False
@@ -478,17 +478,17 @@ a3:
 
                 If Not objUniverse(j).Excluded Then        'Ignore it
 
-                    If (objUniverse(j).ObjType = fntNodeTypes.fntSourceNode) Or (objUniverse(j).ObjType = fntNodeTypes.fntSourceNodeNet) Then
+                    If (objUniverse(j).ObjType = ObjectTypeConstants.objReliefValve) Or (objUniverse(j).ObjType = ObjectTypeConstants.objControlValve) Then
 
                         ' Same rule as when Ignored was filled: an ignored source stays in while
                         ' CalcIgnoredSources is enabled.
-                        If (objUniverse(j).obj.SourceData.Ignored = flgEnabled And CalcIgnoredSources = flgDisabled) Then
+                        If (objUniverse(j).obj.SourceData.Ignored = Enums.fntYesNo.fntYes And CalcIgnoredSources = Enums.fntYesNo.fntNo) Then
                             objUniverse(j).Excluded = True
                             ConCut = ConCut + 1
                             GoTo a6
                         End If
                     Else
-                        If (objUniverse(j).obj.Ignored = flgEnabled) Then
+                        If (objUniverse(j).obj.Ignored = Enums.fntYesNo.fntYes) Then
                             objUniverse(j).Excluded = True
                             ConCut = ConCut + 1
                             GoTo a6
@@ -513,7 +513,7 @@ a3:
                                 End If
                             Next
                             For k = 0 To objUniverse(j).ConMade - 1
-                                If objUniverse(objUniverse(j).ConArray(k)).Ignored = flgEnabled Then
+                                If objUniverse(objUniverse(j).ConArray(k)).Ignored Then
                                     objUniverse(j).Excluded = True
                                     ConCut = ConCut + 1
                                     Exit For
@@ -537,7 +537,7 @@ a3:
                             Else
                                 ConMet = 0
                                 For k = 0 To objUniverse(j).ConMade - 1
-                                    If objUniverse(objUniverse(j).ConArray(k)).Ignored = flgEnabled Then
+                                    If objUniverse(objUniverse(j).ConArray(k)).Ignored Then
                                         ConMet = ConMet + 1
                                     End If
                                 Next
@@ -558,7 +558,7 @@ a6:
 
             ' Only plain nodes that are still included seed the pressure analysis. Anything not
             ' reachable from one of them is dropped from the result below.
-            If objUniverse(i).ObjType = fntNodeTypes.fntNode And Not objUniverse(i).Excluded Then
+            If objUniverse(i).ObjType = ObjectTypeConstants.objTip And Not objUniverse(i).Excluded Then
                 objUniverse(i).SeePressure = True
             End If
         Next
@@ -588,7 +588,7 @@ a6:
         posnodes = Nothing
         posnodes = New clsUnitOps
         For i = 0 To ObjectUniverse - 1
-            If Not objUniverse(i).Excluded And objUniverse(i).SeePressure And objUniverse(i).ObjType <> fntNodeTypes.fntunknownType Then
+            If Not objUniverse(i).Excluded And objUniverse(i).SeePressure And objUniverse(i).ObjType <> ObjectTypeConstants.ObjPipe Then
                 op = objUniverse(i).obj
                 op.CanCalc = True
                 posnodes.Add(op, op.itemName)
@@ -600,7 +600,7 @@ a6:
         ' The itemName is the key. A second pipe with the same name makes Add fail, the error is
         ' skipped, and that pipe is left out.
         For i = 0 To ObjectUniverse - 1
-            If Not objUniverse(i).Excluded And objUniverse(i).SeePressure And objUniverse(i).ObjType = fntNodeTypes.fntunknownType Then
+            If Not objUniverse(i).Excluded And objUniverse(i).SeePressure And objUniverse(i).ObjType = ObjectTypeConstants.ObjPipe Then
                 ob = objUniverse(i).obj
                 ob.CanCalc = True
                 pospipes.Add(ob, ob.itemName)
@@ -614,7 +614,7 @@ a6:
         ' when all three of its neighbours see pressure.
         For i = 0 To Nodes.Count - 1
             If Not objUniverse(i).Excluded And objUniverse(i).SeePressure And _
-                (objUniverse(i).ObjType = fntNodeTypes.fntAddDelNode Or objUniverse(i).ObjType = fntNodeTypes.fntTransmitNode) Then
+                (objUniverse(i).ObjType = ObjectTypeConstants.objTee Or objUniverse(i).ObjType = ObjectTypeConstants.objHsep) Then
                 PressureKounter = 0
                 For j = 0 To objUniverse(i).ConMade - 1
                     If objUniverse(objUniverse(i).ConArray(j)).SeePressure Then
@@ -663,7 +663,7 @@ a6:
                 Dim Prcy As clsSourceData
                 ' When enabled, the sources of every selected scenario are recalculated. Otherwise
                 ' only the sources on the current nodes are.
-                If AllScenarios >= flgEnabled Then
+                If AllScenarios >= Enums.fntYesNo.fntYes Then
                     Dim PEFError As Boolean
                     ' Each Initialise that returns True is matched by exactly one Terminate, which
                     ' is why psd is checked before terminating.

@@ -106,6 +106,9 @@ Partial Public Class clsSourceData
     Public HasProblemPres As Boolean
     Public HasProblemTemp As Boolean
 
+    Private Sub Class_Initialize_Renamed()
+        Throw New NotImplementedException("Class_Initialize_Renamed is written by the issue [NETWORK]")
+    End Sub
     Public Sub New()
         Call Class_Initialize_Renamed()
     End Sub
@@ -176,7 +179,7 @@ Partial Public Class clsSourceData
         ' succeeded. A caller passing InitFlag False must manage the physical property session
         ' itself.
         If InitFlag Then
-            initOk = Initialise(False)
+            initOk = modPhysProp.Initialise(False)
         End If
 
         'deal with subcooled sources before main calcs
@@ -318,7 +321,7 @@ Partial Public Class clsSourceData
             mLiquid = Nothing
         End If
 
-        If InitFlag And initOk Then Call Terminate()
+        If InitFlag And initOk Then Call modPhysProp.Terminate()
 
         Call Cooperate()
     End Sub
@@ -396,7 +399,7 @@ Partial Public Class clsSourceData
             Exit Sub
         End If
 
-        If InitFlag Then initOk = Initialise(False)
+        If InitFlag Then initOk = modPhysProp.Initialise(False)
 
         ' The flow basis is RatedFlow when RatedFlowInlet is 1, otherwise MassFlow. A zero flow is
         ' replaced by 0.00001, so the pipe routines never receive zero flow.
@@ -720,7 +723,7 @@ Partial Public Class clsSourceData
 
         'reinstate values for physpropalgorithm
 
-        If InitFlag And initOk Then Call Terminate()
+        If InitFlag And initOk Then Call modPhysProp.Terminate()
         Call Cooperate()
 
     End Sub
@@ -1092,7 +1095,7 @@ Partial Public Class clsSourceData
 
 
         'create a working composition
-        tstatus = Initialise(False)
+        tstatus = modPhysProp.Initialise(False)
         tcomp = New clsComposition
         For phase = 0 To 4
             phases(phase) = New clsPhase
@@ -1126,7 +1129,7 @@ Partial Public Class clsSourceData
         End If
 
         ' Terminate is called only when the Initialise at the start of this routine succeeded.
-        If tstatus Then Call Terminate()
+        If tstatus Then Call modPhysProp.Terminate()
         Call Cooperate()
 
     End Sub

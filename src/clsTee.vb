@@ -4,6 +4,10 @@ Imports System.Runtime.InteropServices
 Partial Public Class clsTee
 	Implements IUnitOp
 	Private Const Ver As Integer = 7
+	''' <summary>
+	''' Default BodyMatches: the body matches the run inlet, connection 0 (fntTeeEnd.fntUpstream).
+	''' </summary>
+	Private Const RunStandard As Integer = 0
 	Private lclKey As String
 	Private lclVersion As Integer
 	Private lclAngle As Short
@@ -581,10 +585,10 @@ Partial Public Class clsTee
         End Set
     End Property
 
-    Public Property VleMethod() As Integer Implements IUnitOp.VleMethod
+    Private Property IUnitOp_VleMethod() As Integer Implements IUnitOp.VleMethod
         Get
             ' Always reports -1; values set are discarded.
-            VleMethod = -1
+            IUnitOp_VleMethod = -1
         End Get
         Set(value As Integer)
 
@@ -849,6 +853,9 @@ Partial Public Class clsTee
             lclBodyMatches = Value
         End Set
     End Property
+    Public Sub ConSet(ByVal Index As Integer, ByRef Item As IUnitOp, ByVal ItemIndex As Integer)
+        modIface.ConSet(Index, Item, ItemIndex, Me, lclConnections)
+    End Sub
     Sub ConKill(ByRef Name As String)
         modIface.ConKill(Name, ConCount, lclConnections)
     End Sub
@@ -1348,7 +1355,7 @@ L0:     Resume Next
         TestPressure()
     End Sub
 
-    Public Function clsUnitOp_Ignored() As Short
+    Public Function clsUnitOp_Ignored() As Short Implements IUnitOp.Ignored
         clsUnitOp_Ignored = Ignored
     End Function
 

@@ -455,6 +455,9 @@ Err_Renamed:
         End Get
     End Property
 
+    Private Function clsUnitOp_Ignored() As Short Implements IUnitOp.Ignored
+        Return Ignored
+    End Function
     Public Property Ignored() As Short
         Get
             On Error Resume Next
@@ -1049,6 +1052,9 @@ Err_Renamed:
         Call modIface.ConClear(ObjectName, ConCount, lclConnections)
     End Sub
 
+    Public Sub ConSet(ByVal Index As Integer, ByRef Item As IUnitOp, ByVal ItemIndex As Integer)
+        modIface.ConSet(Index, Item, ItemIndex, Me, lclConnections)
+    End Sub
     Public Sub ConKill(ByRef Name As String)
         On Error Resume Next
         Call modIface.ConKill(Name, ConCount, lclConnections)

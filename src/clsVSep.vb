@@ -88,6 +88,9 @@ Partial Public Class clsVSep
         End If
         gblClassInitialiseNoData = False
     End Sub
+    Private Sub CreateNoFlowVapour()
+        Throw New NotImplementedException("CreateNoFlowVapour is written by the issue [NETWORK]")
+    End Sub
     Public Sub New()
         ' The two slots (0 inlet, 1 outlet) must exist before Class_Initialize_Renamed runs,
         ' because it marks each one free.
@@ -687,6 +690,9 @@ Partial Public Class clsVSep
             CanSize = value
         End Set
     End Property
+    Public Sub ConSet(ByVal Index As Integer, ByRef Item As IUnitOp, ByVal ItemIndex As Integer)
+        modIface.ConSet(Index, Item, ItemIndex, Me, lclConnections)
+    End Sub
     Public Sub ConKill(ByRef Name As String)
         On Error Resume Next
         modIface.ConKill(Name, ConCount, lclConnections)
@@ -1102,8 +1108,14 @@ Partial Public Class clsVSep
     Public Sub clsUnitOp_TestPressure() Implements IUnitOp.TestPressure
         TestPressure()
     End Sub
-    Public Function clsUnitOp_Ignored() As Short
+    Public Function clsUnitOp_Ignored() As Short Implements IUnitOp.Ignored
         Return Ignored
+    End Function
+    Public Function Balance(ByRef LoopSys As Boolean) As Short
+        Throw New NotImplementedException("Balance is written by the issue [SOLVER]")
+    End Function
+    Public Function BalanceLoop(Optional ByVal Mode As Short = 0) As Boolean Implements IUnitOp.BalanceLoop
+        Throw New NotImplementedException("BalanceLoop is written by the issue [LOOPS]")
     End Function
     Public Function clsUnitOp_Balance(ByRef LoopFlag As Boolean) As Short Implements IUnitOp.Balance
         Return Balance(LoopFlag)

@@ -345,7 +345,7 @@ Partial Public Class clsVlv
         End Get
     End Property
 
-    Private Property clsUnitOp_Item(ByVal Index As Integer) As Integer Implements IUnitOp.Item
+    Private Property clsUnitOp_Item(ByVal Index As Integer) As Integer Implements IUnitOp.ConIndex
         Get
             Return ConIndex(Index)
         End Get
@@ -842,6 +842,9 @@ Partial Public Class clsVlv
 
     Public Analysed As Boolean
 
+    Public Sub ConSet(ByVal Index As Integer, ByRef Item As IUnitOp, ByVal ItemIndex As Integer)
+        modIface.ConSet(Index, Item, ItemIndex, Me, lclConnections)
+    End Sub
     Public Sub ConKill(ByRef Name As String)
         On Error Resume Next
         modIface.ConKill(Name, ConCount(), lclConnections)
@@ -1001,10 +1004,13 @@ Partial Public Class clsVlv
         TestPressure()
     End Sub
 
-    Public Function Ignored() As Short
+    Public Function Ignored() As Short Implements IUnitOp.Ignored
         Return SourceData.Ignored
     End Function
 
+    Public Function BalanceLoop(Optional ByVal Mode As Short = 0) As Boolean Implements IUnitOp.BalanceLoop
+        Throw New NotImplementedException("BalanceLoop is written by the issue [LOOPS]")
+    End Function
     Public Function clsUnitOp_Balance(ByRef LoopFlag As Boolean) As Short Implements IUnitOp.Balance
         Return Balance(LoopFlag)
     End Function

@@ -125,11 +125,12 @@ Module modGlobal
 
     ''' <summary>
     ''' True only when the licence checker's reply equals QuerySuccessful exactly. Any other reply
-    ''' gives False. ILicenseCheck must be set first, since there is no error trap here.
+    ''' gives False, and so do a missing checker and a checker that raises an error.
     ''' </summary>
     Public Function Valid() As Boolean
         Dim querystring As String
 
+        On Error Resume Next
         Valid = False
 
         querystring = ILicenseCheck.Validate(AuthourizedQuery)
@@ -153,6 +154,12 @@ Module modIface
     Public Const unknown As Short = -32767
     Public Const untouch As Short = -32768
     Public Const undefined As Short = -32768
+    Public Const NOT_DEFINED_VALUE As Short = unknown
+    Public Const NullD As Double = unknown
+    Public Const NullI As Integer = unknown
+    Public Const cNOVALUE As Short = unknown
+    Public Const ErrorVal As Short = unknown
+    Public Const VBNULLVALUE As Short = unknown
 
     '   CONSTANTS
     Public Const SPLZero As Short = -255 'Simply an index
@@ -458,6 +465,39 @@ Module modIface
     ''' <summary>
     ''' Returns the lowest free slot, or unknown when every slot is in use or ConCount is 0.
     ''' </summary>
+    ''' <summary>
+    ''' Links slot Index of Owner to slot ItemIndex of Item, on both sides: each slot holds the
+    ''' other object and the other's slot number.
+    ''' </summary>
+    Public Sub ConSet(ByVal Index As Integer, ByRef Item As IUnitOp, ByVal ItemIndex As Integer, ByRef Owner As IUnitOp, ByRef Connections() As tObjConn)
+        Connections(Index).Con = Item
+        Connections(Index).Idx = ItemIndex
+        Item.ConSetObject(ItemIndex, Owner)
+        Item(ItemIndex) = Index
+    End Sub
+    ''' <summary>
+    ''' Breaks the first link to the object named Name on both sides: the partner's slot is freed
+    ''' too. A partner that cannot be reached does not stop the own slot being freed.
+    ''' </summary>
+    Public Sub ConKill(ByRef Name As String, ByRef ConCount As Integer, ByRef Connections() As tObjConn)
+        Dim ConNo As Short
+
+        On Error Resume Next
+        For ConNo = 0 To ConCount - 1
+            With Connections(ConNo)
+                If .Idx <> unknown And Not .Con Is Nothing Then
+                    If StrComp(.Con.itemName, Name, vbTextCompare) = 0 Then
+                        .Con.ConSetObject(.Idx, Nothing)
+                        .Con(.Idx) = unknown
+                        .Idx = unknown
+                        .Con = Nothing
+                        Exit For
+                    End If
+                End If
+            End With
+        Next ConNo
+
+    End Sub
     Public Function ConFirstFree(ByRef ConCount As Integer, ByRef Connections() As tObjConn) As Integer
 
         Dim No As Short
@@ -637,14 +677,14 @@ Module modIface
             Pipe = CType(obj.ConObject(ConNo), clsPipe)
             If Pipe.CanCalc Then
                 IdxConnCount.Add(Pipe)
-                IdxOperator.Add(obj.Con(ConNo))
+                IdxOperator.Add(obj.ConIndex(ConNo))
 
-                If Pipe.SegRes.TestFlow(obj.Con(ConNo)) <> unknown Then
+                If Pipe.SegRes.TestFlow(obj.ConIndex(ConNo)) <> unknown Then
                     IdxOutSegFlow.Add(Pipe)
-                    IdxOutConIndex.Add(obj.Con(ConNo))
+                    IdxOutConIndex.Add(obj.ConIndex(ConNo))
                 Else
                     IdxInSegFlow.Add(Pipe)
-                    IdxInConIndex.Add(obj.Con(ConNo))
+                    IdxInConIndex.Add(obj.ConIndex(ConNo))
                     InitIdxInConIndex.Add(ConNo)
 
                 End If

@@ -73,14 +73,14 @@ Module modPhysProp
             For compix = 0 To nc - 1
                 For jx = 0 To nc - 1
                     ' The source is 1-based, while the copied arrays are 0-based.
-                    Kij(compix, jx) = kljs.Kij(compix + 1, jx + 1)
+                    Kij(compix, jx) = kljs.value(compix + 1, jx + 1)
                 Next jx
             Next compix
             kljs = .kijs(2)(1)
             ReDim Klj(0 To nc - 1, 0 To nc - 1)
             For compix = 0 To nc - 1
                 For jx = 0 To nc - 1
-                    Klj(compix, jx) = kljs.Kij(compix + 1, jx + 1)
+                    Klj(compix, jx) = kljs.value(compix + 1, jx + 1)
                 Next jx
             Next compix
         End With
@@ -130,9 +130,9 @@ Module modPhysProp
         With x
             .Copy(PhaseF.Composition)
             .MassToMoles()
-            ' MolParts is 1-based and gblFluidComps is 0-based.
+            ' Fraction is 1-based and gblFluidComps is 0-based.
             For i = 1 To nc
-                gblFluidComps(i - 1) = .MolParts(i)
+                gblFluidComps(i - 1) = .Fraction(i)
             Next i
         End With
         ' The guess arrives in C and is converted with 273.16, the offset used everywhere in this
@@ -190,7 +190,7 @@ Module modPhysProp
             .Copy(PhaseF.Composition)
             .MassToMoles()
             For i = 1 To nc
-                gblFluidComps(i - 1) = .MolParts(i)
+                gblFluidComps(i - 1) = .Fraction(i)
             Next i
         End With
         PS_Flash = Prop3(vle, Enthalpy, tk, pkpa, gblFluidComps(0), gblVapourComps(0), gblLightComps(0), gblHeavyComps(0), gblMixedComps(0), Phases(0), fractions(0), hh(0), ss(0), cc(0), Vv(0), mm(0), -32767, PhysPropTol, 0)
@@ -232,7 +232,7 @@ Module modPhysProp
             .Copy(PhaseF.Composition)
             .MassToMoles()
             For i = 1 To nc
-                gblFluidComps(i - 1) = .MolParts(i)
+                gblFluidComps(i - 1) = .Fraction(i)
             Next i
         End With
         PT_Flash = Prop3(vle, Enthalpy, tk, pkpa, gblFluidComps(0), gblVapourComps(0), gblLightComps(0), gblHeavyComps(0), gblMixedComps(0), Phases(0), fractions(0), hh(0), ss(0), cc(0), Vv(0), mm(0), -32767, PhysPropTol, 0)
@@ -271,7 +271,7 @@ Module modPhysProp
             .Copy(PhaseF.Composition)
             .MassToMoles()
             For i = 1 To nc
-                gblFluidComps(i - 1) = .MolParts(i)
+                gblFluidComps(i - 1) = .Fraction(i)
             Next i
         End With
         PV_Flash = Prop3(vle, Enthalpy, tk, pkpa, gblFluidComps(0), gblVapourComps(0), gblLightComps(0), gblHeavyComps(0), gblMixedComps(0), Phases(0), fractions(0), hh(0), ss(0), cc(0), Vv(0), mm(0), -32767, PhysPropTol, 0)
@@ -342,7 +342,7 @@ Module modPhysProp
             If .Fraction > 0 Then
                 With .Composition
                     For i = 1 To nc
-                        gblFluidComps(i - 1) = .MolParts(i)
+                        gblFluidComps(i - 1) = .Fraction(i)
                     Next i
                 End With
                 T_Prop = ViscVapour(gblFluidComps(0), tc, Visc)
@@ -357,7 +357,7 @@ Module modPhysProp
                 'Initialise For liquid
                 With .Composition
                     For i = 1 To nc
-                        gblFluidComps(i - 1) = .MolParts(i)
+                        gblFluidComps(i - 1) = .Fraction(i)
                     Next i
                 End With
                 T_Prop = ViscLiquid(gblFluidComps(0), pkPa, tc, .density, Visc)
@@ -373,7 +373,7 @@ Module modPhysProp
                 'Initialise For liquid
                 With .Composition
                     For i = 1 To nc
-                        gblFluidComps(i - 1) = .MolParts(i)
+                        gblFluidComps(i - 1) = .Fraction(i)
                     Next i
                 End With
                 T_Prop = ViscLiquid(gblFluidComps(0), pkPa, tc, .density, Visc)
@@ -470,7 +470,7 @@ Module modPhysProp
             .Copy(PhaseF.Composition)
             .MassToMoles()
             For i = 1 To nc
-                gblFluidComps(i - 1) = .MolParts(i)
+                gblFluidComps(i - 1) = .Fraction(i)
             Next i
         End With
         ' Flow direction is dropped here and given only by PrefDir. Any non-zero return from

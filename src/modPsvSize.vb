@@ -169,7 +169,7 @@ Partial Module modPsvSize
 		
 		' Terminate at the end runs only if this call did the initialising. Nested calls with
 		' InitProp False leave property setup to the caller.
-		If InitProp Then Initialise_Renamed = Initialise(False)
+		If InitProp Then Initialise_Renamed = modPhysProp.Initialise(False)
 		
 		'Set the relieving pressure
 		If SourceData.PresRate = - 32767 Then
@@ -261,7 +261,7 @@ Partial Module modPsvSize
 			SourceData.MassFlow = SourceData.MassFlow - 1
 		End If
 		
-		If InitProp And Initialise_Renamed Then Terminate()
+		If InitProp And Initialise_Renamed Then modPhysProp.Terminate()
 	End Function
 	
 	'---------------------------------------------------------------------------------------
@@ -1106,13 +1106,13 @@ Partial Module modPsvSize
 		Dim Initialise_Renamed As Boolean
 		On Error GoTo L0
 		
-		If InitProp Then Initialise_Renamed = Initialise(False)
+		If InitProp Then Initialise_Renamed = modPhysProp.Initialise(False)
 		
 		SourceData.Calculate(False, True, True)
 		
 		RatedValveFlowApi1976 = RatedValveFlowApi36(SetPres, ValveType, ValveCount, ValveArea, SourceData, Api520Year.api1976)
 		
-		If InitProp And Initialise_Renamed Then Terminate()
+		If InitProp And Initialise_Renamed Then modPhysProp.Terminate()
 		Exit Function
 		
 L0: 
@@ -1124,13 +1124,13 @@ L0:
 		Dim Initialise_Renamed As Boolean
 		On Error GoTo L0
 		
-		If InitProp Then Initialise_Renamed = Initialise(False)
+		If InitProp Then Initialise_Renamed = modPhysProp.Initialise(False)
 		
 		SourceData.Calculate(False, True, True)
 		
 		RatedValveFlowApi1993 = RatedValveFlowApi36(SetPres, ValveType, ValveCount, ValveArea, SourceData, Api520Year.api1993)
 		
-		If InitProp And Initialise_Renamed Then Terminate()
+		If InitProp And Initialise_Renamed Then modPhysProp.Terminate()
 		Exit Function
 		
 L0: 
@@ -1144,7 +1144,7 @@ L0:
 		Dim ig() As Boolean
 		Dim Initialise_Renamed As Boolean
 		
-		If InitProp Then Initialise_Renamed = Initialise(False)
+		If InitProp Then Initialise_Renamed = modPhysProp.Initialise(False)
 		
 		SourceData.Calculate(False, True, True)
 		
@@ -1167,7 +1167,7 @@ L0:
 				End If
 		End Select
 		
-		If InitProp And Initialise_Renamed Then Terminate()
+		If InitProp And Initialise_Renamed Then modPhysProp.Terminate()
 	End Function
 	
 	'------------------------------------------------------------------------------
@@ -1402,6 +1402,9 @@ L0:
 	End Function
 	
 	' Rated flow for two-phase flow by the omega method (API 520 part 1, D.2.1)
+	Private Function RatedValveFlowApiD23(ByVal SetPres As Double, ByVal ValveType As Short, ByVal ValveCount As Short, ByVal ValveArea As Double, ByRef SourceData As clsSourceData, ByRef ig() As Boolean) As Double
+		Throw New NotImplementedException("RatedValveFlowApiD23 is written by the issue [LOOPS]")
+	End Function
 	Private Function RatedValveFlowApiD21(ByVal SetPres As Double, ByVal ValveType As Short, ByVal ValveCount As Short, ByVal ValveArea As Double, ByRef SourceData As clsSourceData) As Double
 		Dim AreaIn2 As Double
 		Dim HeatCap(4) As Double
@@ -2157,7 +2160,7 @@ L0:
 		Dim NoFlow As Boolean
 		Dim Initialise_Renamed As Boolean
 		
-		If InitProp Then Initialise_Renamed = Initialise(False)
+		If InitProp Then Initialise_Renamed = modPhysProp.Initialise(False)
 		
 		SourceData.Calculate(False, True, False)
 		NoFlow = False
@@ -2337,7 +2340,7 @@ L0:
 			SourceData.MassFlow = SourceData.MassFlow - 1
 		End If
 		
-		If InitProp And Initialise_Renamed Then Terminate()
+		If InitProp And Initialise_Renamed Then modPhysProp.Terminate()
 	End Function
 	
 End Module
