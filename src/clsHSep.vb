@@ -66,11 +66,63 @@ Partial Public Class clsHSep
 
 #Region "Class Handlers"
     Private Sub Class_Initialize_Renamed()
-        Throw New NotImplementedException("Class_Initialize_Renamed is written by the issue [NETWORK]")
+        On Error Resume Next
+        lclVersion = Ver
+        Hsep = New IHorizontalSeparator
+        ' This is a back-reference from the helper to this node, and Dispose clears it.
+        Hsep.HsepRef = Me
+
+        NoVapourComposition = New clsComposition
+
+        ' gblClassInitialiseNoData lets a caller skip the defaults for one construction.
+        If gblClassInitialiseNoData = False Then
+            Dim i As Integer
+            For i = 0 To ConCount - 1
+                lclConnections(i).Idx = -32767
+            Next i
+            itemName = ""
+            lclLocation = vbNullString
+            Ignored = 0
+            Diameter = 2000
+            LiquidLevel = 0
+            ChokeMethod = 0
+            LossMethod = 1
+            DesignLength = -32767.0#
+            Ddrop = -32767.0#
+            DrainVol = -32767.0#
+            holduptime = -32767.0#
+            Vsettling = -32767.0#
+            BalEnd = -32767
+            InEnd = -32767
+            TearEnd = -32767
+            PresBody = -32767.0#
+            TempBody = -32767.0#
+            VelBody = -32767.0#
+            DenBody = -32767.0#
+            SonicBody = -32767.0#
+            MachBody = -32767.0#
+            TwoPhase = 1
+            Incomp = 1
+            IncompTran = 10.0#
+            Isothermal = 0
+            PartialBody = 0
+            CannotTear = 0
+            BodyMatches = 0
+
+            CreateNoFlowVapour()
+        End If
+        gblClassInitialiseNoData = False
     End Sub
 
+    ''' <summary>
+    ''' The composition used when no vapour leaves the drum: molar, all of the first component.
+    ''' </summary>
     Private Sub CreateNoFlowVapour()
-        Throw New NotImplementedException("CreateNoFlowVapour is written by the issue [NETWORK]")
+        Dim i As Integer
+        NoVapourComposition.Basis = 0
+        For i = 1 To NoVapourComposition.ComponentCount
+            NoVapourComposition(i) = IIf(i = 1, 1.0#, 0.0#)
+        Next i
     End Sub
 
     Private Function PressureCalcMixer() As Double

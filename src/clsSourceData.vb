@@ -106,8 +106,59 @@ Partial Public Class clsSourceData
     Public HasProblemPres As Boolean
     Public HasProblemTemp As Boolean
 
+    ''' <summary>
+    ''' Every input and result starts unknown (NOT_DEFINED_VALUE). gblClassInitialiseNoData skips
+    ''' the defaults for one construction and is reset here.
+    ''' </summary>
     Private Sub Class_Initialize_Renamed()
-        Throw New NotImplementedException("Class_Initialize_Renamed is written by the issue [NETWORK]")
+        On Error Resume Next
+        Composition = New clsComposition
+        mVapour = New clsPhase
+        mLiquid = New clsPhase
+        FlowPath = New Dictionary(Of String, IUnitOp)
+
+        If gblClassInitialiseNoData = False Then
+            lclItemName = vbNullString
+            MassFlow = NOT_DEFINED_VALUE
+            MolWt = NOT_DEFINED_VALUE
+            PresIn = NOT_DEFINED_VALUE
+            PresAllow = NOT_DEFINED_VALUE
+            PresRate = NOT_DEFINED_VALUE
+            TempIn = NOT_DEFINED_VALUE
+            tempincalc = NOT_DEFINED_VALUE
+            TempOut = NOT_DEFINED_VALUE
+            RatedFlow = NOT_DEFINED_VALUE
+            KbUser = NOT_DEFINED_VALUE
+            HeaderVapourFraction = NullD
+            HeaderVapourMolWt = NullD
+            Enthalpy = NOT_DEFINED_VALUE
+            Entropy = NOT_DEFINED_VALUE
+            Energy = NOT_DEFINED_VALUE
+            Quality = NOT_DEFINED_VALUE
+            QualityMass = NOT_DEFINED_VALUE
+            k = NOT_DEFINED_VALUE
+            Z = NOT_DEFINED_VALUE
+            Isentropic = NOT_DEFINED_VALUE
+            HemCd = NOT_DEFINED_VALUE
+            HemCdLiq = NOT_DEFINED_VALUE
+            VleMethod = metDefault
+            Ignored = 0
+            LossMethod = 1
+            TwoPhase = 1
+            Incomp = 1
+            IncompTran = 10.0#
+            Isothermal = 0
+            RuptureDisc = False
+            IsChoked = False
+            IsSubCooled = False
+            lclLockReliefPressure = 0
+            lclLockMABP = 0
+            lclLockRatedFlow = 0
+            lclSPL = NOT_DEFINED_VALUE
+            Clear()
+            ClearInletPresDrop()
+        End If
+        gblClassInitialiseNoData = False
     End Sub
     Public Sub New()
         Call Class_Initialize_Renamed()

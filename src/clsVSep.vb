@@ -88,8 +88,15 @@ Partial Public Class clsVSep
         End If
         gblClassInitialiseNoData = False
     End Sub
+    ''' <summary>
+    ''' The composition used when no vapour leaves the drum: molar, all of the first component.
+    ''' </summary>
     Private Sub CreateNoFlowVapour()
-        Throw New NotImplementedException("CreateNoFlowVapour is written by the issue [NETWORK]")
+        Dim i As Integer
+        NoVapourComposition.Basis = 0
+        For i = 1 To NoVapourComposition.ComponentCount
+            NoVapourComposition(i) = IIf(i = 1, 1.0#, 0.0#)
+        Next i
     End Sub
     Public Sub New()
         ' The two slots (0 inlet, 1 outlet) must exist before Class_Initialize_Renamed runs,
