@@ -117,7 +117,7 @@ SubError:
         Next ctr
         mycontrolvalve.Destroy()
         mycontrolvalve.DeleteFromScenarios()
-        Nodes.Remove(idx, "")
+        Nodes.Remove(idx, mycontrolvalve.itemName)
         Scenarios.DirtyAll(True, Nothing)
         Exit Sub
 SubError:
@@ -145,7 +145,7 @@ SubError:
         Next ctr
         mycontrolvalve.Destroy()
         mycontrolvalve.DeleteFromScenarios()
-        Nodes.Remove(idx, "")
+        Nodes.Remove(idx, mycontrolvalve.itemName)
         Scenarios.DirtyAll(True, Nothing)
         Exit Sub
 SubError:

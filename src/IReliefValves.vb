@@ -125,7 +125,7 @@ FnetErrHandler:
         'clean and delete
         clsNd.Destroy()
         clsNd.DeleteFromScenarios() 'No need for kill con
-        Nodes.Remove(tmpIdx) 'note the search field
+        Nodes.Remove(tmpIdx, clsNd.itemName) 'note the search field
 
         Scenarios.DirtyAll()
 
@@ -159,7 +159,7 @@ FnetErrHandler:
         'clean and delete
         clsNd.Destroy()
         clsNd.DeleteFromScenarios() 'No need for kill con
-        Nodes.Remove(tmpIdx) 'note the search field
+        Nodes.Remove(tmpIdx, clsNd.itemName) 'note the search field
 
         Scenarios.DirtyAll()
 

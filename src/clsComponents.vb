@@ -104,15 +104,6 @@ Public Class clsComponents
                     End If
                 End With
             Next
-            For Each Nd As IUnitOp In Nodes
-                If Nd.ItemType() = ObjectTypeConstants.objVsep Then
-                    Dim VS As clsVSep = CType(Nd, clsVSep)
-                    Call VS.NoVapourComposition.AddComponent()
-                ElseIf Nd.ItemType() = ObjectTypeConstants.objHsep Then
-                    Dim HS As clsHSep = CType(Nd, clsHSep)
-                    Call HS.NoVapourComposition.AddComponent()
-                End If
-            Next
             If Preferences.ViewPhaseProperties = 1 Then
                 For Each Sr As clsSegRes In Scen.SegRes
                     With Sr
@@ -125,6 +116,15 @@ Public Class clsComponents
                         Next
                     End With
                 Next
+            End If
+        Next
+        For Each Nd As IUnitOp In Nodes
+            If Nd.ItemType() = ObjectTypeConstants.objVsep Then
+                Dim VS As clsVSep = CType(Nd, clsVSep)
+                Call VS.NoVapourComposition.AddComponent()
+            ElseIf Nd.ItemType() = ObjectTypeConstants.objHsep Then
+                Dim HS As clsHSep = CType(Nd, clsHSep)
+                Call HS.NoVapourComposition.AddComponent()
             End If
         Next
     End Function
@@ -193,15 +193,6 @@ Public Class clsComponents
                     .MolWt = .Composition.MolWt()
                 End With
             Next
-            For Each Nd As IUnitOp In Nodes
-                If Nd.ItemType() = ObjectTypeConstants.objVsep Then
-                    Dim VS As clsVSep = CType(Nd, clsVSep)
-                    Call VS.NoVapourComposition.DeleteComponent(Key)
-                ElseIf Nd.ItemType() = ObjectTypeConstants.objHsep Then
-                    Dim HS As clsHSep = CType(Nd, clsHSep)
-                    Call HS.NoVapourComposition.DeleteComponent(Key)
-                End If
-            Next
             If Preferences.ViewPhaseProperties = 1 Then
                 For Each Sr As clsSegRes In Scen.SegRes
                     With Sr
@@ -212,6 +203,15 @@ Public Class clsComponents
                         Next
                     End With
                 Next
+            End If
+        Next
+        For Each Nd As IUnitOp In Nodes
+            If Nd.ItemType() = ObjectTypeConstants.objVsep Then
+                Dim VS As clsVSep = CType(Nd, clsVSep)
+                Call VS.NoVapourComposition.DeleteComponent(Key)
+            ElseIf Nd.ItemType() = ObjectTypeConstants.objHsep Then
+                Dim HS As clsHSep = CType(Nd, clsHSep)
+                Call HS.NoVapourComposition.DeleteComponent(Key)
             End If
         Next
     End Sub

@@ -188,6 +188,7 @@ Public Sub Remove(ByRef Key As Object)
     If VarType(Key) = vbString Then
         Key = UCase(Key)
     End If
+    Scenarios.Remove(UCase(lclCol(Key).itemName))
     lclCol.Remove(Key)
 End Sub
 
