@@ -1,0 +1,175 @@
+Imports Xunit
+Imports ZenviDex
+Imports ZenviDex.Enums
+
+''' <summary>
+''' Building and editing a network through the collection objects, as a client does.
+''' </summary>
+Public Class NetworkTests
+
+    ''' <summary>Name of the item on slot Index of a unit, and the partner's slot number.</summary>
+    Private Shared Function Link(ByVal unit As IUnitOp, ByVal Index As Integer) As String
+        If unit.ConObject(Index) Is Nothing Then Return "-" & unit.ConIndex(Index)
+        Return unit.ConObject(Index).ViewName & ":" & unit.ConIndex(Index)
+    End Function
+
+    <Fact>
+    Public Sub PipesAddedAfterPreferencesTakeTheirDefaultMaterialAndRoughness()
+        Dim app As New ZenviDex.Application
+        Dim prefs As New FNetActXPrefInputData
+        prefs.DefaultMaterial = fntPipeMaterial.fntStainlessSteel
+        prefs.DefaultSsRoughness = 0.00002
+        prefs.DefaultCsRoughness = 0.00009
+        app.PreferencesRef.SetInputData(prefs)
+        app.Pipes.Add("P1")
+        Dim pipe As clsPipe = app.Pipes.Item("P1").PipeRef
+        Assert.Equal(fntPipeMaterial.fntStainlessSteel, CType(pipe.Material, fntPipeMaterial))
+        Assert.Equal(0.00002, pipe.Roughness)
+    End Sub
+
+    <Fact>
+    Public Sub EveryKindOfItemConnectsOnBothSidesDisconnectsAndRenames()
+        Dim app As New ZenviDex.Application
+        For i = 1 To 10
+            app.Pipes.Add("P" & i)
+        Next
+        app.ReliefValves.Add("PSV")
+        app.ControlValves.Add("CV")
+        app.Tips.Add("TIP")
+        app.Tees.Add("T")
+        app.Connectors.Add("C")
+        app.OrificePlates.Add("OP")
+        app.Bleeds.Add("B")
+        app.HorizontalSeparators.Add("HS")
+        app.VerticalSeparators.Add("VS")
+        For Each count As Short In {app.ReliefValves.Count, app.ControlValves.Count, app.Tips.Count, app.Tees.Count,
+                                    app.Connectors.Count, app.OrificePlates.Count, app.Bleeds.Count,
+                                    app.HorizontalSeparators.Count, app.VerticalSeparators.Count}
+            Assert.Equal(1S, count)
+        Next
+        Assert.Equal(10S, app.Pipes.Count)
+
+        Dim P = Function(n As Integer) app.Pipes.Item("P" & n)
+        app.ReliefValves.Item("PSV").Connect(fntNodeEnd.fntUpstream, P(1), fntPipeEnd.fntUpstream)
+        app.ControlValves.Item("CV").Connect(fntNodeEnd.fntUpstream, P(2), fntPipeEnd.fntUpstream)
+        app.Tees.Item("T").Connect(fntNodeEnd.fntUpstream, P(1), fntPipeEnd.fntDownstream)
+        app.Tees.Item("T").Connect(fntNodeEnd.fntBranch, P(2), fntPipeEnd.fntDownstream)
+        app.Tees.Item("T").Connect(fntNodeEnd.fntDownstream, P(3), fntPipeEnd.fntUpstream)
+        app.Connectors.Item("C").Connect(fntNodeEnd.fntUpstream, P(3), fntPipeEnd.fntDownstream)
+        P(4).Connect(fntPipeEnd.fntUpstream, app.Connectors.Item("C"), fntNodeEnd.fntDownstream)
+        app.OrificePlates.Item("OP").Connect(fntNodeEnd.fntUpstream, P(4), fntPipeEnd.fntDownstream)
+        app.OrificePlates.Item("OP").Connect(fntNodeEnd.fntDownstream, P(5), fntPipeEnd.fntUpstream)
+        app.Bleeds.Item("B").Connect(fntNodeEnd.fntUpstream, P(5), fntPipeEnd.fntDownstream)
+        app.Bleeds.Item("B").Connect(fntNodeEnd.fntDownstream, P(6), fntPipeEnd.fntUpstream)
+        app.VerticalSeparators.Item("VS").Connect(fntNodeEnd.fntUpstream, P(6), fntPipeEnd.fntDownstream)
+        app.VerticalSeparators.Item("VS").Connect(fntNodeEnd.fntDownstream, P(7), fntPipeEnd.fntUpstream)
+        app.HorizontalSeparators.Item("HS").Connect(fntNodeEnd.fntUpstream, P(7), fntPipeEnd.fntDownstream)
+        app.HorizontalSeparators.Item("HS").Connect(fntNodeEnd.fntDownstream, P(8), fntPipeEnd.fntUpstream)
+        app.Tips.Item("TIP").Connect(fntNodeEnd.fntUpstream, P(8), fntPipeEnd.fntDownstream)
+
+        Dim tee As IUnitOp = app.Tees.Item("T").TeeRef
+        Assert.Equal({"P1:1", "P3:0", "P2:1"}, {Link(tee, 0), Link(tee, 1), Link(tee, 2)})
+        Assert.Equal({"PSV:0", "T:0"}, {Link(P(1).PipeRef, 0), Link(P(1).PipeRef, 1)})
+        Assert.Equal({"CV:0", "T:2"}, {Link(P(2).PipeRef, 0), Link(P(2).PipeRef, 1)})
+        Assert.Equal({"C:1", "OP:0"}, {Link(P(4).PipeRef, 0), Link(P(4).PipeRef, 1)})
+        Assert.Equal({"B:1", "VS:0"}, {Link(P(6).PipeRef, 0), Link(P(6).PipeRef, 1)})
+        Assert.Equal({"HS:1", "TIP:0"}, {Link(P(8).PipeRef, 0), Link(P(8).PipeRef, 1)})
+        Assert.Equal("P8:1", Link(app.Tips.Item("TIP").TipRef, 0))
+        Assert.Equal("P1:0", Link(app.ReliefValves.Item("PSV").PsvRef, 0))
+
+        ' A taken slot is not given away twice.
+        app.Tees.Item("T").Connect(fntNodeEnd.fntUpstream, P(9), fntPipeEnd.fntDownstream)
+        Assert.Equal("P1:1", Link(tee, 0))
+        Assert.Equal("-" & unknown, Link(P(9).PipeRef, 1))
+
+        P(3).Disconnect(fntPipeEnd.fntUpstream)
+        Assert.Equal("-" & unknown, Link(tee, 1))
+        Assert.Equal("-" & unknown, Link(P(3).PipeRef, 0))
+        app.Tips.Item("TIP").Disconnect(fntNodeEnd.fntUpstream)
+        Assert.Equal("-" & unknown, Link(P(8).PipeRef, 1))
+
+        app.Tees.Item("T").SetName("T2")
+        Assert.Equal("T2", Link(P(1).PipeRef, 1).Split(":"c)(0))
+        Assert.NotNull(app.Tees.Item("T2"))
+        Assert.Equal("T2", CType(app.Tees.ItemByIndex(1).TeeRef, IUnitOp).ViewName)
+    End Sub
+
+    <Fact>
+    Public Sub DeletingAPipeOrNodeBreaksItsLinksOnBothSides()
+        Dim app As New ZenviDex.Application
+        app.Pipes.Add("P1")
+        app.Pipes.Add("P2")
+        app.Tees.Add("T")
+        app.ReliefValves.Add("PSV")
+        app.ControlValves.Add("CV")
+        app.ReliefValves.Item("PSV").Connect(fntNodeEnd.fntUpstream, app.Pipes.Item("P1"), fntPipeEnd.fntUpstream)
+        app.ControlValves.Item("CV").Connect(fntNodeEnd.fntUpstream, app.Pipes.Item("P2"), fntPipeEnd.fntUpstream)
+        app.Tees.Item("T").Connect(fntNodeEnd.fntUpstream, app.Pipes.Item("P1"), fntPipeEnd.fntDownstream)
+        app.Tees.Item("T").Connect(fntNodeEnd.fntBranch, app.Pipes.Item("P2"), fntPipeEnd.fntDownstream)
+        Dim tee As IUnitOp = app.Tees.Item("T").TeeRef
+        Dim p2 As IUnitOp = app.Pipes.Item("P2").PipeRef
+        Dim psv As IUnitOp = app.ReliefValves.Item("PSV").PsvRef
+        Assert.Equal(2, Nodes.Sources.Count)
+
+        app.Pipes.Delete("P1")
+        Assert.Equal(1S, app.Pipes.Count)
+        Assert.Equal("-" & unknown, Link(tee, 0))
+        Assert.Equal("-" & unknown, Link(psv, 0))
+
+        app.Tees.Delete("T")
+        Assert.Equal(0S, app.Tees.Count)
+        Assert.Equal("-" & unknown, Link(p2, 1))
+
+        app.ReliefValves.Delete("PSV")
+        app.ControlValves.DeleteByIndex(Nodes.Index("#CV"))
+        Assert.Equal(0S, app.ReliefValves.Count)
+        Assert.Equal(0S, app.ControlValves.Count)
+        Assert.Equal("-" & unknown, Link(p2, 0))
+        Assert.Equal(0, Nodes.Sources.Count)
+    End Sub
+
+    <Fact>
+    Public Sub ScenariosAreAddedClonedActivatedAndDeleted()
+        Dim app As New ZenviDex.Application
+        app.Scenarios.Add("Fire")
+        app.Scenarios.Add("", 2)
+        Assert.Equal(3S, app.Scenarios.Count)
+        Assert.Equal("Scenario 1", app.Scenarios.ItemByIndex(3).ScenarioRef.itemName)
+        app.Scenarios.ActiveByName = "fire"
+        Assert.Equal("Fire", app.Scenarios.Active.ScenarioRef.itemName)
+        app.Scenarios.ActiveByIndex = 3
+        Assert.Equal("Scenario 1", app.Scenarios.Active.ScenarioRef.itemName)
+
+        app.Scenarios.Delete("Fire")
+        Assert.Equal(2S, app.Scenarios.Count)
+        Assert.Equal("Scenario 1", app.Scenarios.Active.ScenarioRef.itemName)
+        app.Scenarios.DeleteByIndex(2)
+        Assert.Equal(1S, app.Scenarios.Count)
+        ' The scenarios a client enumerates are the ones left.
+        Dim names As New List(Of String)
+        For Each s As IScenario In app.Scenarios
+            names.Add(s.ScenarioRef.itemName)
+        Next
+        Assert.Equal({"Default Scenario"}, names)
+        app.Scenarios.Delete("Default Scenario")
+        Assert.Equal(1S, app.Scenarios.Count)
+    End Sub
+
+    <Fact>
+    Public Sub SolverSettingsReachTheBasisReport()
+        Dim app As New ZenviDex.Application
+        Dim host As New RecordingCallBack
+        app.SetSolverCallback(host)
+        Dim data As New FNetActXSolverInputData
+        data.AtmosphericPressure = 1.2
+        data.AmbientTemperature = 30
+        data.LoopIterationLimit = 77
+        app.Solver.SetInputData(data)
+        app.Solver.SetScenarioAmbientTemperatureOverride(-5)
+        modGlobal.Solver.PreProcess()
+        Assert.Contains(host.Messages, Function(m) m.Contains("Atmospheric Pressure = 1.20000 bar abs"))
+        Assert.Contains(host.Messages, Function(m) m.Contains("Ambient Temperature = -5.00 C"))
+        Assert.Contains(host.Messages, Function(m) m.Contains("Loop Iterations  Limit = 77"))
+    End Sub
+
+End Class
