@@ -33,6 +33,7 @@ Imports System.Runtime.InteropServices
         On Error GoTo Errh
         System.Windows.Forms.Application.DoEvents()
         System.Windows.Forms.Application.DoEvents()
+        Main()
         modIface.Initialise()
         Filer.NewFile(False)
         Solver = modGlobal.Solver.Solver

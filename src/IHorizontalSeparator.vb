@@ -107,6 +107,31 @@ SubError:
         myHsep = Nothing
     End Sub
     ''' <summary>
+    ''' Renames through SetName. An unsized NoVapCompValues keeps the no-vapour composition.
+    ''' </summary>
+    Public Sub SetInputData(ByRef hsepData As FNetActXHorSepInputData)
+        SetName(hsepData.Name)
+        myHsep.Location = hsepData.Location
+        myHsep.Ignored = hsepData.Ignored
+        myHsep.Diameter = hsepData.Diameter
+        myHsep.LiquidLevel = hsepData.LiquidLevel
+        myHsep.LossMethod = hsepData.LossMethod
+        myHsep.Isothermal = hsepData.Isothermal
+        myHsep.TwoPhase = hsepData.SwageTwoPhase
+        myHsep.Incomp = hsepData.SwageMethod
+        myHsep.IncompTran = hsepData.SwageCompressibleTransition
+        myHsep.PartialBody = hsepData.BodyDimension
+        If hsepData.NoVapCompValues IsNot Nothing Then
+            With myHsep.NoVapourComposition
+                ' fntCompBasis starts at fmtMolWt = 0, so this gives the engine's 0 molar, 1 mass.
+                .Basis = hsepData.NoVapCompBasis - fntCompBasis.fntMoles
+                .FractionsFromArray(hsepData.NoVapCompValues)
+                .Normalise()
+            End With
+        End If
+        Scenarios.DirtyAll(True, Nothing)
+    End Sub
+    ''' <summary>
     ''' Renames by removing the node and adding it back under the new key. Unlike the control valve,
     ''' there is no scenario data to copy.
     ''' </summary>

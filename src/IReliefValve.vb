@@ -60,7 +60,7 @@ Public Class IReliefValve
         End Get
     End Property
 
-    Public WriteOnly Property FlangeDiameter() As Double 'meters
+    Public WriteOnly Property FlangeDiameter() As Double 'mm
         Set(ByVal Value As Double)
             If IsNumeric(Value) = False Then
                 Err.Raise(vbObjectError + 1210, "Flarenet.ControlValve", "Invalid Data Type", "", 0)
@@ -203,6 +203,98 @@ FnetErrHandler:
             tmpSrc.CalculateInletPresDrop(True, myPsv, True)
             modFittings.Terminate()
         End With
+    End Sub
+
+    ''' <summary>
+    ''' Renames through SetName. The first InletPipesCount entries of InletPipes replace the valve's
+    ''' inlet pipes.
+    ''' </summary>
+    Public Sub SetInputData(ByRef reliefData As FNetActXReliefVlvInputData)
+        Dim tmpPipe As clsInletPipe
+        Dim i As Integer
+
+        SetName(reliefData.Name)
+
+        myPsv.Location = reliefData.Location
+        myPsv.MAWP = reliefData.MAWP
+        myPsv.Diameter = reliefData.FlangeDiameter
+        myPsv.Orifice = reliefData.Orifice
+        ' Rating reads ValveArea (mm2), not the letter. An unknown letter gives -32767, no area.
+        myPsv.ValveArea = OrificeAreaFromCode(UCase(Trim(reliefData.Orifice)))
+        myPsv.ValveCount = reliefData.ValveCount
+        myPsv.ValveType = reliefData.ValveType
+        myPsv.MechPres = reliefData.MechanicalPressure
+        myPsv.CustomAIVAttenuation = reliefData.CustomAIVAttenuation
+        myPsv.IsentropicCalc = reliefData.UseIsenTropic
+
+        ' Pipes past the third are dropped by AddInletPipe.
+        myPsv.ClearInletPipes()
+        For i = 0 To reliefData.InletPipesCount - 1
+            tmpPipe = New clsInletPipe
+            With reliefData.InletPipes(i)
+                tmpPipe.Length = .PipeLength
+                tmpPipe.Elevation = .PipeElevation
+                tmpPipe.Nominal = .PipeNominalDiameter
+                tmpPipe.Schedule = Trim(.PipeSchedule)
+                tmpPipe.Internal = .PipeIntDiameter
+                tmpPipe.Material = .PipeMaterial
+                tmpPipe.Roughness = .PipeRoughness
+                tmpPipe.Kmultiply = .PipeFittingLossMult
+                tmpPipe.Koffset = .PipeFittingLossOff
+            End With
+            myPsv.AddInletPipe(tmpPipe)
+        Next
+
+        Scenarios.DirtyAll()
+    End Sub
+
+    ''' <summary>
+    ''' Sets the valve's source data in the active scenario only. An unsized CompValues keeps the
+    ''' composition.
+    ''' </summary>
+    Public Sub SetInputData(ByRef srcData As FNetActXSourceInputData)
+        Dim tmpSrc As clsSourceData
+
+        tmpSrc = Scenarios.Active.SourceDataOnKey(myPsv.Key)
+
+        With tmpSrc
+            .Ignored = srcData.Ignored
+            If srcData.CompValues IsNot Nothing Then
+                .Basis = srcData.CompBasis
+                ' fntCompBasis starts at fmtMolWt = 0, so this gives the engine's 0 molar, 1 mass.
+                .Composition.Basis = srcData.CompBasis - fntCompBasis.fntMoles
+                .Composition.FractionsFromArray(srcData.CompValues)
+                .Composition.Normalise()
+                .MolWt = .Composition.MolWt()
+            End If
+            .Contingency = srcData.Contingency
+            .PresIn = srcData.ReliefPressure
+            .TempIn = srcData.TemperatureSpec
+            .TempSpec = srcData.TemperatureSpecType
+            .PresAllow = srcData.MABP
+            .TempOut = srcData.OutTemperatureSpec
+            .MassFlow = srcData.MassFlow
+            .RatedFlow = srcData.RatedMassFlow
+            .VleMethod = srcData.VLEMeth
+            .LossMethod = srcData.LossMethod
+            .Isothermal = srcData.IsothermalPressDrop
+            .TwoPhase = srcData.TwoPhaseCorrection
+            .Incomp = srcData.SwageMethod
+            .IncompTran = srcData.CompressibleTransition
+            .SizeMethod = srcData.SizingMethod
+            ' Rating takes PresRate as the back pressure, or PresAllow while PresRate is -32767.
+            .PresRate = srcData.SizingBackPressure
+            .HemCd = srcData.HemCd
+            .HemCdLiq = srcData.HemCdLiq
+            .KbUser = srcData.Kb
+            .RuptureDisc = srcData.RuptureDisk
+            .HeaderVapourFraction = srcData.HdrVapFraction
+            .HeaderVapourMolWt = srcData.HdrVapMolWt
+            .Isentropic = srcData.IsenTropicEfficiency
+            .IsChoked = srcData.IsChoked
+        End With
+
+        Scenarios.DirtyAll()
     End Sub
 
     Public Sub SetName(ByRef myName As String)

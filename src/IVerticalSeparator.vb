@@ -111,6 +111,30 @@ Connect_err:
         myVsep = Nothing
     End Sub
     ''' <summary>
+    ''' Renames through SetName. An unsized NoVapCompValues keeps the no-vapour composition.
+    ''' </summary>
+    Public Sub SetInputData(ByRef vsepData As FNetActXVertSepInputData)
+        SetName(vsepData.Name)
+        myVsep.Location = vsepData.Location
+        myVsep.Ignored = vsepData.Ignored
+        myVsep.Diameter = vsepData.Diameter
+        myVsep.LossMethod = vsepData.LossMethod
+        myVsep.Isothermal = vsepData.Isothermal
+        myVsep.TwoPhase = vsepData.SwageTwoPhase
+        myVsep.Incomp = vsepData.SwageMethod
+        myVsep.IncompTran = vsepData.SwageCompressibleTransition
+        If vsepData.NoVapCompValues IsNot Nothing Then
+            With myVsep.NoVapourComposition
+                ' fntCompBasis starts at fmtMolWt = 0, so this gives the engine's 0 molar, 1 mass.
+                .Basis = vsepData.NoVapCompBasis - fntCompBasis.fntMoles
+                .FractionsFromArray(vsepData.NoVapCompValues)
+                .Normalise()
+            End With
+        End If
+        Scenarios.DirtyAll()
+    End Sub
+
+    ''' <summary>
     ''' There is no local error handler, so the duplicate-name error reaches the caller.
     ''' </summary>
     Public Sub SetName(ByRef myName As String)

@@ -125,8 +125,106 @@ Partial Public Class clsHSep
         Next i
     End Sub
 
+    ''' <summary>
+    ''' Pressure step when the drum is not a tear. The body pressure is worked back through the
+    ''' vapour space from the known pressure at the outlet end (BalEnd), then the pressure of each
+    ''' calculable inlet end from PresBody, as clsVSep.Pressure does for its one inlet. With
+    ''' PartialBody set, each inlet sees the vapour space scaled by its share of the inflow, as in
+    ''' PressureCalcTee. Returns 0, or -32767 while the outlet pressure is unknown.
+    ''' </summary>
     Private Function PressureCalcMixer() As Double
-        Throw New NotImplementedException("PressureCalcMixer is written by the issue [SOLVER]")
+        On Error GoTo skip
+        Dim OutPipe, InPipe As clsPipe
+        Dim SrOut, SrIn As clsSegRes
+        Dim eOut, eIn, idx As Integer
+        Dim VapourDia, BodyDia, OutFlowUsed, InFlowUsed, TotalInFlow, Pout, Pin, Vel, Sonic, Dens, FlowArea As Double
+        Dim FlowUsed(2) As Double
+        Dim KnownOut As Boolean
+
+        PressureCalcMixer = -32767
+        If BalEnd < 0 Or BalEnd > 2 Then Exit Function
+        OutPipe = lclConnections(BalEnd).Con
+        If OutPipe Is Nothing Then Exit Function
+        eOut = lclConnections(BalEnd).Idx
+        SrOut = OutPipe.SegRes
+        Pout = SrOut.Pres(eOut)
+        If Pout = -32767 Then Exit Function
+
+        VapourDia = 1000 * System.Math.Sqrt(4 * VapourSpace(0.001 * Diameter, 0.001 * LiquidLevel) / 3.141592654)
+
+        ' The rated flow replaces the mass flow of a pipe in rated-flow mode when the flow comes from
+        ' its tail pipe.
+        TotalInFlow = 0
+        For idx = 0 To 2
+            InPipe = lclConnections(idx).Con
+            If InPipe IsNot Nothing Then
+                If Solver.RatedFlowNodes = 1 And FlowFromTailPipe(Me, InPipe) Then
+                    FlowUsed(idx) = InPipe.SegRes.RatedFlow
+                Else
+                    FlowUsed(idx) = InPipe.SegRes.MassFlow
+                End If
+                If idx <> BalEnd And InPipe.CanCalc Then TotalInFlow = TotalInFlow + System.Math.Abs(FlowUsed(idx))
+            End If
+        Next idx
+        OutFlowUsed = FlowUsed(BalEnd)
+
+        KnownOut = (LossMethod = 1)
+        If LossMethod = 1 Or LossMethod = 2 Then
+            If Incomp = 4 Then
+                PresBody = InletPressureIdeal(ViewName, ViewName, OutPipe.ViewName, VapourDia, OutPipe.Internal, OutFlowUsed, SrOut.Phase(eOut, 0), TempBody, modIface.VleMethod(OutPipe), Pout, Solver.CheckChoke <> 0, VelBody, SonicBody, DenBody, Isothermal, -32767)
+            Else
+                PresBody = InletPressureSizeChange(ViewName, ViewName, OutPipe.ViewName, VapourDia, OutPipe.Internal, 3.141592654, OutFlowUsed, SrOut.Phase(eOut, 0), TempBody, modIface.VleMethod(OutPipe), Pout, Solver.CheckChoke <> 0, VelBody, SonicBody, DenBody, TwoPhase, Incomp, IncompTran, Isothermal, PresBody, KnownOut, 0)
+            End If
+        Else
+            PresBody = InletPressureChokeOnly(ViewName, ViewName, VapourDia, OutFlowUsed, SrOut.Phase(eOut, 0), TempBody, modIface.VleMethod(OutPipe), Pout, Solver.CheckChoke <> 0, VelBody, SonicBody, DenBody)
+        End If
+
+        For idx = 0 To 2
+            InPipe = lclConnections(idx).Con
+            If idx <> BalEnd And InPipe IsNot Nothing Then
+                If InPipe.CanCalc Then
+                    eIn = lclConnections(idx).Idx
+                    SrIn = InPipe.SegRes
+                    InFlowUsed = FlowUsed(idx)
+                    BodyDia = VapourDia
+                    If PartialBody <> 0 Then
+                        If TotalInFlow > 0 Then
+                            BodyDia = VapourDia * System.Math.Sqrt(System.Math.Abs(InFlowUsed / TotalInFlow))
+                            If BodyDia > VapourDia Then BodyDia = VapourDia
+                            If BodyDia < 0.000001 Then BodyDia = 0.000001
+                        Else
+                            BodyDia = 0.000001
+                        End If
+                    End If
+                    Pin = SrIn.Pres(eIn)
+                    If LossMethod = 1 Or LossMethod = 2 Then
+                        If Incomp = 4 Then
+                            Pin = InletPressureIdeal(ViewName, InPipe.ViewName, ViewName, InPipe.Internal, BodyDia, InFlowUsed, SrIn.Phase(eIn, 0), SrIn.Temp(eIn), modIface.VleMethod(InPipe), PresBody, Solver.CheckChoke <> 0, Vel, Sonic, Dens, Isothermal, -32767)
+                        Else
+                            Pin = InletPressureSizeChange(ViewName, InPipe.ViewName, ViewName, InPipe.Internal, BodyDia, 3.141592654, InFlowUsed, SrIn.Phase(eIn, 0), SrIn.Temp(eIn), modIface.VleMethod(InPipe), PresBody, Solver.CheckChoke <> 0, Vel, Sonic, Dens, TwoPhase, Incomp, IncompTran, Isothermal, Pin, KnownOut, 0)
+                        End If
+                    Else
+                        Pin = InletPressureChokeOnly(ViewName, InPipe.ViewName, InPipe.Internal, InFlowUsed, SrIn.Phase(eIn, 0), SrIn.Temp(eIn), modIface.VleMethod(InPipe), PresBody, Solver.CheckChoke <> 0, Vel, Sonic, Dens)
+                    End If
+
+                    ' The 3600 turns an hourly flow into a per-second velocity; the area is the
+                    ' inlet pipe's.
+                    FlowArea = Area(InPipe.Internal)
+                    With SrIn
+                        .Phase(eIn, 0).density = Dens
+                        .Velocity(eIn) = System.Math.Abs(.MassFlow) / (FlowArea * 3600 * Dens)
+                        .VelocityUsed(eIn) = System.Math.Abs(InFlowUsed) / (FlowArea * 3600 * Dens)
+                        .SpeedOfSound(eIn) = Sonic
+                        .Pres(eIn) = Pin
+                    End With
+                End If
+            End If
+        Next idx
+
+        PressureCalcMixer = 0
+        Exit Function
+skip:
+        Resume Next
     End Function
     Sub New()
         Call Class_Initialize_Renamed()
@@ -1288,11 +1386,317 @@ skip:
         Return Ignored
     End Function
 
+    ''' <summary>
+    ''' Sequential balance. The drum mixes its inlets into one outlet or, as a tear node, splits one
+    ''' inlet between BalEnd and TearEnd like a tee. Without LoopSys or LoopWithSeparators the
+    ''' outlets are BalEnd (and TearEnd when IsTear) and the other calculable ends are inlets. With
+    ''' either, the ends are told apart by the sign of their molar flow (into the drum at end 1 when
+    ''' >= 0, at end 0 when <= 0), and an inflowing end whose composition is still unset holds the
+    ''' balance back. Returns 1 once the outlets are written and 0 otherwise.
+    ''' </summary>
     Public Function Balance(ByRef LoopSys As Boolean) As Short
-        Throw New NotImplementedException("Balance is written by the issue [SOLVER]")
+        On Error GoTo L0
+        Dim InSlots As New List(Of Integer)
+        Dim OutSlots As New List(Of Integer)
+        Dim OutFlows As New List(Of Double)
+        Dim i, k, nKnown, iKnown As Integer
+        Dim sr As clsSegRes
+        Dim ByDirection, Inward As Boolean
+        Dim Inflow, Frac As Double
+        Dim Leaving(1) As Double
+
+        Balance = 0
+        ByDirection = LoopSys Or Solver.LoopWithSeparators
+        For i = 0 To 2
+            With lclConnections(i)
+                If .Con IsNot Nothing Then
+                    If ByDirection Then
+                        If .Con.CanCalc Then
+                            sr = .Con.SegRes
+                            Inward = (.Idx = 1 And sr.MolarFlow >= 0) Or (.Idx = 0 And sr.MolarFlow <= 0 And sr.MolarFlow <> -32767.0#)
+                            If Not Inward Then
+                                OutSlots.Add(i)
+                            ElseIf sr.Phase(.Idx, 0).Composition(1) <> -32767.0# Or (LoopSys And Solver.HeatBalIter > 1) Then
+                                InSlots.Add(i)
+                            Else
+                                Exit Function
+                            End If
+                        End If
+                    ElseIf i = BalEnd Or (IsTear And i = TearEnd) Then
+                        OutSlots.Add(i)
+                    ElseIf .Con.CanCalc Then
+                        InSlots.Add(i)
+                    End If
+                End If
+            End With
+        Next i
+        If InSlots.Count = 0 Or OutSlots.Count = 0 Then Exit Function
+
+        ' Flows are counted positive into the drum (Inflow) and out of it (Leaving), whichever end
+        ' of each pipe is joined here.
+        Inflow = 0.0#
+        For Each i In InSlots
+            With lclConnections(i)
+                sr = .Con.SegRes
+                If sr.MolarFlow = -32767.0# Or sr.Phase(.Idx, 0).Composition(1) = -32767.0# Then Exit Function
+                Inflow = Inflow + If(.Idx = 1, sr.MolarFlow, -sr.MolarFlow)
+            End With
+        Next i
+
+        If OutSlots.Count = 1 Then
+            Leaving(0) = Inflow
+        ElseIf OutSlots.Count = 2 And InSlots.Count = 1 Then
+            nKnown = 0
+            iKnown = -1
+            For k = 0 To 1
+                With lclConnections(OutSlots(k))
+                    sr = .Con.SegRes
+                    If LoopSys Then
+                        Leaving(k) = If(.Idx = 0, sr.TestFlow(0), -sr.TestFlow(0))
+                    ElseIf sr.MolarFlow <> -32767.0# Then
+                        nKnown = nKnown + 1
+                        iKnown = k
+                        Leaving(k) = If(.Idx = 0, sr.MolarFlow, -sr.MolarFlow)
+                    End If
+                End With
+            Next k
+            ' As for the tee: with LoopSys each outlet keeps its trial flow. Under
+            ' LoopWithSeparators the branch flows set by the loop solver stay; with one of them set
+            ' the other takes the remainder, and a branch that already takes more than comes in is a
+            ' recycle. Otherwise the first outlet takes 1 - TearFactor of the inflow and the second
+            ' TearFactor, the split that the convergent solver sets on the tear node.
+            If Not LoopSys And Solver.LoopWithSeparators Then
+                If nKnown = 0 Then Exit Function
+                If nKnown = 1 Then
+                    If Math.Abs(Leaving(iKnown)) > Math.Abs(Inflow) Then
+                        Solver.DidRecycle = True
+                        Solver.PenaltyCurrent = Math.Abs(Math.Abs(Leaving(iKnown)) - Math.Abs(Inflow))
+                        Exit Function
+                    End If
+                    Leaving(1 - iKnown) = Inflow - Leaving(iKnown)
+                End If
+            ElseIf Not LoopSys Then
+                For k = 0 To 1
+                    Frac = If(k = 0, 1 - TearFactor, TearFactor)
+                    If Frac = 0 Then Frac = 0.0001
+                    Leaving(k) = Frac * Inflow
+                Next k
+            End If
+        Else
+            Exit Function
+        End If
+        For k = 0 To OutSlots.Count - 1
+            OutFlows.Add(If(lclConnections(OutSlots(k)).Idx = 0, Leaving(k), -Leaving(k)))
+        Next k
+
+        StatusUpdate(0, "B : " & ViewName)
+        If SeparateStreams(InSlots, OutSlots, OutFlows) Then Balance = 1
+        StatusUpdate(0, "")
+        Exit Function
+L0:
+        Resume Next
     End Function
+
+    ''' <summary>
+    ''' Loop-mode balance for NewLoopBalance, as for the tee: ready when the inlet pipes (flow into
+    ''' the drum) have balanced and the outlet pipes (trial flow out of it) have not. A pass-through
+    ''' or a mix of two inlets is balanced in any Mode; a split of one inlet only with Mode 1, where
+    ''' the first outlet keeps its trial flow and the second takes the remainder. The outlets'
+    ''' TestFlow takes their new molar flow. Returns True once per reset of BalanceLoopDone.
+    ''' </summary>
     Public Function BalanceLoop(Optional ByVal Mode As Short = 0) As Boolean Implements IUnitOp.BalanceLoop
-        Throw New NotImplementedException("BalanceLoop is written by the issue [LOOPS]")
+        On Error GoTo L0
+        Dim InSlots As New List(Of Integer)
+        Dim OutSlots As New List(Of Integer)
+        Dim OutFlows As New List(Of Double)
+        Dim i, Cnt As Integer
+        Dim Pipe As clsPipe
+        Dim Inflow, Rest As Double
+
+        BalanceLoop = False
+        If BlDone Then Exit Function
+
+        Cnt = 0
+        For i = 0 To 2
+            With lclConnections(i)
+                If .Con IsNot Nothing Then
+                    Pipe = .Con
+                    If Pipe.CanCalc Then
+                        Cnt = Cnt + 1
+                        If Pipe.BalanceLoopDone = -1 AndAlso ((.Idx = 1 And Pipe.SegRes.MolarFlow >= 0) Or (.Idx = 0 And Pipe.SegRes.MolarFlow < 0 And Pipe.SegRes.MolarFlow <> -32767.0#)) Then
+                            InSlots.Add(i)
+                        ElseIf Pipe.BalanceLoopDone = 0 AndAlso ((.Idx = 0 And Pipe.SegRes.TestFlow(0) >= 0) Or (.Idx = 1 And Pipe.SegRes.TestFlow(0) < 0 And Pipe.SegRes.TestFlow(0) <> -32767.0#)) Then
+                            OutSlots.Add(i)
+                        End If
+                    End If
+                End If
+            End With
+        Next i
+
+        If Not ((Cnt = 2 And InSlots.Count = 1 And OutSlots.Count = 1) Or (Cnt = 3 And InSlots.Count = 2 And OutSlots.Count = 1) Or _
+                (Cnt = 3 And InSlots.Count = 1 And OutSlots.Count = 2 And Mode = 1)) Then Exit Function
+
+        Inflow = 0.0#
+        For Each i In InSlots
+            With lclConnections(i)
+                Inflow = Inflow + If(.Idx = 1, .Con.SegRes.MolarFlow, -.Con.SegRes.MolarFlow)
+            End With
+        Next i
+        If OutSlots.Count = 1 Then
+            OutFlows.Add(If(lclConnections(OutSlots(0)).Idx = 0, Inflow, -Inflow))
+        Else
+            OutFlows.Add(lclConnections(OutSlots(0)).Con.SegRes.TestFlow(0))
+            Rest = Math.Abs(Inflow) - Math.Abs(OutFlows(0))
+            OutFlows.Add(If(lclConnections(OutSlots(1)).Idx = 0, Rest, -Rest))
+        End If
+
+        StatusUpdate(0, "B : " & ViewName)
+        If Not SeparateStreams(InSlots, OutSlots, OutFlows) Then Exit Function
+        For Each i In OutSlots
+            With lclConnections(i).Con.SegRes
+                .TestFlow(0) = .MolarFlow
+                .TestFlow(1) = .MolarFlow
+            End With
+        Next i
+
+        BlDone = True
+        BalanceLoop = True
+        Exit Function
+L0:
+        Resume Next
+    End Function
+
+    ''' <summary>
+    ''' Mixes the streams entering at InSlots, flashes the mixture at PresBody for TempBody and
+    ''' writes its vapour onto the pipe ends at OutSlots with the molar flows OutFlows (signed along
+    ''' each pipe). The mass and rated flows follow the vapour molar weight. Without vapour the
+    ''' outlets take NoVapourComposition at TempBody, and VapourInOutlet is False. If the body flash
+    ''' fails, the whole mixture passes on. Returns False, writing nothing, while an inlet is unknown.
+    ''' </summary>
+    Private Function SeparateStreams(ByVal InSlots As List(Of Integer), ByVal OutSlots As List(Of Integer), ByVal OutFlows As List(Of Double)) As Boolean
+        On Error GoTo L0
+        Dim i, k, e As Integer
+        Dim sr As clsSegRes
+        Dim PipeIn, Pipe As clsPipe
+        Dim Comp() As Double
+        Dim Inward, TotIn, AbsIn, MassIn, RatedIn, HMix, MolWt, Vel, VelB, KinIn, KinBody, KinOut, HStag, Pbody, Temp, TGuess As Double
+        Dim RatedKnown, FlashOk, NoVapour As Boolean
+        Dim Ph(4) As clsPhase
+
+        SeparateStreams = False
+        ReDim Comp(Components.Count - 1)
+        TotIn = 0.0#
+        AbsIn = 0.0#
+        MassIn = 0.0#
+        RatedIn = 0.0#
+        HMix = 0.0#
+        RatedKnown = True
+        For Each i In InSlots
+            With lclConnections(i)
+                sr = .Con.SegRes
+                If sr.MolarFlow = -32767.0# OrElse sr.Phase(.Idx, 0).Composition(1) = -32767.0# Then Exit Function
+                Inward = If(.Idx = 1, sr.MolarFlow, -sr.MolarFlow)
+                MolWt = sr.Phase(.Idx, 0).Composition.MolWt
+                TotIn = TotIn + Inward
+                AbsIn = AbsIn + Math.Abs(sr.MolarFlow)
+                MassIn = MassIn + Inward * MolWt
+                If sr.RatedFlow = -32767.0# Then
+                    RatedKnown = False
+                Else
+                    RatedIn = RatedIn + If(.Idx = 1, sr.RatedFlow, -sr.RatedFlow)
+                End If
+                For k = 1 To Components.Count
+                    Comp(k - 1) = Comp(k - 1) + sr.Phase(.Idx, 0).Composition.Fraction(k) * Inward
+                Next k
+                ' Kinetic energy per kmol is 0.5·v²·MolWt/1000; an unset velocity counts as rest.
+                KinIn = 0.0#
+                If Solver.UseKineticEnergy = 1 Then
+                    Vel = sr.Velocity(.Idx)
+                    If Vel = -32767.0# Then Vel = 0.0#
+                    KinIn = 0.5 * Vel ^ 2 * MolWt / 1000
+                End If
+                HMix = HMix + (sr.Phase(.Idx, PhaseConstants.phsFluid).Enthalpy + KinIn) * Math.Abs(sr.MolarFlow)
+            End With
+        Next i
+
+        PipeIn = lclConnections(InSlots(0)).Con
+        InitPhases(Ph)
+        Ph(0).Copy(PipeIn.SegRes.Phase(lclConnections(InSlots(0)).Idx, 0))
+        If TotIn <> 0 Then
+            For k = 1 To Components.Count
+                Ph(0).Composition.Fraction(k) = Comp(k - 1) / TotIn
+            Next k
+        End If
+        ' With no flow at all the first inlet's own enthalpy stands.
+        If AbsIn > 0 Then HStag = HMix / AbsIn Else HStag = Ph(0).Enthalpy
+
+        VelB = VelBody
+        If VelB = -32767.0# Then VelB = 0.0#
+        KinBody = 0.0#
+        If Solver.UseKineticEnergy = 1 Then KinBody = 0.5 * VelB ^ 2 * Ph(0).Composition.MolWt / 1000
+        Ph(0).Enthalpy = HStag - KinBody
+        Pbody = PresBody
+        If Pbody = -32767.0# Then Pbody = lclConnections(OutSlots(0)).Con.SegRes.PresProp(lclConnections(OutSlots(0)).Idx)
+        TGuess = PipeIn.SegRes.Temp(lclConnections(InSlots(0)).Idx)
+        FlashOk = PHFlash(ViewName, modIface.VleMethod(PipeIn), Solver.Enthalpy, Pbody, TempBody, Ph(0), Ph(1), Ph(2), Ph(3), Ph(4), TGuess)
+
+        NoVapour = FlashOk And Not Ph(1).Fraction > 0
+        VapourInOutlet = Not NoVapour
+        If FlashOk And Not NoVapour Then
+            ' The vapour keeps its body stagnation enthalpy.
+            HStag = Ph(1).Enthalpy
+            If Solver.UseKineticEnergy = 1 Then HStag = HStag + 0.5 * VelB ^ 2 * Ph(1).Composition.MolWt / 1000
+        End If
+
+        For k = 0 To OutSlots.Count - 1
+            Pipe = lclConnections(OutSlots(k)).Con
+            e = lclConnections(OutSlots(k)).Idx
+            With Pipe.SegRes
+                If NoVapour Then
+                    .Phase(e, 0).Composition.Copy(NoVapourComposition)
+                ElseIf FlashOk Then
+                    .Phase(e, 0).Composition.Copy(Ph(1).Composition)
+                Else
+                    .Phase(e, 0).Composition.Copy(Ph(0).Composition)
+                End If
+                MolWt = .Phase(e, 0).Composition.MolWt
+                .MolWt = MolWt
+                .MolarFlow = OutFlows(k)
+                .MassFlow = .MolarFlow * MolWt
+                If Not RatedKnown Then
+                    .RatedFlow = -32767.0#
+                ElseIf MassIn = 0 Then
+                    .RatedFlow = If(e = 0, RatedIn, -RatedIn) / OutSlots.Count
+                Else
+                    .RatedFlow = RatedIn / MassIn * .MassFlow
+                End If
+
+                KinOut = 0.0#
+                If Solver.UseKineticEnergy = 1 Then
+                    Vel = .Velocity(e)
+                    If Vel = -32767.0# Then Vel = 0.0#
+                    KinOut = 0.5 * Vel ^ 2 * MolWt / 1000
+                End If
+
+                If NoVapour Then
+                    Temp = TempBody
+                    PTFlash(ViewName, modIface.VleMethod(Pipe), Solver.Enthalpy, .PresProp(e), Temp, .Phase(e, 0), .Phase(e, 1), .Phase(e, 2), .Phase(e, 3), .Phase(e, 4))
+                Else
+                    .Phase(e, PhaseConstants.phsFluid).Enthalpy = HStag - KinOut
+                    PHFlash(ViewName, modIface.VleMethod(Pipe), Solver.Enthalpy, .PresProp(e), Temp, .Phase(e, 0), .Phase(e, 1), .Phase(e, 2), .Phase(e, 3), .Phase(e, 4), TempBody)
+                End If
+                .EnthalpyEnergy(e) = .Phase(e, PhaseConstants.phsFluid).Enthalpy * .MolarFlow
+                .Energy(e) = .EnthalpyEnergy(e) + KinOut * .MolarFlow
+                .VapourFraction(e) = .Phase(e, 1).Fraction
+                .Temp(e) = Temp
+                TransportProperties(.PresProp(e), .Temp(e), .Phase(e, 0), .Phase(e, 1), .Phase(e, 2), .Phase(e, 3), .Phase(e, 4))
+            End With
+        Next k
+
+        SeparateStreams = True
+        Exit Function
+L0:
+        Resume Next
     End Function
     Public Function clsUnitOp_Balance(ByRef LoopFlag As Boolean) As Short Implements IUnitOp.Balance
         Return Balance(LoopFlag)

@@ -1498,11 +1498,173 @@ Partial Public Class clsOrifice
     Public Sub clsUnitOp_TestPressure() Implements IUnitOp.TestPressure
         TestPressure()
     End Sub
+    ''' <summary>
+    ''' Sequential balance. With LoopSys the inlet is the end whose flow runs into the orifice
+    ''' (end 1 with flow >= 0, end 0 with flow <= 0) and whose composition is set; otherwise the
+    ''' outlet is BalEnd. Returns 1 once the outlet end is written and 0 while the inlet is unknown.
+    ''' </summary>
     Public Function Balance(ByRef LoopSys As Boolean) As Short
-        Throw New NotImplementedException("Balance is written by the issue [SOLVER]")
+        On Error GoTo L0
+        Dim iIn, i As Integer
+        Dim sr As clsSegRes
+
+        Balance = 0
+        iIn = -1
+        If LoopSys Then
+            For i = 0 To 1
+                With lclConnections(i)
+                    If .Con IsNot Nothing Then
+                        sr = .Con.SegRes
+                        If (.Idx = 1 And sr.MolarFlow >= 0) Or (.Idx = 0 And sr.MolarFlow <= 0 And sr.MolarFlow <> -32767.0#) Then
+                            If sr.Phase(.Idx, 0).Composition(1) <> -32767.0# Or Solver.HeatBalIter > 1 Then
+                                iIn = i
+                                Exit For
+                            End If
+                        End If
+                    End If
+                End With
+            Next i
+        ElseIf BalEnd = 0 Or BalEnd = 1 Then
+            iIn = 1 - BalEnd
+        End If
+        If iIn = -1 Then Exit Function
+
+        StatusUpdate(0, "B : " & ViewName)
+        If PassStream(iIn) Then Balance = 1
+        StatusUpdate(0, "")
+        Exit Function
+L0:
+        Resume Next
     End Function
+
+    ''' <summary>
+    ''' Loop-mode balance for NewLoopBalance. The orifice is ready when its inlet pipe (flow into
+    ''' the orifice) has balanced and its outlet pipe (trial flow out of it) has not. The stream is
+    ''' then carried across as in Balance, and the outlet's TestFlow takes the new molar flow.
+    ''' Returns True once per reset of BalanceLoopDone; Mode does not matter for two ends.
+    ''' </summary>
     Public Function BalanceLoop(Optional ByVal Mode As Short = 0) As Boolean Implements IUnitOp.BalanceLoop
-        Throw New NotImplementedException("BalanceLoop is written by the issue [LOOPS]")
+        On Error GoTo L0
+        Dim i, iIn, nIn, nOut As Integer
+        Dim Pipe As clsPipe
+
+        BalanceLoop = False
+        If BlDone Then Exit Function
+
+        iIn = -1
+        nIn = 0
+        nOut = 0
+        For i = 0 To 1
+            With lclConnections(i)
+                If .Con IsNot Nothing Then
+                    Pipe = .Con
+                    If Pipe.CanCalc Then
+                        If Pipe.BalanceLoopDone = -1 AndAlso ((.Idx = 1 And Pipe.SegRes.MolarFlow >= 0) Or (.Idx = 0 And Pipe.SegRes.MolarFlow < 0 And Pipe.SegRes.MolarFlow <> -32767.0#)) Then
+                            nIn = nIn + 1
+                            iIn = i
+                        ElseIf Pipe.BalanceLoopDone = 0 AndAlso ((.Idx = 0 And Pipe.SegRes.TestFlow(0) >= 0) Or (.Idx = 1 And Pipe.SegRes.TestFlow(0) < 0 And Pipe.SegRes.TestFlow(0) <> -32767.0#)) Then
+                            nOut = nOut + 1
+                        End If
+                    End If
+                End If
+            End With
+        Next i
+        If nIn <> 1 Or nOut <> 1 Then Exit Function
+
+        StatusUpdate(0, "B : " & ViewName)
+        If Not PassStream(iIn) Then Exit Function
+        With lclConnections(1 - iIn).Con.SegRes
+            .TestFlow(0) = .MolarFlow
+            .TestFlow(1) = .MolarFlow
+        End With
+
+        BlDone = True
+        BalanceLoop = True
+        Exit Function
+L0:
+        Resume Next
+    End Function
+
+    ''' <summary>
+    ''' Writes the stream entering at slot InSlot onto the pipe end at the other slot: composition,
+    ''' molar, mass and rated flow with the sign rule of SetEquationCoefficients, and the stagnation
+    ''' enthalpy less the outlet kinetic energy, PH-flashed at the outlet pressure. TempBody comes
+    ''' from a flash at PresBody with the body kinetic energy, or is the outlet temperature while
+    ''' PresBody is unset (the fixed-loss path of Pressure leaves it so). Returns False, writing
+    ''' nothing, while the inlet flow or composition is unknown.
+    ''' </summary>
+    Private Function PassStream(ByVal InSlot As Integer) As Boolean
+        On Error GoTo L0
+        Dim PipeIn, PipeOut As clsPipe
+        Dim SrIn, SrOut As clsSegRes
+        Dim eIn, eOut As Integer
+        Dim Direction, MolWt, KinIn, KinOut, KinBody, Vel, Temp, TGuess As Double
+        Dim Ph(4) As clsPhase
+
+        PassStream = False
+        PipeIn = lclConnections(InSlot).Con
+        PipeOut = lclConnections(1 - InSlot).Con
+        If PipeIn Is Nothing OrElse PipeOut Is Nothing Then Exit Function
+        eIn = lclConnections(InSlot).Idx
+        eOut = lclConnections(1 - InSlot).Idx
+        SrIn = PipeIn.SegRes
+        SrOut = PipeOut.SegRes
+        If SrIn.MolarFlow = -32767.0# OrElse SrIn.Phase(eIn, 0).Composition(1) = -32767.0# Then Exit Function
+
+        Direction = 1.0#
+        If eIn = eOut Then Direction = -1.0#
+
+        With SrOut
+            .Phase(eOut, 0).Composition.Copy(SrIn.Phase(eIn, 0).Composition)
+            MolWt = .Phase(eOut, 0).Composition.MolWt
+            .MolWt = MolWt
+            .MolarFlow = Direction * SrIn.MolarFlow
+            .MassFlow = .MolarFlow * MolWt
+            If SrIn.RatedFlow = -32767.0# Then
+                .RatedFlow = -32767.0#
+            Else
+                .RatedFlow = Direction * SrIn.RatedFlow
+            End If
+        End With
+
+        ' Kinetic energy per kmol is 0.5·v²·MolWt/1000; an unset velocity counts as rest.
+        KinIn = 0.0#
+        KinOut = 0.0#
+        KinBody = 0.0#
+        If Solver.UseKineticEnergy = 1 Then
+            Vel = SrIn.Velocity(eIn)
+            If Vel = -32767.0# Then Vel = 0.0#
+            KinIn = 0.5 * Vel ^ 2 * MolWt / 1000
+            Vel = SrOut.Velocity(eOut)
+            If Vel = -32767.0# Then Vel = 0.0#
+            KinOut = 0.5 * Vel ^ 2 * MolWt / 1000
+            Vel = VelBody
+            If Vel = -32767.0# Then Vel = 0.0#
+            KinBody = 0.5 * Vel ^ 2 * MolWt / 1000
+        End If
+
+        TGuess = SrIn.Temp(eIn)
+        If PresBody <> -32767.0# Then
+            InitPhases(Ph)
+            Ph(0).Copy(SrIn.Phase(eIn, 0))
+            Ph(0).Enthalpy = SrIn.Phase(eIn, PhaseConstants.phsFluid).Enthalpy + KinIn - KinBody
+            PHFlash(ViewName, modIface.VleMethod(PipeOut), Solver.Enthalpy, PresBody, TempBody, Ph(0), Ph(1), Ph(2), Ph(3), Ph(4), TGuess)
+        End If
+        With SrOut
+            .Phase(eOut, PhaseConstants.phsFluid).Enthalpy = SrIn.Phase(eIn, PhaseConstants.phsFluid).Enthalpy + KinIn - KinOut
+            .EnthalpyEnergy(eOut) = .Phase(eOut, PhaseConstants.phsFluid).Enthalpy * .MolarFlow
+            .Energy(eOut) = .EnthalpyEnergy(eOut) + KinOut * .MolarFlow
+            PHFlash(ViewName, modIface.VleMethod(PipeOut), Solver.Enthalpy, .PresProp(eOut), Temp, .Phase(eOut, 0), .Phase(eOut, 1), .Phase(eOut, 2), .Phase(eOut, 3), .Phase(eOut, 4), TGuess)
+            .VapourFraction(eOut) = .Phase(eOut, 1).Fraction
+            .Temp(eOut) = Temp
+            If PresBody = -32767.0# Then TempBody = Temp
+            TransportProperties(.PresProp(eOut), .Temp(eOut), .Phase(eOut, 0), .Phase(eOut, 1), .Phase(eOut, 2), .Phase(eOut, 3), .Phase(eOut, 4))
+        End With
+
+        PassStream = True
+        Exit Function
+L0:
+        Resume Next
     End Function
     Public Function clsUnitOp_Balance(ByRef LoopFlag As Boolean) As Short Implements IUnitOp.Balance
         clsUnitOp_Balance = Balance(LoopFlag)

@@ -1118,11 +1118,196 @@ Partial Public Class clsVSep
     Public Function clsUnitOp_Ignored() As Short Implements IUnitOp.Ignored
         Return Ignored
     End Function
+    ''' <summary>
+    ''' Sequential balance. With LoopSys the inlet is the end whose flow runs into the drum
+    ''' (end 1 with flow >= 0, end 0 with flow <= 0) and whose composition is set; otherwise the
+    ''' outlet is BalEnd. Returns 1 once the outlet end is written and 0 while the inlet is unknown.
+    ''' </summary>
     Public Function Balance(ByRef LoopSys As Boolean) As Short
-        Throw New NotImplementedException("Balance is written by the issue [SOLVER]")
+        On Error GoTo L0
+        Dim iIn, i As Integer
+        Dim sr As clsSegRes
+
+        Balance = 0
+        iIn = -1
+        If LoopSys Then
+            For i = 0 To 1
+                With lclConnections(i)
+                    If .Con IsNot Nothing Then
+                        sr = .Con.SegRes
+                        If (.Idx = 1 And sr.MolarFlow >= 0) Or (.Idx = 0 And sr.MolarFlow <= 0 And sr.MolarFlow <> -32767.0#) Then
+                            If sr.Phase(.Idx, 0).Composition(1) <> -32767.0# Or Solver.HeatBalIter > 1 Then
+                                iIn = i
+                                Exit For
+                            End If
+                        End If
+                    End If
+                End With
+            Next i
+        ElseIf BalEnd = 0 Or BalEnd = 1 Then
+            iIn = 1 - BalEnd
+        End If
+        If iIn = -1 Then Exit Function
+
+        StatusUpdate(0, "B : " & ViewName)
+        If SeparateStream(iIn) Then Balance = 1
+        StatusUpdate(0, "")
+        Exit Function
+L0:
+        Resume Next
     End Function
+
+    ''' <summary>
+    ''' Loop-mode balance for NewLoopBalance. The drum is ready when its inlet pipe (flow into
+    ''' the drum) has balanced and its outlet pipe (trial flow out of it) has not. The vapour is
+    ''' then passed on as in Balance, and the outlet's TestFlow takes the new molar flow.
+    ''' Returns True once per reset of BalanceLoopDone; Mode does not matter for two ends.
+    ''' </summary>
     Public Function BalanceLoop(Optional ByVal Mode As Short = 0) As Boolean Implements IUnitOp.BalanceLoop
-        Throw New NotImplementedException("BalanceLoop is written by the issue [LOOPS]")
+        On Error GoTo L0
+        Dim i, iIn, nIn, nOut As Integer
+        Dim Pipe As clsPipe
+
+        BalanceLoop = False
+        If BlDone Then Exit Function
+
+        iIn = -1
+        nIn = 0
+        nOut = 0
+        For i = 0 To 1
+            With lclConnections(i)
+                If .Con IsNot Nothing Then
+                    Pipe = .Con
+                    If Pipe.CanCalc Then
+                        If Pipe.BalanceLoopDone = -1 AndAlso ((.Idx = 1 And Pipe.SegRes.MolarFlow >= 0) Or (.Idx = 0 And Pipe.SegRes.MolarFlow < 0 And Pipe.SegRes.MolarFlow <> -32767.0#)) Then
+                            nIn = nIn + 1
+                            iIn = i
+                        ElseIf Pipe.BalanceLoopDone = 0 AndAlso ((.Idx = 0 And Pipe.SegRes.TestFlow(0) >= 0) Or (.Idx = 1 And Pipe.SegRes.TestFlow(0) < 0 And Pipe.SegRes.TestFlow(0) <> -32767.0#)) Then
+                            nOut = nOut + 1
+                        End If
+                    End If
+                End If
+            End With
+        Next i
+        If nIn <> 1 Or nOut <> 1 Then Exit Function
+
+        StatusUpdate(0, "B : " & ViewName)
+        If Not SeparateStream(iIn) Then Exit Function
+        With lclConnections(1 - iIn).Con.SegRes
+            .TestFlow(0) = .MolarFlow
+            .TestFlow(1) = .MolarFlow
+        End With
+
+        BlDone = True
+        BalanceLoop = True
+        Exit Function
+L0:
+        Resume Next
+    End Function
+
+    ''' <summary>
+    ''' Flashes the stream entering at slot InSlot at PresBody for TempBody, and writes its vapour
+    ''' onto the pipe end at the other slot. The molar flow passes through with the sign rule of
+    ''' SetEquationCoefficients; the mass and rated flows follow the vapour molar weight. Without
+    ''' vapour the outlet takes NoVapourComposition at TempBody, and VapourInOutlet is False. If
+    ''' the body flash fails, the whole stream passes on. Returns False, writing nothing, while the
+    ''' inlet flow or composition is unknown.
+    ''' </summary>
+    Private Function SeparateStream(ByVal InSlot As Integer) As Boolean
+        On Error GoTo L0
+        Dim PipeIn, PipeOut As clsPipe
+        Dim SrIn, SrOut As clsSegRes
+        Dim eIn, eOut As Integer
+        Dim Direction, MolWtIn, MolWt, MassIn, KinIn, KinOut, KinBody, VelB, Vel, HStag, Pbody, Temp, TGuess As Double
+        Dim FlashOk, NoVapour As Boolean
+        Dim Ph(4) As clsPhase
+
+        SeparateStream = False
+        PipeIn = lclConnections(InSlot).Con
+        PipeOut = lclConnections(1 - InSlot).Con
+        If PipeIn Is Nothing OrElse PipeOut Is Nothing Then Exit Function
+        eIn = lclConnections(InSlot).Idx
+        eOut = lclConnections(1 - InSlot).Idx
+        SrIn = PipeIn.SegRes
+        SrOut = PipeOut.SegRes
+        If SrIn.MolarFlow = -32767.0# OrElse SrIn.Phase(eIn, 0).Composition(1) = -32767.0# Then Exit Function
+
+        Direction = 1.0#
+        If eIn = eOut Then Direction = -1.0#
+
+        ' Kinetic energy per kmol is 0.5*v^2*MolWt/1000; an unset velocity counts as rest.
+        MolWtIn = SrIn.Phase(eIn, 0).Composition.MolWt
+        KinIn = 0.0#
+        KinBody = 0.0#
+        VelB = VelBody
+        If VelB = -32767.0# Then VelB = 0.0#
+        If Solver.UseKineticEnergy = 1 Then
+            Vel = SrIn.Velocity(eIn)
+            If Vel = -32767.0# Then Vel = 0.0#
+            KinIn = 0.5 * Vel ^ 2 * MolWtIn / 1000
+            KinBody = 0.5 * VelB ^ 2 * MolWtIn / 1000
+        End If
+        HStag = SrIn.Phase(eIn, PhaseConstants.phsFluid).Enthalpy + KinIn
+
+        InitPhases(Ph)
+        Ph(0).Copy(SrIn.Phase(eIn, 0))
+        Ph(0).Enthalpy = HStag - KinBody
+        Pbody = PresBody
+        If Pbody = -32767.0# Then Pbody = SrOut.PresProp(eOut)
+        TGuess = SrIn.Temp(eIn)
+        FlashOk = PHFlash(ViewName, modIface.VleMethod(PipeIn), Solver.Enthalpy, Pbody, TempBody, Ph(0), Ph(1), Ph(2), Ph(3), Ph(4), TGuess)
+
+        NoVapour = FlashOk And Not Ph(1).Fraction > 0
+        VapourInOutlet = Not NoVapour
+        With SrOut
+            If NoVapour Then
+                .Phase(eOut, 0).Composition.Copy(NoVapourComposition)
+            ElseIf FlashOk Then
+                .Phase(eOut, 0).Composition.Copy(Ph(1).Composition)
+                ' The vapour keeps its body stagnation enthalpy.
+                HStag = Ph(1).Enthalpy
+                If Solver.UseKineticEnergy = 1 Then HStag = HStag + 0.5 * VelB ^ 2 * Ph(1).Composition.MolWt / 1000
+            Else
+                .Phase(eOut, 0).Composition.Copy(SrIn.Phase(eIn, 0).Composition)
+            End If
+            MolWt = .Phase(eOut, 0).Composition.MolWt
+            .MolWt = MolWt
+            .MolarFlow = Direction * SrIn.MolarFlow
+            .MassFlow = .MolarFlow * MolWt
+            MassIn = SrIn.MolarFlow * MolWtIn
+            If SrIn.RatedFlow = -32767.0# Then
+                .RatedFlow = -32767.0#
+            ElseIf MassIn = 0 Then
+                .RatedFlow = Direction * SrIn.RatedFlow
+            Else
+                .RatedFlow = SrIn.RatedFlow / MassIn * .MassFlow
+            End If
+
+            KinOut = 0.0#
+            If Solver.UseKineticEnergy = 1 Then
+                Vel = .Velocity(eOut)
+                If Vel = -32767.0# Then Vel = 0.0#
+                KinOut = 0.5 * Vel ^ 2 * MolWt / 1000
+            End If
+
+            If NoVapour Then
+                Temp = TempBody
+                PTFlash(ViewName, modIface.VleMethod(PipeOut), Solver.Enthalpy, .PresProp(eOut), Temp, .Phase(eOut, 0), .Phase(eOut, 1), .Phase(eOut, 2), .Phase(eOut, 3), .Phase(eOut, 4))
+            Else
+                .Phase(eOut, PhaseConstants.phsFluid).Enthalpy = HStag - KinOut
+                PHFlash(ViewName, modIface.VleMethod(PipeOut), Solver.Enthalpy, .PresProp(eOut), Temp, .Phase(eOut, 0), .Phase(eOut, 1), .Phase(eOut, 2), .Phase(eOut, 3), .Phase(eOut, 4), TempBody)
+            End If
+            .EnthalpyEnergy(eOut) = .Phase(eOut, PhaseConstants.phsFluid).Enthalpy * .MolarFlow
+            .Energy(eOut) = .EnthalpyEnergy(eOut) + KinOut * .MolarFlow
+            .VapourFraction(eOut) = .Phase(eOut, 1).Fraction
+            .Temp(eOut) = Temp
+            TransportProperties(.PresProp(eOut), .Temp(eOut), .Phase(eOut, 0), .Phase(eOut, 1), .Phase(eOut, 2), .Phase(eOut, 3), .Phase(eOut, 4))
+        End With
+
+        SeparateStream = True
+        Exit Function
+L0:
+        Resume Next
     End Function
     Public Function clsUnitOp_Balance(ByRef LoopFlag As Boolean) As Short Implements IUnitOp.Balance
         Return Balance(LoopFlag)

@@ -1401,10 +1401,101 @@ L0:
 		End If
 	End Function
 	
-	' Rated flow for two-phase flow by the omega method (API 520 part 1, D.2.1)
+	' Rated flow for two-phase flow with incondensible gases by the omega method (API 520 part 1, D.2.3)
 	Private Function RatedValveFlowApiD23(ByVal SetPres As Double, ByVal ValveType As Short, ByVal ValveCount As Short, ByVal ValveArea As Double, ByRef SourceData As clsSourceData, ByRef ig() As Boolean) As Double
-		Throw New NotImplementedException("RatedValveFlowApiD23 is written by the issue [LOOPS]")
+		Dim AreaIn2 As Double
+		Dim HeatCap(4) As Double
+		Dim PressRatio As Double
+		Dim CritRatio As Double
+		Dim VapFrac(4) As Double
+		Dim MassFlux As Double
+		Dim Enth(4) As Double
+		Dim Entr(4) As Double
+		Dim MolVol(4) As Double
+		Dim Mw(4) As Double
+		Dim ObjA(2) As Integer
+		Dim iter As Short
+		Dim nc As Short
+		Dim Kb As Double
+		Dim Kc As Double
+		Dim Kd As Double
+		Dim Omega As Double
+		Dim P0 As Double
+		Dim P9 As Double
+		Dim Pa As Double
+		Dim pstart As Double
+		Dim Tstart As Double
+		Dim Entr0 As Double
+		Dim SpVol0 As Double
+		Dim SpVol9 As Double
+		Dim status As Integer
+		Dim comp As clsComposition
+		Dim pmax As Double
+		
+		On Error Resume Next
+		RatedValveFlowApiD23 = -32767
+		
+		If SourceData.PresRate = -32767 Then
+			pmax = SourceData.PresAllow
+		Else
+			pmax = SourceData.PresRate
+		End If
+		
+		comp = New clsComposition
+		comp.Copy(SourceData.Composition)
+		comp.MassToMoles()
+		nc = Components.Count
+		For iter = 1 To nc
+			gblFluidComps(iter - 1) = comp(iter)
+		Next iter
+		
+		'Inlet (PT flash)
+		pstart = SourceData.PresIn * 100 'To kPa
+		VapFrac(0) = -32767
+		Entr(3) = -32767
+		Enth(3) = -32767
+		Tstart = SourceData.tempincalc + 273.15
+		status = Prop3(VleMethod(SourceData), Solver.Enthalpy, Tstart, pstart, gblFluidComps(0), gblVapourComps(0), gblLightComps(0), gblHeavyComps(0), gblMixedComps(0), ObjA(0), VapFrac(0), Enth(0), Entr(0), HeatCap(0), MolVol(0), Mw(0), -32767, PhysPropTol, 0)
+		If status <> 0 Or MolVol(3) = -32767 Or Entr(3) = -32767 Then Exit Function
+		SpVol0 = MolVol(3) / Mw(3) / 0.0624297 'ft3/lb
+		Entr0 = Entr(3)
+		
+		'Isentropic flash at 90% of the relieving pressure
+		P9 = 0.9 * SourceData.PresIn * 100
+		VapFrac(0) = -32767
+		Entr(3) = Entr0
+		Enth(3) = -32767
+		Tstart = -32767
+		status = Prop3(VleMethod(SourceData), Solver.Enthalpy, Tstart, P9, gblFluidComps(0), gblVapourComps(0), gblLightComps(0), gblHeavyComps(0), gblMixedComps(0), ObjA(0), VapFrac(0), Enth(0), Entr(0), HeatCap(0), MolVol(0), Mw(0), -32767, PhysPropTol, 0)
+		If status <> 0 Or MolVol(3) = -32767 Then Exit Function
+		SpVol9 = MolVol(3) / Mw(3) / 0.0624297
+		
+		Omega = 9 * (SpVol9 / SpVol0 - 1)
+		P0 = SourceData.PresIn * 14.5037626 'psia
+		Pa = pmax * 14.5037626
+		If Not Omega > 0 Or Not Pa < P0 Then Exit Function
+		CritRatio = CPR(Omega)
+		If CritRatio = -32767 Then Exit Function
+		
+		PressRatio = Pa / P0
+		If CritRatio * P0 > Pa Then
+			MassFlux = 68.09 * CritRatio * System.Math.Sqrt(P0 / (SpVol0 * Omega))
+		Else
+			MassFlux = 68.09 * System.Math.Sqrt(-2 * (Omega * System.Math.Log(PressRatio) + (Omega - 1) * (1 - PressRatio))) / (Omega * (1 / PressRatio - 1) + 1) * System.Math.Sqrt(P0 / SpVol0)
+		End If
+		
+		AreaIn2 = ValveCount * ValveArea / 645.16
+		If SourceData.KbUser = -32767 Then
+			Kb = BPCF(SetPres, ValveType, ValveCount, SourceData, False, Api520Year.api2000)
+		Else
+			Kb = SourceData.KbUser
+		End If
+		Kc = 1
+		Kd = SourceData.HemCd
+		RatedValveFlowApiD23 = MassFlux * AreaIn2 * Kd * Kb * Kc / 0.04 / 2.2046
 	End Function
+	
+	' Rated flow for two-phase flow by the omega method (API 520 part 1, D.2.1)
 	Private Function RatedValveFlowApiD21(ByVal SetPres As Double, ByVal ValveType As Short, ByVal ValveCount As Short, ByVal ValveArea As Double, ByRef SourceData As clsSourceData) As Double
 		Dim AreaIn2 As Double
 		Dim HeatCap(4) As Double
