@@ -61,6 +61,7 @@ Public Class IPipes
         ' Only a name passed in is applied; passing Nothing keeps the pipe's default name.
         If IsNothing(Name) <> True Then clsNd.itemName = TmpTrimmedKey
         Pipes.Add(clsNd)
+        clsNd.AddToScenarios(False)
         Scenarios.DirtyAll()
 
         Exit Sub

@@ -227,11 +227,112 @@ ErrorHandler:
     End Function
 
     ''' <summary>
-    ''' Seeds the test flow at the attached pipe end once. It returns True only when it sets a
-    ''' value, and an already-seeded end is left alone.
+    ''' Writes the source stream onto the end of the pipe attached through connection 0:
+    ''' composition, flows and the state from a PH flash at that end's property pressure. It is
+    ''' redone on every call, so each property iteration flashes at the latest pressure. Returns 1
+    ''' once written, and 0 with no pipe or while the source is not flashed (Enthalpy unset). With
+    ''' LoopSys it returns 1 only once the pipe-end composition is set.
     ''' </summary>
     Public Function SourceBalance(ByRef obj As IUnitOp, ByRef LoopSys As Boolean) As Short
-        Throw New NotImplementedException("SourceBalance is written by the issue [SOLVER]")
+
+        On Error Resume Next
+
+        Dim flag As Double
+        Dim pipe As clsPipe
+        Dim SourceData As clsSourceData
+        Dim SegRes As clsSegRes
+        Dim SegIndex As Integer
+        Dim MolWt As Double
+        Dim Velocity As Double
+        Dim KE As Double
+        Dim Stagnation As Double
+        Dim Pressure As Double
+        Dim Temperature As Double
+        Dim Guess As Double
+
+        SourceBalance = 0
+        pipe = obj.ConObject(0)
+        If pipe Is Nothing Then Exit Function
+        SourceData = obj.SourceData
+        If SourceData Is Nothing Then Exit Function
+        If SourceData.Enthalpy = NOT_DEFINED_VALUE Then Exit Function
+
+        SegIndex = obj.ConIndex(0)
+        SegRes = pipe.SegRes
+        Call StatusUpdate(0, "B : " & obj.ViewName)
+
+        ' Same sign and flow rules as the source's flow and molecular weight equation rows
+        ' (SetEquationCoefficients, SetMwEquationCoefficients).
+        flag = 1
+        If SegIndex = 1 Then flag = -1
+        If SourceData.HeaderVapourMolWt = NullD Or Solver.vle = 0 Then
+            MolWt = SourceData.MolWt
+        Else
+            MolWt = SourceData.HeaderVapourMolWt
+        End If
+
+        With SegRes
+            .Phase(SegIndex, 0).Composition.Copy(SourceData.Composition)
+            .Phase(SegIndex, 0).Composition.MassToMoles()
+
+            If SourceData.Ignored = 1 And Solver.CalcIgnoredSources = EnterpriseConstants.EntIgnYes Then
+                .MolarFlow = flag * Solver.ZeroSourceKludge
+            ElseIf SourceData.HeaderVapourFraction = NullD Or Solver.vle = 0 Then
+                .MolarFlow = flag * (SourceData.MassFlow / SourceData.MolWt + Solver.ZeroSourceKludge)
+            Else
+                .MolarFlow = flag * (SourceData.HeaderVapourFraction * SourceData.MassFlow / SourceData.MolWt + Solver.ZeroSourceKludge)
+            End If
+            .MolWt = MolWt
+            .MassFlow = .MolarFlow * MolWt
+            If SourceData.RatedFlow = NOT_DEFINED_VALUE Then
+                .RatedFlow = .MassFlow
+            Else
+                .RatedFlow = flag * SourceData.RatedFlow
+            End If
+
+            ' With the standard enthalpy input off, the flange flash of SourcePressure at TempOut
+            ' sets the stagnation enthalpy. Otherwise SourcePressure only hands back this
+            ' pipe-end enthalpy plus its kinetic energy, and feeding that back would keep any
+            ' offset of the first pass (when the velocity is not yet known) for good; the source
+            ' enthalpy at relief conditions is the stagnation enthalpy of the throttled stream.
+            If Solver.Enthalpy = EnterpriseConstants.EntStdInputNo Then
+                Stagnation = SourceData.StagnationEnthalpyCalc
+                If Stagnation = NOT_DEFINED_VALUE Then Stagnation = SourceData.EnthalpyCalc
+                If Stagnation = NOT_DEFINED_VALUE Then Stagnation = SourceData.Enthalpy
+            Else
+                Stagnation = SourceData.Enthalpy
+            End If
+            ' The kinetic energy is taken at VelocityUsed, the velocity SourcePressure adds back.
+            Velocity = .VelocityUsed(SegIndex)
+            If Velocity = -32767 Then Velocity = 0
+            If Solver.UseKineticEnergy = 1 Then
+                KE = 0.5 * Velocity ^ 2 * MolWt / 1000
+            Else
+                KE = 0
+            End If
+            .Phase(SegIndex, 0).Enthalpy = Stagnation - KE
+
+            Pressure = .PresProp(SegIndex)
+            If Pressure <= 0 Then Pressure = SourceData.PresCalc
+            Guess = SourceData.tempincalc
+            If Guess = NOT_DEFINED_VALUE Then Guess = SourceData.TempIn
+            Temperature = Guess
+            Call PHFlash(obj.ViewName, VleMethod(pipe), Solver.Enthalpy, Pressure, Temperature, .Phase(SegIndex, 0), .Phase(SegIndex, 1), .Phase(SegIndex, 2), .Phase(SegIndex, 3), .Phase(SegIndex, 4), Guess)
+            .Temp(SegIndex) = Temperature
+            .VapourFraction(SegIndex) = .Phase(SegIndex, 1).Fraction
+            Call TransportProperties(Pressure, Temperature, .Phase(SegIndex, 0), .Phase(SegIndex, 1), .Phase(SegIndex, 2), .Phase(SegIndex, 3), .Phase(SegIndex, 4))
+            .EnthalpyEnergy(SegIndex) = .Phase(SegIndex, 0).Enthalpy * .MolarFlow
+            .Energy(SegIndex) = .EnthalpyEnergy(SegIndex) + KE * .MolarFlow
+        End With
+
+        Call StatusUpdate(0, "")
+
+        If LoopSys Then
+            If SegRes.Phase(SegIndex, 0).Composition(1) <> -32767 Then SourceBalance = 1
+        Else
+            SourceBalance = 1
+        End If
+
     End Function
     Public Function SourceTestBalanceConvergant(ByRef obj As IUnitOp) As Boolean
 

@@ -2182,11 +2182,308 @@ Partial Public Class clsPipe
 		clsUnitOp_Ignored = Ignored
 	End Function
 
+	''' <summary>
+	''' Sequential material and energy balance: carries the stream at the inlet end to the outlet
+	''' end (see CarryStream). The outlet is BalEnd; with LoopSys it follows the sign of MolarFlow
+	''' instead (end 1 when it is not negative) and BalEnd is moved there. MolarFlow is the flow the
+	''' upstream node wrote, or the analysed test flow at the inlet end if none has. Returns 1 once
+	''' the outlet end is written and 0 while the flow or the inlet composition is still -32767.
+	''' </summary>
 	Public Function Balance(ByRef LoopSys As Boolean) As Short
-		Throw New NotImplementedException("Balance is written by the issue [SOLVER]")
+		On Error GoTo NotReady
+
+		Dim InEnd As Integer
+		Dim OutEnd As Integer
+		Dim Flow As Double
+
+		Balance = 0
+
+		With lclSegres
+			Flow = .MolarFlow
+			If LoopSys Then
+				If Flow = -32767 Then Exit Function
+				If Flow >= 0 Then OutEnd = 1 Else OutEnd = 0
+			Else
+				OutEnd = BalEnd
+				If Flow = -32767 Then Flow = .TestFlow(1 - OutEnd)
+				If Flow = -32767 Or Flow = -32768 Then Exit Function
+			End If
+			InEnd = 1 - OutEnd
+			If .Phase(InEnd, 0).Composition(1) = -32767 Then Exit Function
+		End With
+
+		Call StatusUpdate(0, "B : " & ViewName)
+		BalEnd = OutEnd
+		Call CarryStream(InEnd, OutEnd, Flow)
+		Call StatusUpdate(0, "")
+
+		Balance = 1
+		Exit Function
+
+NotReady:
+		Balance = 0
 	End Function
+
+	''' <summary>
+	''' Loop-mode balance for NewLoopBalance. The pipe is ready once the node at its upstream end
+	''' reports BalanceLoopDone; upstream is taken from the sign of the flow that node wrote, or of
+	''' TestFlow(0) while it has written none. MolarFlow and both TestFlow entries then take that
+	''' flow, BalEnd moves to the downstream end, and the outlet end is written as in Balance.
+	''' Returns True only on the call that balances the pipe.
+	''' </summary>
 	Public Function BalanceLoop(Optional ByVal Mode As Short = 0) As Boolean Implements IUnitOp.BalanceLoop
-		Throw New NotImplementedException("BalanceLoop is written by the issue [LOOPS]")
+		On Error GoTo NotReady
+
+		Dim InEnd As Integer
+		Dim Flow As Double
+		Dim UpNode As IUnitOp
+
+		BalanceLoop = False
+		If BlDone Then Exit Function
+
+		With lclSegres
+			Flow = .MolarFlow
+			If Flow = -32767 Then Flow = .TestFlow(0)
+			If Flow = -32767 Then Exit Function
+			If Flow >= 0 Then InEnd = 0 Else InEnd = 1
+			UpNode = lclConnections(InEnd).Con
+			If UpNode Is Nothing Then Exit Function
+			If UpNode.BalanceLoopDone = 0 Then Exit Function
+			If .Phase(InEnd, 0).Composition(1) = -32767 Then Exit Function
+			.TestFlow(0) = Flow
+			.TestFlow(1) = Flow
+		End With
+
+		Call StatusUpdate(0, "B : " & ViewName)
+		BalEnd = 1 - InEnd
+		Call CarryStream(InEnd, 1 - InEnd, Flow)
+		Call StatusUpdate(0, "")
+
+		BlDone = True
+		BalanceLoop = True
+		Exit Function
+
+NotReady:
+		BalanceLoop = False
+	End Function
+
+	''' <summary>
+	''' Copies the inlet-end composition to the outlet end, sets MolarFlow to Flow with MolWt,
+	''' MassFlow and (if unset) RatedFlow from it, and writes the outlet state: stagnation enthalpy
+	''' from the inlet plus any duty, less the kinetic energy at the outlet velocity, PH-flashed at
+	''' the outlet PresProp (PT at OutletTemp when that is given). Enths, Stags, Kinetics and Temps
+	''' get the element profile from node 0 (inlet) to the last node (outlet), the order Pressure
+	''' passes to NewTwoPhaseDp. Heat transfer applies when it is enabled on both the solver and
+	''' the pipe: a set OutletTemp, else a nonzero Duty (MW), else exchange with the surroundings
+	''' solved element by element through BalanceFunction.
+	''' </summary>
+	Private Sub CarryStream(ByVal InEnd As Integer, ByVal OutEnd As Integer, ByVal Flow As Double)
+		On Error Resume Next
+
+		Dim nElem As Short
+		Dim k As Integer
+		Dim Frac As Double
+		Dim MolWt As Double
+		Dim KeIn As Double
+		Dim KeOut As Double
+		Dim StagIn As Double
+		Dim StagOut As Double
+		Dim Hout As Double
+		Dim PresIn As Double
+		Dim PresOut As Double
+		Dim TempIn As Double
+		Dim TempOut As Double
+		Dim Guess As Double
+		Dim DutyW As Double
+		Dim HeatMode As Short
+
+		If Elements = -32767 Then
+			nElem = Solver.Elements
+		Else
+			nElem = Elements
+		End If
+		If Enths Is Nothing Then PreCalculate()
+		If UBound(Enths) <> nElem Then PreCalculate()
+
+		With lclSegres
+			MolWt = .Phase(InEnd, 0).Composition.MolWt
+			.Phase(OutEnd, 0).Composition.Copy(.Phase(InEnd, 0).Composition)
+			.MolarFlow = Flow
+			.MolWt = MolWt
+			.MassFlow = Flow * MolWt
+			If .RatedFlow = -32767 Then .RatedFlow = .MassFlow
+
+			If Solver.UseKineticEnergy = 1 Then
+				If .Velocity(InEnd) <> -32767 Then KeIn = 0.5 * .Velocity(InEnd) ^ 2 * MolWt / 1000
+				If .Velocity(OutEnd) <> -32767 Then KeOut = 0.5 * .Velocity(OutEnd) ^ 2 * MolWt / 1000
+			End If
+			StagIn = .Phase(InEnd, 0).Enthalpy + KeIn
+			TempIn = .Temp(InEnd)
+
+			PresIn = .PresProp(InEnd)
+			PresOut = .PresProp(OutEnd)
+			If PresOut <= 0 Then PresOut = PresIn
+			If PresIn <= 0 Then PresIn = PresOut
+			' Pseg is all zero when PreCalculate ran after InitPseg; the property pressures fill it.
+			For k = 0 To nElem
+				If Pseg(k) <= 0 Then Pseg(k) = PresIn + (PresOut - PresIn) * k / nElem
+			Next k
+
+			' 0 adiabatic, 1 outlet temperature, 2 duty, 3 surroundings
+			HeatMode = 0
+			If Solver.HeatTransfer = Enums.fntYesNo.fntYes And HeatTransfer > 0 Then
+				If OutletTemp <> -32767 Then
+					HeatMode = 1
+				ElseIf Duty <> 0 And Duty <> -32767 Then
+					If Flow <> 0 Then HeatMode = 2
+				ElseIf Math.Abs(.MassFlow) > 0.00001 Then
+					HeatMode = 3
+				End If
+			End If
+
+			Guess = TempIn
+			TempOut = TempIn
+			Select Case HeatMode
+				Case 1
+					TempOut = OutletTemp
+					Call PTFlash(ViewName, modIface.VleMethod(Me), Solver.Enthalpy, PresOut, TempOut, .Phase(OutEnd, 0), .Phase(OutEnd, 1), .Phase(OutEnd, 2), .Phase(OutEnd, 3), .Phase(OutEnd, 4))
+					Hout = .Phase(OutEnd, 0).Enthalpy
+					StagOut = Hout + KeOut
+					' kJ/kmol times kmol/s gives kW.
+					DutyW = 1000 * (StagOut - StagIn) * Math.Abs(Flow) / 3600
+				Case 2
+					DutyW = 1000000 * Duty
+					StagOut = StagIn + DutyW / (Math.Abs(Flow) / 3600) * 0.001
+				Case 3
+					DutyW = SurroundingsProfile(InEnd, nElem, KeIn, StagIn, TempIn)
+					StagOut = Stags(nElem)
+					If Temps(nElem) <> -32767 Then Guess = Temps(nElem)
+				Case Else
+					DutyW = 0
+					StagOut = StagIn
+			End Select
+
+			If HeatMode <> 1 Then
+				Hout = StagOut - KeOut
+				.Phase(OutEnd, 0).Enthalpy = Hout
+				Call PHFlash(ViewName, modIface.VleMethod(Me), Solver.Enthalpy, PresOut, TempOut, .Phase(OutEnd, 0), .Phase(OutEnd, 1), .Phase(OutEnd, 2), .Phase(OutEnd, 3), .Phase(OutEnd, 4), Guess)
+			End If
+			.Temp(OutEnd) = TempOut
+			.VapourFraction(OutEnd) = .Phase(OutEnd, 1).Fraction
+			Call TransportProperties(PresOut, TempOut, .Phase(OutEnd, 0), .Phase(OutEnd, 1), .Phase(OutEnd, 2), .Phase(OutEnd, 3), .Phase(OutEnd, 4))
+			.EnthalpyEnergy(OutEnd) = Hout * Flow
+			.Energy(OutEnd) = .EnthalpyEnergy(OutEnd) + KeOut * Flow
+			.Duty = DutyW / 1000000
+
+			If HeatMode <> 3 Then
+				For k = 0 To nElem
+					Frac = k / nElem
+					Kinetics(k) = KeIn + (KeOut - KeIn) * Frac
+					Stags(k) = StagIn + (StagOut - StagIn) * Frac
+					Enths(k) = Stags(k) - Kinetics(k)
+					Temps(k) = TempIn + (TempOut - TempIn) * Frac
+				Next k
+			End If
+		End With
+
+	End Sub
+
+	''' <summary>
+	''' Heat exchange with the surroundings: for each element the duty (W) is found by secant
+	''' iteration on the residual of BalanceFunction, marching from node 0 (inlet) to the last
+	''' node. Returns the total duty in W and leaves the element profile and the averaged
+	''' coefficients on SegRes.
+	''' </summary>
+	Private Function SurroundingsProfile(ByVal InEnd As Integer, ByVal nElem As Short, ByVal KeIn As Double, ByVal StagIn As Double, ByVal TempIn As Double) As Double
+		On Error Resume Next
+
+		Dim Phases(4) As clsPhase
+		Dim k As Integer
+		Dim prev As Integer
+		Dim Iter As Integer
+		Dim Q0 As Double, Q1 As Double, Q2 As Double
+		Dim R0 As Double, R1 As Double
+		Dim Total As Double
+		Dim MassFlow As Double
+		Dim csa As Double
+		Dim Dint As Double, Dpipe As Double, Dext As Double
+		Dim SurfAreaInt As Double, SurfAreaExt As Double
+		Dim Orient As Short
+		Dim Wind As Double
+		Dim TairK As Double
+		Dim HtcIn As Double, HtcConv As Double, HtcRad As Double, HtcAll As Double
+		Dim Tdiff As Double, TextK As Double, tcalc As Double
+		Dim SumHtc As Double, SumHtcIn As Double, SumHtcConv As Double, SumHtcRad As Double, SumText As Double
+
+		Call InitPhases(Phases)
+		Phases(0).Copy(lclSegres.Phase(InEnd, 0))
+		MassFlow = Math.Abs(lclSegres.MassFlow)
+
+		csa = Area(Internal)
+		Dint = Internal / 1000
+		Dpipe = (Internal + 2 * Thickness) / 1000
+		Dext = Dpipe + 2 * InsThickness / 1000
+		SurfAreaInt = Math.PI * Dint * Length / nElem
+		SurfAreaExt = Math.PI * Dext * Length / nElem
+		If Elevation = 0 Then
+			Orient = 0
+		ElseIf Math.Abs(Elevation) <> Length Then
+			Orient = 1
+		Else
+			Orient = 2
+		End If
+		If WindSpeed = -32767 Then Wind = Solver.WindSpeed Else Wind = WindSpeed
+		If AmbientTemperature = -32767 Then
+			TairK = Solver.AmbientTemperature + 273.16
+		Else
+			TairK = AmbientTemperature + 273.16
+		End If
+
+		' Node 0 is evaluated with no duty, which fills its properties and inside coefficient;
+		' its stagnation enthalpy is then put back to the inlet value.
+		Kinetics(0) = KeIn
+		Stags(0) = StagIn
+		Temps(0) = TempIn
+		Call BalanceFunction(0, 0, 0.0#, -32767.0#, Phases, MassFlow, csa, Dext, Dpipe, Dint, SurfAreaInt, SurfAreaExt, ThermalCond, Orient, Wind, TairK, HtcIn, HtcConv, HtcRad, HtcAll, Tdiff, TextK, tcalc)
+		Kinetics(0) = KeIn
+		Stags(0) = StagIn
+		Enths(0) = StagIn - KeIn
+
+		Total = 0
+		For k = 1 To nElem
+			prev = k - 1
+			Kinetics(k) = Kinetics(prev)
+			Q0 = 0
+			R0 = BalanceFunction(prev, k, Q0, -32767.0#, Phases, MassFlow, csa, Dext, Dpipe, Dint, SurfAreaInt, SurfAreaExt, ThermalCond, Orient, Wind, TairK, HtcIn, HtcConv, HtcRad, HtcAll, Tdiff, TextK, tcalc)
+			' The residual is Q minus the duty the coefficients give, so the first step takes that
+			' duty.
+			Q1 = Q0 - R0
+			For Iter = 1 To 20
+				R1 = BalanceFunction(prev, k, Q1, -32767.0#, Phases, MassFlow, csa, Dext, Dpipe, Dint, SurfAreaInt, SurfAreaExt, ThermalCond, Orient, Wind, TairK, HtcIn, HtcConv, HtcRad, HtcAll, Tdiff, TextK, tcalc)
+				If Math.Abs(R1) <= 0.001 * Math.Abs(Q1) + 0.001 Then Exit For
+				If R1 = R0 Then Exit For
+				Q2 = Q1 - R1 * (Q1 - Q0) / (R1 - R0)
+				Q0 = Q1
+				R0 = R1
+				Q1 = Q2
+			Next Iter
+			Total = Total + Q1
+			SumHtc = SumHtc + HtcAll
+			SumHtcIn = SumHtcIn + HtcIn
+			SumHtcConv = SumHtcConv + HtcConv
+			SumHtcRad = SumHtcRad + HtcRad
+			SumText = SumText + TextK
+		Next k
+
+		With lclSegres
+			.Htc = SumHtc / nElem
+			.HtcInt = SumHtcIn / nElem
+			.HtcConvExt = SumHtcConv / nElem
+			.HtcRadExt = SumHtcRad / nElem
+			.ExtTemperature = SumText / nElem - 273.16
+		End With
+
+		SurroundingsProfile = Total
 	End Function
 	Public Function clsUnitOp_Balance(ByRef LoopFlag As Boolean) As Short Implements IUnitOp.Balance
 		clsUnitOp_Balance = Balance(LoopFlag)

@@ -78,11 +78,109 @@ Partial Public Class clsSolver
     End Sub
 
     ''' <summary>
-    ''' Returns -2 if the solver is stopped during balancing, otherwise 0.
+    ''' Inner solve of the non-looped and forced convergent paths. Guess(0) is the split fraction
+    ''' given to the first tear node (its TearFactor) when there is one. Balance and pressure
+    ''' passes repeat, as property iterations, until the largest relative change of the pipe-end
+    ''' property pressures is below PresTolProperties percent or IterationsProperties is reached.
+    ''' ErrorOut is PenFact times the first tear node's pressure error, or 0 without a tear node;
+    ''' it is left at that value if the run is stopped.
     ''' </summary>
     Private Sub Inner_Convergant(ByRef Guess() As Double, ByRef ErrorOut As Double, ByVal PenFact As Double)
-        Throw New NotImplementedException("Inner_Convergant is written by the issue [SOLVER]")
+
+        On Error Resume Next
+
+        Dim TearNode As IUnitOp
+        Dim Iteration As Short
+        Dim Limit As Short
+        Dim Converged As Boolean
+
+        ErrorOut = 0
+        TearNode = Nothing
+        If Not TearNodes Is Nothing Then
+            If TearNodes.Count > 0 Then
+                TearNode = TearNodes(1)
+                TearNode.TearFactor = Guess(0)
+            End If
+        End If
+
+        Limit = IterationsProperties
+        If Limit < 1 Then Limit = 1
+        Converged = False
+
+        For Iteration = 1 To Limit
+            PropIter = Iteration
+            Cooperate()
+            If Not Active Then Exit Sub
+
+            If BalanceConvergant(0) = SolverStates.StoppedState Then Exit Sub
+            If Not Active Then Exit Sub
+
+            If Pressure_Convergant() = SolverStates.StoppedState Then Exit Sub
+            If Not Active Then Exit Sub
+
+            If 100 * UpdatePropertyPressures() < PresTolProperties Then
+                Converged = True
+                Exit For
+            End If
+        Next Iteration
+
+        ' Under the split search this runs once per outer iteration, so it only goes to the trace
+        ' there.
+        If TearNode Is Nothing Then
+            If Not Converged Then DiagnosticMessage("Properties Iteration Limit Reached", Enums.fntMsgType.fntWarning, 1, 1)
+        Else
+            If Not Converged Then TraceUpdate("Properties Iteration Limit Reached")
+            ErrorOut = PenFact * TearNode.Error_Renamed
+        End If
+
     End Sub
+
+    ''' <summary>
+    ''' Moves the property pressure of every calculated pipe end toward the pressure just
+    ''' calculated there, by the pipe's properties damping factor, and stores the relative
+    ''' difference found in lastPresError. Returns the largest difference; ends whose pressure is
+    ''' still unknown are skipped.
+    ''' </summary>
+    Private Function UpdatePropertyPressures() As Double
+
+        On Error Resume Next
+
+        Dim U As IUnitOp
+        Dim Pipe As clsPipe
+        Dim i As Short
+        Dim Pres As Double
+        Dim PresProp As Double
+        Dim Damper As Double
+        Dim Change As Double
+        Dim Largest As Double
+
+        Largest = 0
+        For Each U In CalcSeq
+            If U.ItemType = ObjectTypeConstants.ObjPipe Then
+                Pipe = CType(U, clsPipe)
+                Damper = modIface.DamperProperties(Pipe)
+                If Damper <= 0 Then Damper = 1
+                For i = 0 To 1
+                    Pres = Pipe.SegRes.Pres(i)
+                    PresProp = Pipe.SegRes.PresProp(i)
+                    If Pres <> -32767 And Pres <> 0 Then
+                        If PresProp = -32767 Then
+                            Change = 1
+                            Pipe.SegRes.PresProp(i) = Pres
+                        Else
+                            Change = System.Math.Abs((Pres - PresProp) / Pres)
+                            Pipe.SegRes.PresProp(i) = PresProp + Damper * (Pres - PresProp)
+                        End If
+                        Pipe.lastPresError(i) = Change
+                        If Change > Largest Then Largest = Change
+                    End If
+                Next i
+            End If
+        Next U
+
+        UpdatePropertyPressures = Largest
+
+    End Function
     Public Function BalanceConvergant(ByRef Inner As Integer) As Short
 
         On Error Resume Next

@@ -47,9 +47,123 @@ Partial Public Class clsSolver
 
     ' $ENCODE-END$
 
+    ''' <summary>
+    ''' Residuals of the looped solvers for the tear flows x (x(i) belongs to TearPipes(i + 1)).
+    ''' Each property iteration balances the network (NewLoopBalance under the simultaneous
+    ''' analyser without separators, otherwise BalanceLoop) and then solves the pressures with
+    ''' Pressure_Loop into a fresh TearNodeList. F(i) is the pressure error of the tear node that
+    ''' closes TearPipes(i + 1) plus the pressure penalty. A balance penalty fills every F(i) and
+    ''' sets NastyJacobian. F is left unchanged if the run is stopped. iter is not used.
+    ''' </summary>
     Private Sub InnerLoop(ByRef iter As Short, ByRef x() As Double, ByRef F() As Double)
-        Throw New NotImplementedException("InnerLoop is written by the issue [LOOPS]")
+
+        On Error Resume Next
+
+        Dim Status As Short
+        Dim Penalty As Double
+        Dim Iteration As Short
+        Dim Limit As Short
+        Dim i As Integer
+        Dim N As Integer
+        Dim U As IUnitOp
+        Dim Pipe As clsPipe
+        Dim Node As IUnitOp
+        Dim AtLimit As Boolean
+
+        N = TearPipes.Count
+        Limit = IterationsProperties
+        If Limit < 1 Then Limit = 1
+        AtLimit = True
+
+        For Iteration = 1 To Limit
+            PropIter = Iteration
+            Cooperate()
+            If Not Active Then Exit Sub
+
+            Penalty = 0
+            If LoopWithSeparators = False And LoopAnalyser = SolutionModes.ExtendedSolver Then
+                Status = NewLoopBalance(x, Penalty)
+            Else
+                Status = BalanceLoop(x, Penalty)
+            End If
+            If Status = SolverStates.StoppedState Or Not Active Then Exit Sub
+
+            If Status = -1 Then
+                NastyJacobian = True
+                For i = 0 To N - 1
+                    F(i) = Penalty
+                Next i
+                Exit Sub
+            End If
+
+            ' Pressures left from the previous pass must not let a unit calculate out of order.
+            For Each U In CalcSeq
+                If U.ItemType = ObjectTypeConstants.ObjPipe Then
+                    Pipe = CType(U, clsPipe)
+                    Pipe.SegRes.Pres(0) = -32767
+                    Pipe.SegRes.Pres(1) = -32767
+                End If
+            Next U
+
+            TearNodeList = New Collection
+            Status = Pressure_Loop(Penalty)
+            If Status = SolverStates.StoppedState Or Not Active Then Exit Sub
+            ' A pressure recycle leaves ends unsolved, so the properties are not updated from it.
+            If Status = SolverStates.IterateState Then
+                AtLimit = False
+                Exit For
+            End If
+
+            If 100 * UpdatePropertyPressures() < PresTolProperties Then
+                AtLimit = False
+                Exit For
+            End If
+        Next Iteration
+
+        If AtLimit Then TraceUpdate("Properties Iteration Limit Reached")
+
+        For i = 0 To N - 1
+            Node = LoopTearNode(i + 1)
+            If Node Is Nothing Then
+                F(i) = Penalty
+            Else
+                F(i) = Node.Error_Renamed + Penalty
+            End If
+        Next i
+
     End Sub
+
+    ''' <summary>
+    ''' The node whose pressure error closes TearPipes(Index): the analysed tear node TearNodes(Index)
+    ''' if the last pressure pass listed it in TearNodeList, else the first listed node attached to
+    ''' that tear pipe, else TearNodes(Index) as it stands.
+    ''' </summary>
+    Private Function LoopTearNode(ByVal Index As Integer) As IUnitOp
+
+        On Error Resume Next
+
+        Dim Analysed As IUnitOp
+        Dim Listed As IUnitOp
+        Dim TearPipe As IUnitOp
+        Dim k As Integer
+
+        Analysed = Nothing
+        If TearNodes.Count >= Index Then Analysed = TearNodes(Index)
+        TearPipe = TearPipes(Index)
+
+        For Each Listed In TearNodeList
+            If Listed Is Analysed Then Return Analysed
+        Next Listed
+
+        For Each Listed In TearNodeList
+            For k = 0 To Listed.ConCount - 1
+                If Listed.ConObject(k) Is TearPipe Then Return Listed
+            Next k
+        Next Listed
+
+        Return Analysed
+
+    End Function
     Public Function Pressure_Loop(ByRef Penalty As Double) As Short
 
         ' A runtime error resumes at the next statement, so an exception in one unit does not end

@@ -1008,8 +1008,15 @@ Partial Public Class clsVlv
         Return SourceData.Ignored
     End Function
 
+    ''' <summary>
+    ''' A source has no inputs: the first call after BalanceLoopDone is reset writes the attached
+    ''' pipe end as Balance does and returns True. Later calls return False.
+    ''' </summary>
     Public Function BalanceLoop(Optional ByVal Mode As Short = 0) As Boolean Implements IUnitOp.BalanceLoop
-        Throw New NotImplementedException("BalanceLoop is written by the issue [LOOPS]")
+        If BlDone Then Return False
+        If SourceCommon.SourceBalance(Me, True) <> 1 Then Return False
+        BlDone = True
+        Return True
     End Function
     Public Function clsUnitOp_Balance(ByRef LoopFlag As Boolean) As Short Implements IUnitOp.Balance
         Return Balance(LoopFlag)

@@ -549,8 +549,8 @@ static int solve_T(int pp, int EN, double P, const double *z, double spec, int i
     c.pp = pp; c.EN = EN; c.isS = isS; c.P = P; c.spec = spec; c.z = z;
     if (!(known(Tg) && Tg > TMIN && Tg < TMAX)) Tg = clampd(ig_T(z, P, spec, isS), 100.0, 2000.0);
     slope = cpig(z, Tg) / (isS ? Tg : 1.0);
-    if (!root_inc(fT, &c, Tg, slope, 1e-3 * Tg * (xtol < 1e-6 * Tg ? 1e-3 : 1.0), TMIN, TMAX,
-                  xtol, ftol, &T, &a, &b)) return 0;
+    if (!root_inc(fT, &c, Tg, slope, fmax(100.0 * xtol, 1e-6 * Tg), TMIN, TMAX, xtol, ftol, &T, &a, &b))
+        return 0;
     *s = c.s;                                      /* the state at T, the last point evaluated */
     st_tot(pp, EN, s, &H, &S, &V);
     r = (isS ? S : H) - spec;
