@@ -1661,7 +1661,8 @@ L0:
                 End If
                 MolWt = .Phase(e, 0).Composition.MolWt
                 .MolWt = MolWt
-                .MolarFlow = OutFlows(k)
+                ' Only the vapour leaves the drum.
+                .MolarFlow = OutFlows(k) * IIf(FlashOk, Ph(1).Fraction, 1.0#)
                 .MassFlow = .MolarFlow * MolWt
                 If Not RatedKnown Then
                     .RatedFlow = -32767.0#

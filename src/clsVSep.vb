@@ -1272,7 +1272,8 @@ L0:
             End If
             MolWt = .Phase(eOut, 0).Composition.MolWt
             .MolWt = MolWt
-            .MolarFlow = Direction * SrIn.MolarFlow
+            ' Only the vapour leaves the drum.
+            .MolarFlow = Direction * SrIn.MolarFlow * IIf(FlashOk, Ph(1).Fraction, 1.0#)
             .MassFlow = .MolarFlow * MolWt
             MassIn = SrIn.MolarFlow * MolWtIn
             If SrIn.RatedFlow = -32767.0# Then

@@ -792,10 +792,11 @@ EXPORT int PressureChoke(int pp, int EN, double ar, double ma, double p4, double
         ok = root_inc(fchoke, k, log(*Pr), 0.0, 0.02, log(1e-3), log(1e6), 1e-7, 1e-9, &u, &a, &b);
         if (ok && tighter) {                       /* refine on h = p4 - v^2/2 from that pressure */
             chk_t *k2 = malloc(sizeof *k2);
+            double u2;
             if (k2) {
                 *k2 = *k; k2->tight = 1;
-                if (root_inc(fchoke, k2, u, 0.0, 0.005, log(1e-3), log(1e6), 1e-9, 1e-10, &a, &b, &b)) {
-                    *k = *k2; u = a;
+                if (root_inc(fchoke, k2, u, 0.0, 0.005, log(1e-3), log(1e6), 1e-9, 1e-10, &u2, &a, &b)) {
+                    *k = *k2; u = u2;
                 }
                 free(k2);
             }
@@ -1092,26 +1093,24 @@ static int gas_out(tPipeResultsSimple *r, double p2, const pipe_t *p, double P1,
     return 1;
 }
 
-/* Isothermal gas: P1^2 - P2^2 = (P/rho) G^2 [f Le/D + K + 2 ln(P1/P2)], largest (subsonic) root.
+/* Isothermal gas: P1^2 - P2^2 = (P/rho) G^2 [f L/D + K + 2 ln(P1/P2)], largest (subsonic) root.
    When the isothermal choke pressure sqrt(P/rho) G exceeds p2 the pipe exit sits at it. */
+static double fiso(double P1, double P2, double cg, double fLD)
+{ return P1 * P1 - P2 * P2 - cg * (fLD + 2.0 * log(P1 / P2)); }
+
 static int iso_core(double p2, double c2, pipe_t *p, double elev, tPipeResultsSimple *r)
 {
-    double P2 = p2 * 1e5, cg = c2 * p->G * p->G, P2e = fmax(P2, sqrt(cg)), P1, F;
+    double cg = c2 * p->G * p->G, P2 = fmax(p2 * 1e5, sqrt(cg)), P1 = P2;
     int it;
-#define FISO(P) ((P) * (P) - P2e * P2e - cg * (p->fLD + 2.0 * log((P) / P2e)))
-    P1 = P2e;
-    if (FISO(P1) < 0) {
-        for (it = 0; it < 200 && FISO(P1) < 0; it++) P1 *= 2.0;
+    if (fiso(P1, P2, cg, p->fLD) < 0) {
+        for (it = 0; it < 200 && fiso(P1, P2, cg, p->fLD) < 0; it++) P1 *= 2.0;
         for (it = 0; it < 100; it++) {              /* Newton from the right on a convex function */
-            double step;
-            F = FISO(P1);
-            step = F / (2.0 * P1 - 2.0 * cg / P1);
+            double step = fiso(P1, P2, cg, p->fLD) / (2.0 * P1 - 2.0 * cg / P1);
             P1 -= step;
             if (fabs(step) < 1e-13 * P1) break;
         }
     }
-#undef FISO
-    return gas_out(r, p2, p, P1, P1 / c2, P2e / c2, elev);
+    return gas_out(r, p2, p, P1, P1 / c2, P2 / c2, elev);
 }
 
 EXPORT int IsoVapDp(int fm, double p2, double fl, tPipeProps *PI, tPipeProps *Po,
@@ -1251,8 +1250,8 @@ static double elem_dp(int PM, int Ff, const pipe_t *p, const node_t *a, const no
     return o->fr + o->fit + o->grav + o->acc;
 }
 
-/* Finds the static enthalpy of the known end: hs[EL], else any other set hs node, else a PT flash
-   at TS[EL] (C) when that is set (clsPipe passes all-zero Enths and Temps: then it fails). */
+/* The stream's enthalpy: hs[EL], else any other set hs node, else a PT flash at TS[EL] (C) when
+   that is set. clsPipe passes all-zero Enths and Temps today (spec 10.2): then this fails. */
 static int known_h(int VL, int EN, int EL, const double *hs, const double *TS, double P, const double *z, double *h)
 {
     int i;
@@ -1270,10 +1269,11 @@ static int known_h(int VL, int EN, int EL, const double *hs, const double *TS, d
 }
 
 /* Two-phase pipe drop, marched from the known node EL (ps[EL] = p2, bar) to node 0 over EL
-   elements, with a PH flash at every node on the adiabatic energy line (kinetic energy included).
-   PM 2-8 all use the homogeneous model except PM 5 (Lockhart-Martinelli friction) and PM 6 (no
-   acceleration); Beggs-Brill, Dukler and Orkiszewski holdups are not implemented (paynecorr and bo
-   are therefore not used). */
+   elements, with a PH flash at every node on the adiabatic energy line h + v^2/2 = hs (hs taken as
+   the conserved stagnation enthalpy). If the flow would be faster than sound at p2 the exit sits
+   at the choke pressure (the jump counts in dpF). PM 2-8 all use the homogeneous model except
+   PM 5 (Lockhart-Martinelli friction) and PM 6 (no acceleration); Beggs-Brill, Dukler and
+   Orkiszewski holdups are not implemented (paynecorr and bo are therefore not used). */
 EXPORT int NewTwoPhaseDp(int Ff, int PM, int EL, int nc, int VL, int EN, const tPipeDataSimple *pd,
                          tPipeResultsSimple *Pr, double fl, double *ps, double *hs, double *MO,
                          double *TS, double *vs, double TL, const tPhysPropTol *tol, int db,
@@ -1293,6 +1293,7 @@ EXPORT int NewTwoPhaseDp(int Ff, int PM, int EL, int nc, int VL, int EN, const t
     if (nc != NC || !pos(ps[EL]) || !load_z(MO, z) || !pipe_geom(fl, pd, &p) ||
         !known_h(VL, EN, EL, hs, TS, ps[EL], z, &h0) || !(nd = malloc((EL + 1) * sizeof *nd))) {
         res_fail(Pr, ps[EL]);
+        for (i = 0; i <= EL; i++) { if (TS) TS[i] = UNK; if (vs) vs[i] = 0.0; }
         TRACE(db, "NewTwoPhaseDp: missing input (props open, composition, geometry or enthalpy)\n");
         return 0;
     }
