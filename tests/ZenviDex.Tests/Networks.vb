@@ -81,6 +81,8 @@ Public Module Networks
     Public Function GasTree(host As ICallBack) As ZenviDex.Application
         Dim app As New ZenviDex.Application
         app.SetSolverCallback(host)
+        app.PreferencesRef.SetInputData(New FNetActXPrefInputData With {
+            .ViewPhaseProperties = 1, .DefaultCsRoughness = 0.0457, .DefaultSsRoughness = 0.0457, .AutoFlashSources = 1})
         AddHydrocarbons(app)
         For i = 1 To 9
             app.Pipes.Add("P" & i)

@@ -1,0 +1,94 @@
+Imports Xunit
+Imports ZenviDex
+Imports ZenviDex.Enums
+
+''' <summary>
+''' Rating a tree network behind the licence check: runs start through modGlobal.Solver.StartMe,
+''' the code behind ISolver.Start.
+''' </summary>
+Public Class SolverTests
+
+    Private Shared Function Rate(app As ZenviDex.Application, scenario As String) As Boolean
+        app.Scenarios.ActiveByName = scenario
+        modGlobal.Solver.StartMe(False, True)
+        Return Not app.Scenarios.Active.ScenarioRef.Dirty
+    End Function
+
+    ''' <summary>A gas tree in two scenarios, the second with twice the flow from PSV1.</summary>
+    Private Shared Function RatedTree(host As RecordingCallBack) As ZenviDex.Application
+        Dim app = GasTree(host)
+        app.Scenarios.Add("Fire")
+        app.Scenarios.ActiveByName = "Fire"
+        app.ReliefValves.Item("PSV1").SetInputData(Source(40000, 12, 60, 0.85, 0.1, 0.05, 0))
+        Assert.True(Rate(app, "Default Scenario"))
+        Assert.True(Rate(app, "Fire"))
+        Return app
+    End Function
+
+    Private Class PipeEnds
+        Public Mass, P0, P1 As Double
+    End Class
+
+    Private Shared Function Read(app As ZenviDex.Application, scenario As String) As Dictionary(Of Integer, PipeEnds)
+        Dim d As New Dictionary(Of Integer, PipeEnds)
+        For i = 1 To 9
+            Dim p = app.Pipes.Item("P" & i)
+            p.PreGetResultInitialize(scenario)
+            d(i) = New PipeEnds With {.Mass = p.MassFlow, .P0 = p.PresStatic(0), .P1 = p.PresStatic(1)}
+            For e = 0 To 1
+                Dim sonic = p.PipeRef.SegRes.SpeedOfSound(e)
+                Assert.InRange(sonic, 300, 600)
+                Assert.InRange(p.MachNo(e) / (p.Velocity(e) / sonic), 0.98, 1.02)
+                Assert.Equal(p.DensityOverAll(e) * p.Velocity(e) ^ 2, p.RhoV2(e), 3)
+            Next
+            p.PostGetResultCleanUp()
+        Next
+        Return d
+    End Function
+
+    <Fact>
+    Public Sub RatesAGasTreeConservingFlowAndLosingPressureAlongTheFlow()
+        Dim host As New RecordingCallBack
+        Dim app = RatedTree(host)
+        Dim before As Dictionary(Of Integer, PipeEnds) = Nothing
+        For Each scenario In {"Default Scenario", "Fire"}
+            Dim r = Read(app, scenario)
+            ' Mass at the tee, the connector, the orifice, the bleed (10 % taken off) and the drum HS.
+            Assert.Equal(r(1).Mass + r(2).Mass, r(3).Mass, 3)
+            Assert.Equal(r(3).Mass, r(4).Mass, 3)
+            Assert.Equal(r(4).Mass, r(5).Mass, 3)
+            Assert.Equal(0.9 * r(5).Mass, r(6).Mass, 3)
+            Assert.Equal(r(6).Mass, r(7).Mass, 3)
+            Assert.Equal(r(7).Mass + r(8).Mass, r(9).Mass, 3)
+            ' Pressure falls along each pipe and across each node to the tip's back pressure.
+            For i = 1 To 9
+                Assert.True(r(i).P0 > r(i).P1, "pipe P" & i)
+            Next
+            For Each link In {({1, 3}), ({2, 3}), ({3, 4}), ({4, 5}), ({5, 6}), ({6, 7}), ({7, 9}), ({8, 9})}
+                Assert.True(r(link(0)).P1 >= r(link(1)).P0, "node after P" & link(0))
+            Next
+            Assert.True(r(9).P1 >= modGlobal.Solver.AtmosphericPressure - 0.000001)
+            If before IsNot Nothing Then
+                Assert.True(r(1).Mass > before(1).Mass)
+                Assert.True(r(1).P0 > before(1).P0)
+            End If
+            before = r
+
+            ' The valves report the conditions at their outlet flange.
+            Dim psv = app.ReliefValves.Item("PSV1")
+            psv.PreGetResultInitialize(scenario)
+            Assert.Equal(r(1).P0, psv.PsvResult().PresStaticOutLet, 3)
+            Assert.InRange(psv.PsvResult().TempOutLet, 0, 60)
+            Dim cv = app.ControlValves.Item("CV")
+            cv.PreGetResultInitialize(scenario)
+            Assert.InRange(cv.VlvResult().PresStaticOutLet, r(8).P0 - 0.1, r(8).P0 + 0.1)
+            If scenario = "Fire" Then
+                ' The drums hold the body conditions of the last run.
+                Assert.InRange(app.VerticalSeparators.Item("VS").VsepResult().BodyPressure, r(7).P0, r(6).P1)
+                Assert.InRange(app.HorizontalSeparators.Item("HS").HsepResult().BodyPressure, r(9).P0, r(7).P1)
+            End If
+        Next
+        Assert.Equal(fntEngineStatus.fntHasNoError, app.Solver.EngineStatus())
+    End Sub
+
+End Class
