@@ -91,4 +91,46 @@ Public Class SolverTests
         Assert.Equal(fntEngineStatus.fntHasNoError, app.Solver.EngineStatus())
     End Sub
 
+    <Fact>
+    Public Sub ResultsAreReadPerScenarioThroughTheResultObjects()
+        Dim host As New RecordingCallBack
+        Dim app = RatedTree(host)
+        Dim pipe = app.Pipes.Item("P3")
+        Dim flows As New List(Of Double)
+        For Each scenario In {"Default Scenario", "Fire"}
+            pipe.PreGetResultInitialize(scenario)
+            Assert.True(pipe.hasResult())
+            Dim rec = pipe.PipeResult()
+            flows.Add(rec.MassFlow)
+            Assert.Equal(pipe.MassFlow, rec.MassFlow)
+            Assert.Equal(pipe.dpF, rec.dpF)
+            Assert.True(rec.dpF > 0)
+            For e = 0 To 1
+                Assert.Equal(pipe.PresStatic(e), rec.EndResults(e).PresStatic)
+                Assert.Equal(pipe.Velocity(e), rec.EndResults(e).Velocity)
+                Assert.Equal(pipe.Temperature(e), rec.EndResults(e).Temperature)
+                Assert.Equal(1.0, rec.EndResults(e).VapourFraction)
+                ' With ViewPhaseProperties 1 the vapour phase is kept, with its own composition.
+                Assert.True(pipe.hasPhaseResult(e, 1))
+                Assert.Equal(pipe.DensityOverAll(e), pipe.density(e, 1), 6)
+                Assert.Equal(1.0, pipe.PhaseComposition(e, 1).Sum(), 6)
+                Assert.Equal(pipe.MolWtOverAll, pipe.MolWt(e, 1), 3)
+            Next
+            pipe.PostGetResultCleanUp()
+            Assert.False(pipe.hasResult())
+            Assert.Equal(Unknown, pipe.PresStatic(0))
+
+            Dim psv = app.ReliefValves.Item("PSV2")
+            psv.PreGetResultInitialize(scenario)
+            Assert.Equal(psv.PresStaticOutLet, psv.PsvResult().PresStaticOutLet)
+            Assert.Equal(psv.VelocityOutlet, psv.PsvResult().VelocityOutlet)
+            Assert.True(psv.PsvResult().SonicVelocityOutlet > psv.PsvResult().VelocityOutlet)
+        Next
+        Assert.True(flows(1) > flows(0))
+        Dim hs = app.HorizontalSeparators.Item("HS")
+        Assert.Equal(hs.BodyTemperature, hs.HsepResult().BodyTemperature)
+        Assert.True(hs.HsepResult().BodyDensity > 0)
+        Assert.Equal(fntEngineStatus.fntHasNoError, app.Solver.EngineStatus())
+    End Sub
+
 End Class
