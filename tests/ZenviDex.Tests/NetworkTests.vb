@@ -172,4 +172,62 @@ Public Class NetworkTests
         Assert.Contains(host.Messages, Function(m) m.Contains("Loop Iterations  Limit = 77"))
     End Sub
 
+    <Fact>
+    Public Sub ItemDataReachesTheEngineAndShapesItsResults()
+        Dim host As New RecordingCallBack
+        Dim app = GasTree(host)
+        app.VerticalSeparators.Item("VS").SetInputData(New FNetActXVertSepInputData With {
+            .Name = "VS", .Diameter = 1500, .LossMethod = 1, .SwageTwoPhase = 1, .SwageMethod = 1,
+            .SwageCompressibleTransition = 10, .NoVapCompBasis = fntCompBasis.fntMoles, .NoVapCompValues = {0, 0, 1, 1}})
+        app.HorizontalSeparators.Item("HS").SetInputData(New FNetActXHorSepInputData With {
+            .Name = "HS", .Diameter = 1800, .LiquidLevel = 900, .LossMethod = 1, .SwageTwoPhase = 1, .SwageMethod = 1,
+            .SwageCompressibleTransition = 10, .NoVapCompBasis = fntCompBasis.fntMass, .NoVapCompValues = {1, 0, 0, 0}})
+        Dim vs As clsVSep = app.VerticalSeparators.Item("VS").VsepRef
+        Assert.Equal({0, 0, 0.5, 0.5}, vs.NoVapourComposition.FractionArray)
+        Assert.Equal(1, app.HorizontalSeparators.Item("HS").HsepRef.NoVapourComposition.Basis)
+
+        ' Each source in the active scenario has its flow, pressure and normalised composition.
+        Dim cv As clsSourceData = app.ControlValves.Item("CV").VlvRef.SourceData
+        Assert.Equal({5000.0, 8.0, 1.0}, {cv.MassFlow, cv.PresIn, cv.Composition(1)})
+        Assert.Equal(16.043, cv.MolWt, 3)
+
+        modGlobal.Solver.StartMe(False, True)
+        Dim Area = Function(mm As Double) Math.PI / 4 * (mm / 1000) ^ 2
+        ' The flange and the drum sizes give the velocities there.
+        Dim psv = app.ReliefValves.Item("PSV1")
+        psv.PreGetResultInitialize("Default Scenario")
+        Dim flange = psv.PsvResult()
+        Assert.Equal(20000 / 3600 / flange.DensityOutlet / Area(154.05), flange.VelocityOutlet, 1)
+        Dim p6 = app.Pipes.Item("P6")
+        p6.PreGetResultInitialize("Default Scenario")
+        Dim body = app.VerticalSeparators.Item("VS").VsepResult()
+        Assert.Equal(p6.MassFlow / 3600 / body.BodyDensity / Area(1500), body.BodyVelocity, 2)
+        ' The inlet line of PSV2 loses pressure.
+        Dim psv2 = app.ReliefValves.Item("PSV2")
+        psv2.PreGetResultInitialize("Default Scenario")
+        Assert.True(psv2.InletLineResult().StaticInletPipePresDrop > 0)
+    End Sub
+
+    <Fact>
+    Public Sub RatingAnInletLineGivesDropsThatGrowWithTheFlow()
+        Dim app As New ZenviDex.Application
+        AddHydrocarbons(app)
+        app.ReliefValves.Add("PSV")
+        SetReliefValve(app, "PSV", 102.26, InletPipe(3, 102.26), InletPipe(2, 102.26))
+        Dim psv = app.ReliefValves.Item("PSV")
+        Dim drops As New List(Of tInletLineDp)
+        For Each flow In {10000, 20000}
+            psv.SetInputData(Source(flow, 12, 60, 0.85, 0.1, 0.05, 0))
+            psv.RateInletLine()
+            psv.PreGetResultInitialize("Default Scenario")
+            drops.Add(psv.InletLineResult())
+        Next
+        For Each d In drops
+            Assert.True(d.StaticInletPipePresDrop > 0)
+            Assert.True(d.TotalInletPipePresDrop > d.StaticInletPipePresDrop)
+        Next
+        Assert.True(drops(1).StaticInletPipePresDrop > 2 * drops(0).StaticInletPipePresDrop)
+        Assert.True(drops(1).TotalInletPipePresDrop > 2 * drops(0).TotalInletPipePresDrop)
+    End Sub
+
 End Class
