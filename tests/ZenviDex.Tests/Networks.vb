@@ -41,6 +41,17 @@ Public Module Networks
         app.Pipes.Item(name).SetInputData(d)
     End Sub
 
+    ''' <summary>Solver settings as the engine starts with them; a test changes what it needs.</summary>
+    Public Function Settings() As FNetActXSolverInputData
+        Return New FNetActXSolverInputData With {
+            .AmbientTemperature = 15, .AtmosphericPressure = 1.01325, .WindSpeed = 10, .MaxSystemVelocity = 1000,
+            .IgnoreSepKineticEnergy = 1, .CheckChokedFlow = 1, .VLESourceOutletTemp = 1, .EnthalpySourceOutletTemp = 1,
+            .Elements = 10, .FrictionFactorMethod = 1, .PressureTolProperty = 0.0001, .PressureTolUnitOp = 0.001,
+            .PressureTolLoop = 0.01, .LoopMassTolerance = 1, .PropIterationLimit = 25, .LoopIterationLimit = 500,
+            .DamperProps = 1, .DamperLoops = 1, .StructuralAnalyser = 1, .InitialPressure = 1.01325,
+            .LengthMultiplier = 1, .IterationsInitVel = 10}
+    End Function
+
     ''' <summary>A source record: mass flow (kg/h), relief pressure (bar), temperature (C), moles.</summary>
     Public Function Source(massFlow As Double, reliefPressure As Double, temperature As Double, ParamArray moles() As Double) As FNetActXSourceInputData
         Return New FNetActXSourceInputData With {
