@@ -133,4 +133,34 @@ Public Class SolverTests
         Assert.Equal(fntEngineStatus.fntHasNoError, app.Solver.EngineStatus())
     End Sub
 
+    <Fact>
+    Public Sub ReportsAChokeInsideANodeAndTheSoundPowerDownstream()
+        Dim host As New RecordingCallBack
+        Dim app = GasTree(host)
+        Dim settings = Networks.Settings()
+        settings.CheckChokedFlow = 1
+        settings.EnableAIVCalculation = True
+        app.Solver.SetInputData(settings)
+        ' An orifice far smaller than its pipes chokes the whole flow.
+        app.OrificePlates.Item("OP").SetInputData(New FNetActXOrificeInputData With {
+            .Name = "OP", .Diameter = 90, .UpstreamDiameterRatio = Unknown, .DownstreamDiameterRatio = Unknown,
+            .LossMethod = 1, .SwageTwoPhase = 1, .SwageMethod = 1, .SwageCompressibleTrans = 10, .CustomAIVAttenuation = Unknown})
+        Assert.True(Rate(app, "Default Scenario"))
+        Dim choke = Assert.Single(app.Solver.GetAllInvisibleChokeResults())
+        Assert.Equal("OP", choke.ChokeUnitOp)
+        Assert.Contains(host.Messages, Function(m) m.Contains("Choked Flow detected inside the following node: OP"))
+        Dim p4 = app.Pipes.Item("P4"), p5 = app.Pipes.Item("P5")
+        p4.PreGetResultInitialize("Default Scenario")
+        p5.PreGetResultInitialize("Default Scenario")
+        ' The flow through the orifice is held at the speed of sound, and the pressure falls across it.
+        Assert.InRange(choke.ChokeVelocity / p5.PipeRef.SegRes.SpeedOfSound(0), 0.9, 1.1)
+        Assert.InRange(choke.ChokePressure, p5.PresStatic(0), p4.PresStatic(1))
+        ' The choked orifice is the loudest source: the sound power after it exceeds that before it and
+        ' decays along the pipe.
+        Dim spl = p5.PipeResult().EndResults
+        Assert.InRange(spl(0).SPL, 100, 200)
+        Assert.True(spl(1).SPL < spl(0).SPL)
+        Assert.True(p4.PipeResult().EndResults(1).SPL < spl(0).SPL)
+    End Sub
+
 End Class
