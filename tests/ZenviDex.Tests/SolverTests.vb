@@ -163,4 +163,30 @@ Public Class SolverTests
         Assert.True(p4.PipeResult().EndResults(1).SPL < spl(0).SPL)
     End Sub
 
+    <Fact>
+    Public Sub DesignAndDebottleneckModesRunOnlyThePipePreAndPostCalculation()
+        Dim host As New RecordingCallBack
+        Dim app = GasTree(host)
+        Dim settings = Networks.Settings()
+        Dim pipe = app.Pipes.Item("P1")
+        For Each mode In {fntCalcMode.fntDesign, fntCalcMode.fntDebottleneck, fntCalcMode.fntRate}
+            settings.CalculationMode = mode
+            app.Solver.SetInputData(settings)
+            Dim rated = Rate(app, "Default Scenario")
+            pipe.PreGetResultInitialize("Default Scenario")
+            Dim design = pipe.PipeResultForDesign()
+            ' The sources are flashed in every mode; only rating gives the pipes their results.
+            Assert.NotEqual(Unknown, app.ReliefValves.Item("PSV1").PsvRef.SourceData.Enthalpy)
+            Assert.Equal(mode = fntCalcMode.fntRate, rated)
+            If mode = fntCalcMode.fntRate Then
+                Assert.Equal(20000, design.MassFlow, 3)
+                Assert.Equal(pipe.PresStatic(0), design.EndResults(0).PresStatic)
+            Else
+                Assert.Equal(Unknown, design.MassFlow)
+                Assert.Equal(Unknown, design.EndResults(0).PresStatic)
+            End If
+            Assert.False(app.Solver.IsActive)
+        Next
+    End Sub
+
 End Class
