@@ -9,9 +9,12 @@ Public Class RecordingCallBack
     Public ReadOnly Messages As New List(Of String)
     Public ReadOnly Statuses As New List(Of String)
     Public ReadOnly Traces As New List(Of String)
+    ''' <summary>What the host does on each status line, as a user watching the run might.</summary>
+    Public OnStatus As Action(Of String)
 
     Public Sub StatusUpdate(ByRef Panel As Short, ByRef Msg As String) Implements ICallBack.StatusUpdate
         Statuses.Add(Msg)
+        If OnStatus IsNot Nothing Then OnStatus(Msg)
     End Sub
 
     Public Sub MessageUpdate(ByRef MsgType As Short, ByRef MsgCategory As String, ByRef Msg As String) Implements ICallBack.MessageUpdate

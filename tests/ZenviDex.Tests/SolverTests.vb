@@ -189,4 +189,31 @@ Public Class SolverTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub ARunIsWatchedHaltedAndRestartedAfterClearingTheProperties()
+        Dim host As New RecordingCallBack
+        Dim app = GasTree(host)
+        Dim seenActive = False
+        host.OnStatus = Sub(m) seenActive = seenActive Or app.Solver.IsActive
+        Assert.True(Rate(app, "Default Scenario"))
+        Assert.True(seenActive)
+        Assert.False(app.Solver.IsActive)
+
+        ' The user stops the run when it reaches the first pressure calculation.
+        app.DirtyAllScenarios()
+        host.OnStatus = Sub(m) If m.StartsWith("P :") Then app.Solver.Halt()
+        Rate(app, "Default Scenario")
+        Assert.False(app.Solver.IsActive)
+        Assert.Equal(fntEngineStatus.fntHasError, app.Solver.EngineStatus())
+        Assert.Contains(host.Messages, Function(m) m.Contains("Calculation Aborted By User"))
+
+        host.OnStatus = Nothing
+        app.Solver.ClearProps()
+        Assert.True(Rate(app, "Default Scenario"))
+        Assert.Equal(fntEngineStatus.fntHasNoError, app.Solver.EngineStatus())
+        Dim pipe = app.Pipes.Item("P9")
+        pipe.PreGetResultInitialize("Default Scenario")
+        Assert.Equal(32000, pipe.MassFlow, 3)
+    End Sub
+
 End Class
