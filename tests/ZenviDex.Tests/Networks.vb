@@ -29,9 +29,9 @@ Public Module Networks
         AddComponent(app, 4, "n-Hexane", 86.18, 341.88, 664, 507.6, 30.25, 0.301)
     End Sub
 
-    Public Sub SetPipe(app As ZenviDex.Application, name As String, length As Double, internalDiameter As Double)
+    Public Sub SetPipe(app As ZenviDex.Application, name As String, length As Double, internalDiameter As Double, Optional tailPipe As Short = 0)
         Dim d As New FNetActXPipeInputData With {
-            .Name = name, .Length = length, .Roughness = 0.0457, .ThermalConductivity = 45, .NominalDiameter = "",
+            .Name = name, .IsTailpipe = tailPipe, .Length = length, .Roughness = 0.0457, .ThermalConductivity = 45, .NominalDiameter = "",
             .Schedule = "", .InternalDiameter = internalDiameter, .WallThickness = 7.11, .CustomAIVAttenuation = Unknown,
             .LengthMultiplier = Unknown, .FittingRoughness = 0.0457, .AmbientTemperature = Unknown,
             .ExternalMediumVelocity = Unknown, .Emissivity = 0.9, .InsulationDescription = "", .InsulationThermCond = 0.04,
