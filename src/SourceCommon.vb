@@ -334,6 +334,11 @@ ErrorHandler:
         End If
 
     End Function
+
+    ''' <summary>
+    ''' Seeds the test flow at the attached pipe end once. It returns True only when it sets a
+    ''' value, and an already-seeded end is left alone.
+    ''' </summary>
     Public Function SourceTestBalanceConvergant(ByRef obj As IUnitOp) As Boolean
 
         On Error Resume Next

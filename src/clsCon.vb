@@ -1305,28 +1305,10 @@ Partial Public Class clsCon
     ''' </summary>
     Public Function Balance(ByRef LoopSys As Boolean) As Short
         On Error GoTo L0
-        Dim iIn, i As Integer
-        Dim sr As clsSegRes
+        Dim iIn As Integer
 
         Balance = 0
-        iIn = -1
-        If LoopSys Then
-            For i = 0 To 1
-                With lclConnections(i)
-                    If .Con IsNot Nothing Then
-                        sr = .Con.SegRes
-                        If (.Idx = 1 And sr.MolarFlow >= 0) Or (.Idx = 0 And sr.MolarFlow <= 0 And sr.MolarFlow <> -32767.0#) Then
-                            If sr.Phase(.Idx, 0).Composition(1) <> -32767.0# Or Solver.HeatBalIter > 1 Then
-                                iIn = i
-                                Exit For
-                            End If
-                        End If
-                    End If
-                End With
-            Next i
-        ElseIf BalEnd = 0 Or BalEnd = 1 Then
-            iIn = 1 - BalEnd
-        End If
+        iIn = BalanceInlet(lclConnections, BalEnd, LoopSys)
         If iIn = -1 Then Exit Function
 
         StatusUpdate(0, "B : " & ViewName)
@@ -1345,31 +1327,13 @@ L0:
     ''' </summary>
     Public Function BalanceLoop(Optional ByVal Mode As Short = 0) As Boolean Implements IUnitOp.BalanceLoop
         On Error GoTo L0
-        Dim i, iIn, nIn, nOut As Integer
-        Dim Pipe As clsPipe
+        Dim iIn As Integer
 
         BalanceLoop = False
         If BlDone Then Exit Function
 
-        iIn = -1
-        nIn = 0
-        nOut = 0
-        For i = 0 To 1
-            With lclConnections(i)
-                If .Con IsNot Nothing Then
-                    Pipe = .Con
-                    If Pipe.CanCalc Then
-                        If Pipe.BalanceLoopDone = -1 AndAlso ((.Idx = 1 And Pipe.SegRes.MolarFlow >= 0) Or (.Idx = 0 And Pipe.SegRes.MolarFlow < 0 And Pipe.SegRes.MolarFlow <> -32767.0#)) Then
-                            nIn = nIn + 1
-                            iIn = i
-                        ElseIf Pipe.BalanceLoopDone = 0 AndAlso ((.Idx = 0 And Pipe.SegRes.TestFlow(0) >= 0) Or (.Idx = 1 And Pipe.SegRes.TestFlow(0) < 0 And Pipe.SegRes.TestFlow(0) <> -32767.0#)) Then
-                            nOut = nOut + 1
-                        End If
-                    End If
-                End If
-            End With
-        Next i
-        If nIn <> 1 Or nOut <> 1 Then Exit Function
+        iIn = BalanceLoopInlet(lclConnections)
+        If iIn = -1 Then Exit Function
 
         StatusUpdate(0, "B : " & ViewName)
         If Not PassStream(iIn) Then Exit Function

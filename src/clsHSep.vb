@@ -1568,8 +1568,8 @@ L0:
 
     ''' <summary>
     ''' Mixes the streams entering at InSlots, flashes the mixture at PresBody for TempBody and
-    ''' writes its vapour onto the pipe ends at OutSlots with the molar flows OutFlows (signed along
-    ''' each pipe). The mass and rated flows follow the vapour molar weight. Without vapour the
+    ''' writes its vapour onto the pipe ends at OutSlots with the vapour share of the molar flows
+    ''' OutFlows (signed along each pipe). The mass and rated flows follow the vapour molar weight. Without vapour the
     ''' outlets take NoVapourComposition at TempBody, and VapourInOutlet is False. If the body flash
     ''' fails, the whole mixture passes on. Returns False, writing nothing, while an inlet is unknown.
     ''' </summary>

@@ -181,6 +181,9 @@ Partial Public Class clsSolver
         UpdatePropertyPressures = Largest
 
     End Function
+    ''' <summary>
+    ''' Returns -2 if the solver is stopped during balancing, otherwise 0.
+    ''' </summary>
     Public Function BalanceConvergant(ByRef Inner As Integer) As Short
 
         On Error Resume Next

@@ -463,9 +463,6 @@ Module modIface
 
     End Sub
     ''' <summary>
-    ''' Returns the lowest free slot, or unknown when every slot is in use or ConCount is 0.
-    ''' </summary>
-    ''' <summary>
     ''' Links slot Index of Owner to slot ItemIndex of Item, on both sides: each slot holds the
     ''' other object and the other's slot number.
     ''' </summary>
@@ -498,6 +495,66 @@ Module modIface
         Next ConNo
 
     End Sub
+    ''' <summary>
+    ''' Inlet slot of a two-port node for its sequential balance, or -1 while none is known. With
+    ''' LoopSys it is the end whose flow runs into the node (end 1 of a pipe with flow >= 0, end 0
+    ''' with flow <= 0) and whose composition is set; otherwise it is the end opposite BalEnd.
+    ''' </summary>
+    Public Function BalanceInlet(ByRef Connections() As tObjConn, ByVal BalEnd As Integer, ByVal LoopSys As Boolean) As Integer
+        Dim i As Integer
+        Dim sr As clsSegRes
+
+        On Error Resume Next
+        BalanceInlet = -1
+        If Not LoopSys Then
+            If BalEnd = 0 Or BalEnd = 1 Then BalanceInlet = 1 - BalEnd
+            Exit Function
+        End If
+        For i = 0 To 1
+            With Connections(i)
+                If .Con IsNot Nothing Then
+                    sr = .Con.SegRes
+                    If (.Idx = 1 And sr.MolarFlow >= 0) Or (.Idx = 0 And sr.MolarFlow <= 0 And sr.MolarFlow <> unknown) Then
+                        If sr.Phase(.Idx, 0).Composition(1) <> unknown Or Solver.HeatBalIter > 1 Then
+                            BalanceInlet = i
+                            Exit Function
+                        End If
+                    End If
+                End If
+            End With
+        Next i
+    End Function
+    ''' <summary>
+    ''' Inlet slot of a two-port node for the loop-mode balance, or -1 until the node is ready:
+    ''' its inlet pipe (flow into the node) has balanced and its outlet pipe (trial flow out of it)
+    ''' has not.
+    ''' </summary>
+    Public Function BalanceLoopInlet(ByRef Connections() As tObjConn) As Integer
+        Dim i, nIn, nOut As Integer
+        Dim Pipe As clsPipe
+
+        On Error Resume Next
+        BalanceLoopInlet = -1
+        For i = 0 To 1
+            With Connections(i)
+                If .Con IsNot Nothing Then
+                    Pipe = .Con
+                    If Pipe.CanCalc Then
+                        If Pipe.BalanceLoopDone = -1 AndAlso ((.Idx = 1 And Pipe.SegRes.MolarFlow >= 0) Or (.Idx = 0 And Pipe.SegRes.MolarFlow < 0 And Pipe.SegRes.MolarFlow <> unknown)) Then
+                            nIn = nIn + 1
+                            BalanceLoopInlet = i
+                        ElseIf Pipe.BalanceLoopDone = 0 AndAlso ((.Idx = 0 And Pipe.SegRes.TestFlow(0) >= 0) Or (.Idx = 1 And Pipe.SegRes.TestFlow(0) < 0 And Pipe.SegRes.TestFlow(0) <> unknown)) Then
+                            nOut = nOut + 1
+                        End If
+                    End If
+                End If
+            End With
+        Next i
+        If nIn <> 1 Or nOut <> 1 Then BalanceLoopInlet = -1
+    End Function
+    ''' <summary>
+    ''' Returns the lowest free slot, or unknown when every slot is in use or ConCount is 0.
+    ''' </summary>
     Public Function ConFirstFree(ByRef ConCount As Integer, ByRef Connections() As tObjConn) As Integer
 
         Dim No As Short
