@@ -250,8 +250,8 @@ Partial Public Class clsSolver
     End Sub
     ''' <summary>
     ''' Runs one scenario, selected by zero-based Index. It returns False when loop analysis failed,
-    ''' there is no flowing source, the forced loop shape is unsupported, or KO drums sit in a
-    ''' multiphase loop.
+    ''' there is no flowing source, the forced loop shape is unsupported, KO drums sit in a
+    ''' multiphase loop, the solve did not converge, or the run was stopped.
     ''' </summary>
     Private Function RateIndexedScenario(ByRef Index As Integer, ByRef DoPost As Boolean, Optional ByRef Save As Boolean = False) As Boolean
 
@@ -461,6 +461,7 @@ Partial Public Class clsSolver
 
                 Dim SolverName As String = GetFrameworkCurrentScenarioName()
                 If Conver = False Then
+                    RateIndexedScenario = False
                     mEngineStatus = Enums.fntEngineStatus.fntHasError
                     MessageUpdate(0, "Solver", "Scenario: " & SolverName & " Failed To Converge")
                 End If
@@ -517,6 +518,7 @@ Partial Public Class clsSolver
                 ' If the run was deactivated during the solve, partial results are erased rather
                 ' than left on the scenario.
                 If Active = False Then
+                    RateIndexedScenario = False
                     EraseResults()
                 Else
 

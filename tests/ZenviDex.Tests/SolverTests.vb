@@ -202,7 +202,7 @@ Public Class SolverTests
         ' The user stops the run when it reaches the first pressure calculation.
         app.DirtyAllScenarios()
         host.OnStatus = Sub(m) If m.StartsWith("P :") Then app.Solver.Halt()
-        Rate(app, "Default Scenario")
+        Assert.False(Rate(app, "Default Scenario"))
         Assert.False(app.Solver.IsActive)
         Assert.Equal(fntEngineStatus.fntHasError, app.Solver.EngineStatus())
         Assert.Contains(host.Messages, Function(m) m.Contains("Calculation Aborted By User"))
