@@ -131,14 +131,21 @@ Public Class NetworkTests
     <Fact>
     Public Sub ScenariosAreAddedClonedActivatedAndDeleted()
         Dim app As New ZenviDex.Application
+        AddHydrocarbons(app)
+        app.ReliefValves.Add("PSV")
+        app.ReliefValves.Item("PSV").SetInputData(Source(1000, 5, 20, 1, 0, 0, 0))
         app.Scenarios.Add("Fire")
         app.Scenarios.Add("", 2)
         Assert.Equal(3S, app.Scenarios.Count)
         Assert.Equal("Scenario 1", app.Scenarios.ItemByIndex(3).ScenarioRef.itemName)
         app.Scenarios.ActiveByName = "fire"
         Assert.Equal("Fire", app.Scenarios.Active.ScenarioRef.itemName)
+        app.ReliefValves.Item("PSV").SetInputData(Source(9000, 5, 20, 1, 0, 0, 0))
         app.Scenarios.ActiveByIndex = 3
         Assert.Equal("Scenario 1", app.Scenarios.Active.ScenarioRef.itemName)
+        ' Each scenario keeps the source data it was given or cloned.
+        Dim flows = From i In Enumerable.Range(1, 3) Select Scenarios(i).SourceDataOnKey("#PSV").MassFlow
+        Assert.Equal({1000.0, 9000.0, 1000.0}, flows)
 
         app.Scenarios.Delete("Fire")
         Assert.Equal(2S, app.Scenarios.Count)
