@@ -211,7 +211,6 @@ SubError:
     ''' inlet pipes.
     ''' </summary>
     Public Sub SetInputData(ByRef valveData As FNetActXControlVlvInputData)
-        Dim tmpPipe As clsInletPipe
         Dim i As Integer
         SetName(valveData.Name)
         myVlv.Location = valveData.Location
@@ -220,19 +219,7 @@ SubError:
         ' Pipes past the third are dropped by AddInletPipe.
         myVlv.ClearInletPipes()
         For i = 0 To valveData.InletPipesCount - 1
-            tmpPipe = New clsInletPipe
-            With valveData.InletPipes(i)
-                tmpPipe.Length = .PipeLength
-                tmpPipe.Elevation = .PipeElevation
-                tmpPipe.Nominal = .PipeNominalDiameter
-                tmpPipe.Schedule = Trim(.PipeSchedule)
-                tmpPipe.Internal = .PipeIntDiameter
-                tmpPipe.Material = .PipeMaterial
-                tmpPipe.Roughness = .PipeRoughness
-                tmpPipe.Kmultiply = .PipeFittingLossMult
-                tmpPipe.Koffset = .PipeFittingLossOff
-            End With
-            myVlv.AddInletPipe(tmpPipe)
+            myVlv.AddInletPipe(NewInletPipe(valveData.InletPipes(i)))
         Next
         Scenarios.DirtyAll(True, Nothing)
     End Sub
@@ -243,42 +230,7 @@ SubError:
     Public Sub SetInputData(ByRef srcData As FNetActXSourceInputData)
         Dim tmpSrc As clsSourceData
         tmpSrc = Scenarios.Active.SourceDataOnKey(myVlv.Key)
-        With tmpSrc
-            .Ignored = srcData.Ignored
-            If srcData.CompValues IsNot Nothing Then
-                .Basis = srcData.CompBasis
-                ' fntCompBasis starts at fmtMolWt = 0, so this gives the engine's 0 molar, 1 mass.
-                .Composition.Basis = srcData.CompBasis - fntCompBasis.fntMoles
-                .Composition.FractionsFromArray(srcData.CompValues)
-                .Composition.Normalise()
-                .MolWt = .Composition.MolWt()
-            End If
-            .Contingency = srcData.Contingency
-            .PresIn = srcData.ReliefPressure
-            .TempIn = srcData.TemperatureSpec
-            .TempSpec = srcData.TemperatureSpecType
-            .PresAllow = srcData.MABP
-            .TempOut = srcData.OutTemperatureSpec
-            .MassFlow = srcData.MassFlow
-            .RatedFlow = srcData.RatedMassFlow
-            .VleMethod = srcData.VLEMeth
-            .LossMethod = srcData.LossMethod
-            .Isothermal = srcData.IsothermalPressDrop
-            .TwoPhase = srcData.TwoPhaseCorrection
-            .Incomp = srcData.SwageMethod
-            .IncompTran = srcData.CompressibleTransition
-            .SizeMethod = srcData.SizingMethod
-            ' Rating takes PresRate as the back pressure, or PresAllow while PresRate is -32767.
-            .PresRate = srcData.SizingBackPressure
-            .HemCd = srcData.HemCd
-            .HemCdLiq = srcData.HemCdLiq
-            .KbUser = srcData.Kb
-            .RuptureDisc = srcData.RuptureDisk
-            .HeaderVapourFraction = srcData.HdrVapFraction
-            .HeaderVapourMolWt = srcData.HdrVapMolWt
-            .Isentropic = srcData.IsenTropicEfficiency
-            .IsChoked = srcData.IsChoked
-        End With
+        SetSourceData(tmpSrc, srcData)
         Scenarios.DirtyAll(True, Nothing)
     End Sub
     Public Sub SetName(ByRef myName As String)

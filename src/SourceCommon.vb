@@ -227,6 +227,66 @@ ErrorHandler:
     End Function
 
     ''' <summary>
+    ''' A source's inlet line section from its record.
+    ''' </summary>
+    Public Function NewInletPipe(ByRef pipeData As FnetActXInletPipeData) As clsInletPipe
+        NewInletPipe = New clsInletPipe
+        With pipeData
+            NewInletPipe.Length = .PipeLength
+            NewInletPipe.Elevation = .PipeElevation
+            NewInletPipe.Nominal = .PipeNominalDiameter
+            NewInletPipe.Schedule = Trim(.PipeSchedule)
+            NewInletPipe.Internal = .PipeIntDiameter
+            NewInletPipe.Material = .PipeMaterial
+            NewInletPipe.Roughness = .PipeRoughness
+            NewInletPipe.Kmultiply = .PipeFittingLossMult
+            NewInletPipe.Koffset = .PipeFittingLossOff
+        End With
+    End Function
+
+    ''' <summary>
+    ''' Copies a source record onto a source's data. An unsized CompValues keeps the composition.
+    ''' </summary>
+    Public Sub SetSourceData(ByRef SourceData As clsSourceData, ByRef srcData As FNetActXSourceInputData)
+        With SourceData
+            .Ignored = srcData.Ignored
+            If srcData.CompValues IsNot Nothing Then
+                .Basis = srcData.CompBasis
+                ' fntCompBasis starts at fmtMolWt = 0, so this gives the engine's 0 molar, 1 mass.
+                .Composition.Basis = srcData.CompBasis - fntCompBasis.fntMoles
+                .Composition.FractionsFromArray(srcData.CompValues)
+                .Composition.Normalise()
+                .MolWt = .Composition.MolWt()
+            End If
+            .Contingency = srcData.Contingency
+            .PresIn = srcData.ReliefPressure
+            .TempIn = srcData.TemperatureSpec
+            .TempSpec = srcData.TemperatureSpecType
+            .PresAllow = srcData.MABP
+            .TempOut = srcData.OutTemperatureSpec
+            .MassFlow = srcData.MassFlow
+            .RatedFlow = srcData.RatedMassFlow
+            .VleMethod = srcData.VLEMeth
+            .LossMethod = srcData.LossMethod
+            .Isothermal = srcData.IsothermalPressDrop
+            .TwoPhase = srcData.TwoPhaseCorrection
+            .Incomp = srcData.SwageMethod
+            .IncompTran = srcData.CompressibleTransition
+            .SizeMethod = srcData.SizingMethod
+            ' Rating takes PresRate as the back pressure, or PresAllow while PresRate is -32767.
+            .PresRate = srcData.SizingBackPressure
+            .HemCd = srcData.HemCd
+            .HemCdLiq = srcData.HemCdLiq
+            .KbUser = srcData.Kb
+            .RuptureDisc = srcData.RuptureDisk
+            .HeaderVapourFraction = srcData.HdrVapFraction
+            .HeaderVapourMolWt = srcData.HdrVapMolWt
+            .Isentropic = srcData.IsenTropicEfficiency
+            .IsChoked = srcData.IsChoked
+        End With
+    End Sub
+
+    ''' <summary>
     ''' Writes the source stream onto the end of the pipe attached through connection 0:
     ''' composition, flows and the state from a PH flash at that end's property pressure. It is
     ''' redone on every call, so each property iteration flashes at the latest pressure. Returns 1
