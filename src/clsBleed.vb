@@ -1233,7 +1233,7 @@ Partial Public Class clsBleed
         End If
 
         StatusUpdate(0, "B : " & ViewName)
-        If PassStream(iIn, Ratio) Then Balance = 1
+        If modIface.PassStream(lclConnections, iIn, Ratio, ViewName) Then Balance = 1
         StatusUpdate(0, "")
         Exit Function
 L0:
@@ -1257,7 +1257,7 @@ L0:
         If iIn = -1 Then Exit Function
 
         StatusUpdate(0, "B : " & ViewName)
-        If Not PassStream(iIn, 1.0#) Then Exit Function
+        If Not modIface.PassStream(lclConnections, iIn, 1.0#, ViewName) Then Exit Function
         With lclConnections(1 - iIn).Con.SegRes
             .TestFlow(0) = .MolarFlow
             .TestFlow(1) = .MolarFlow
@@ -1270,73 +1270,6 @@ L0:
         Resume Next
     End Function
 
-    ''' <summary>
-    ''' Writes the stream entering at slot InSlot onto the pipe end at the other slot: composition,
-    ''' molar, mass and rated flow times Ratio with the sign rule of SetEquationCoefficients, and the
-    ''' stagnation enthalpy less the outlet kinetic energy, PH-flashed at the outlet pressure.
-    ''' Returns False, writing nothing, while the inlet flow or composition is unknown.
-    ''' </summary>
-    Private Function PassStream(ByVal InSlot As Integer, ByVal Ratio As Double) As Boolean
-        On Error GoTo L0
-        Dim PipeIn, PipeOut As clsPipe
-        Dim SrIn, SrOut As clsSegRes
-        Dim eIn, eOut As Integer
-        Dim Direction, MolWt, KinIn, KinOut, Vel, Temp, TGuess As Double
-
-        PassStream = False
-        PipeIn = lclConnections(InSlot).Con
-        PipeOut = lclConnections(1 - InSlot).Con
-        If PipeIn Is Nothing OrElse PipeOut Is Nothing Then Exit Function
-        eIn = lclConnections(InSlot).Idx
-        eOut = lclConnections(1 - InSlot).Idx
-        SrIn = PipeIn.SegRes
-        SrOut = PipeOut.SegRes
-        If SrIn.MolarFlow = -32767.0# OrElse SrIn.Phase(eIn, 0).Composition(1) = -32767.0# Then Exit Function
-
-        Direction = 1.0#
-        If eIn = eOut Then Direction = -1.0#
-
-        With SrOut
-            .Phase(eOut, 0).Composition.Copy(SrIn.Phase(eIn, 0).Composition)
-            MolWt = .Phase(eOut, 0).Composition.MolWt
-            .MolWt = MolWt
-            .MolarFlow = Direction * Ratio * SrIn.MolarFlow
-            .MassFlow = .MolarFlow * MolWt
-            If SrIn.RatedFlow = -32767.0# Then
-                .RatedFlow = -32767.0#
-            Else
-                .RatedFlow = Direction * Ratio * SrIn.RatedFlow
-            End If
-        End With
-
-        ' Kinetic energy per kmol is 0.5*v^2*MolWt/1000; an unset velocity counts as rest.
-        KinIn = 0.0#
-        KinOut = 0.0#
-        If Solver.UseKineticEnergy = 1 Then
-            Vel = SrIn.Velocity(eIn)
-            If Vel = -32767.0# Then Vel = 0.0#
-            KinIn = 0.5 * Vel ^ 2 * MolWt / 1000
-            Vel = SrOut.Velocity(eOut)
-            If Vel = -32767.0# Then Vel = 0.0#
-            KinOut = 0.5 * Vel ^ 2 * MolWt / 1000
-        End If
-
-        TGuess = SrIn.Temp(eIn)
-        With SrOut
-            .Phase(eOut, PhaseConstants.phsFluid).Enthalpy = SrIn.Phase(eIn, PhaseConstants.phsFluid).Enthalpy + KinIn - KinOut
-            .EnthalpyEnergy(eOut) = .Phase(eOut, PhaseConstants.phsFluid).Enthalpy * .MolarFlow
-            .Energy(eOut) = .EnthalpyEnergy(eOut) + KinOut * .MolarFlow
-            PHFlash(ViewName, modIface.VleMethod(PipeOut), Solver.Enthalpy, .PresProp(eOut), Temp, .Phase(eOut, 0), .Phase(eOut, 1), .Phase(eOut, 2), .Phase(eOut, 3), .Phase(eOut, 4), TGuess)
-            .VapourFraction(eOut) = .Phase(eOut, 1).Fraction
-            .Temp(eOut) = Temp
-            TransportProperties(.PresProp(eOut), .Temp(eOut), .Phase(eOut, 0), .Phase(eOut, 1), .Phase(eOut, 2), .Phase(eOut, 3), .Phase(eOut, 4))
-        End With
-
-        PassStream = True
-        Exit Function
-L0:
-        Resume Next
-    End Function
     Public Function clsUnitOp_Balance(ByRef LoopFlag As Boolean) As Short Implements IUnitOp.Balance
         Return Me.Balance(LoopFlag)
     End Function

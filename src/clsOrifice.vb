@@ -1550,85 +1550,38 @@ L0:
     End Function
 
     ''' <summary>
-    ''' Writes the stream entering at slot InSlot onto the pipe end at the other slot: composition,
-    ''' molar, mass and rated flow with the sign rule of SetEquationCoefficients, and the stagnation
-    ''' enthalpy less the outlet kinetic energy, PH-flashed at the outlet pressure. TempBody comes
-    ''' from a flash at PresBody with the body kinetic energy, or is the outlet temperature while
-    ''' PresBody is unset (the fixed-loss path of Pressure leaves it so). Returns False, writing
-    ''' nothing, while the inlet flow or composition is unknown.
+    ''' Passes the stream entering at slot InSlot on to the other slot (modIface.PassStream). TempBody
+    ''' then comes from a flash at PresBody with the body kinetic energy, or is the outlet
+    ''' temperature while PresBody is unset (the fixed-loss path of Pressure leaves it so).
     ''' </summary>
     Private Function PassStream(ByVal InSlot As Integer) As Boolean
-        On Error GoTo L0
-        Dim PipeIn, PipeOut As clsPipe
-        Dim SrIn, SrOut As clsSegRes
-        Dim eIn, eOut As Integer
-        Dim Direction, MolWt, KinIn, KinOut, KinBody, Vel, Temp, TGuess As Double
+        On Error Resume Next
+        Dim SrIn As clsSegRes
+        Dim eIn As Integer
+        Dim KinIn, KinBody, Vel As Double
         Dim Ph(4) As clsPhase
 
-        PassStream = False
-        PipeIn = lclConnections(InSlot).Con
-        PipeOut = lclConnections(1 - InSlot).Con
-        If PipeIn Is Nothing OrElse PipeOut Is Nothing Then Exit Function
+        PassStream = modIface.PassStream(lclConnections, InSlot, 1.0#, ViewName)
+        If Not PassStream Then Exit Function
+        If PresBody = -32767.0# Then
+            TempBody = lclConnections(1 - InSlot).Con.SegRes.Temp(lclConnections(1 - InSlot).Idx)
+            Exit Function
+        End If
+        SrIn = lclConnections(InSlot).Con.SegRes
         eIn = lclConnections(InSlot).Idx
-        eOut = lclConnections(1 - InSlot).Idx
-        SrIn = PipeIn.SegRes
-        SrOut = PipeOut.SegRes
-        If SrIn.MolarFlow = -32767.0# OrElse SrIn.Phase(eIn, 0).Composition(1) = -32767.0# Then Exit Function
-
-        Direction = 1.0#
-        If eIn = eOut Then Direction = -1.0#
-
-        With SrOut
-            .Phase(eOut, 0).Composition.Copy(SrIn.Phase(eIn, 0).Composition)
-            MolWt = .Phase(eOut, 0).Composition.MolWt
-            .MolWt = MolWt
-            .MolarFlow = Direction * SrIn.MolarFlow
-            .MassFlow = .MolarFlow * MolWt
-            If SrIn.RatedFlow = -32767.0# Then
-                .RatedFlow = -32767.0#
-            Else
-                .RatedFlow = Direction * SrIn.RatedFlow
-            End If
-        End With
-
         ' Kinetic energy per kmol is 0.5·v²·MolWt/1000; an unset velocity counts as rest.
-        KinIn = 0.0#
-        KinOut = 0.0#
-        KinBody = 0.0#
         If Solver.UseKineticEnergy = 1 Then
             Vel = SrIn.Velocity(eIn)
             If Vel = -32767.0# Then Vel = 0.0#
-            KinIn = 0.5 * Vel ^ 2 * MolWt / 1000
-            Vel = SrOut.Velocity(eOut)
-            If Vel = -32767.0# Then Vel = 0.0#
-            KinOut = 0.5 * Vel ^ 2 * MolWt / 1000
+            KinIn = 0.5 * Vel ^ 2 * SrIn.MolWt / 1000
             Vel = VelBody
             If Vel = -32767.0# Then Vel = 0.0#
-            KinBody = 0.5 * Vel ^ 2 * MolWt / 1000
+            KinBody = 0.5 * Vel ^ 2 * SrIn.MolWt / 1000
         End If
-
-        TGuess = SrIn.Temp(eIn)
-        If PresBody <> -32767.0# Then
-            InitPhases(Ph)
-            Ph(0).Copy(SrIn.Phase(eIn, 0))
-            Ph(0).Enthalpy = SrIn.Phase(eIn, PhaseConstants.phsFluid).Enthalpy + KinIn - KinBody
-            PHFlash(ViewName, modIface.VleMethod(PipeOut), Solver.Enthalpy, PresBody, TempBody, Ph(0), Ph(1), Ph(2), Ph(3), Ph(4), TGuess)
-        End If
-        With SrOut
-            .Phase(eOut, PhaseConstants.phsFluid).Enthalpy = SrIn.Phase(eIn, PhaseConstants.phsFluid).Enthalpy + KinIn - KinOut
-            .EnthalpyEnergy(eOut) = .Phase(eOut, PhaseConstants.phsFluid).Enthalpy * .MolarFlow
-            .Energy(eOut) = .EnthalpyEnergy(eOut) + KinOut * .MolarFlow
-            PHFlash(ViewName, modIface.VleMethod(PipeOut), Solver.Enthalpy, .PresProp(eOut), Temp, .Phase(eOut, 0), .Phase(eOut, 1), .Phase(eOut, 2), .Phase(eOut, 3), .Phase(eOut, 4), TGuess)
-            .VapourFraction(eOut) = .Phase(eOut, 1).Fraction
-            .Temp(eOut) = Temp
-            If PresBody = -32767.0# Then TempBody = Temp
-            TransportProperties(.PresProp(eOut), .Temp(eOut), .Phase(eOut, 0), .Phase(eOut, 1), .Phase(eOut, 2), .Phase(eOut, 3), .Phase(eOut, 4))
-        End With
-
-        PassStream = True
-        Exit Function
-L0:
-        Resume Next
+        InitPhases(Ph)
+        Ph(0).Copy(SrIn.Phase(eIn, 0))
+        Ph(0).Enthalpy = SrIn.Phase(eIn, PhaseConstants.phsFluid).Enthalpy + KinIn - KinBody
+        PHFlash(ViewName, modIface.VleMethod(lclConnections(1 - InSlot).Con), Solver.Enthalpy, PresBody, TempBody, Ph(0), Ph(1), Ph(2), Ph(3), Ph(4), SrIn.Temp(eIn))
     End Function
     Public Function clsUnitOp_Balance(ByRef LoopFlag As Boolean) As Short Implements IUnitOp.Balance
         clsUnitOp_Balance = Balance(LoopFlag)
