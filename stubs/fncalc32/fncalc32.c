@@ -1432,18 +1432,25 @@ static double tee_k(int leg13, double ar, double Qr, int ang, int Mode)
     return leg13 ? 1.0 + r * r - 2.0 * r * c : 0.4 * q * q;
 }
 
-/* The "chart" spans 0 < ar <= 1 (area ratio branch/common). Ii = 1 outside it (ar > 1, ar <= 0,
-   NaN), so the caller's loop `ar *= 1.02 until Ii = 1` always ends; outside the chart K is still
-   the finite analytic value (ar <= 0 is evaluated at ar = 0.1). ma / mi: K at the chart's area
-   ratio limits 0.1 and 1 for this Qr. p5 (MillerMode) and Iab (chart variant) are not used. */
+/* The "chart" spans 0 < ar <= 1 (area ratio branch/common) and 0 <= Qr <= 1. Ii = 1 outside it
+   (ar > 1, ar <= 0, NaN), so the caller's loop `ar *= 1.02 until Ii = 1` always ends; outside the
+   chart K is still the finite analytic value (ar <= 0 is evaluated at ar = 0.1). ma / mi: the
+   highest and lowest K the chart holds for this leg, angle and mode (a K beyond them is off the
+   chart). p5 (MillerMode) and Iab (chart variant) are not used. */
 static int tee_chart(int leg13, double ar, double Qr, int ang, int Mode, double *VA, int16_t *Ii,
                      double *ma, double *mi)
 {
-    double k1 = tee_k(leg13, 0.1, Qr, ang, Mode), k2 = tee_k(leg13, 1.0, Qr, ang, Mode);
+    int i, j;
+    *ma = -1e300;
+    *mi = 1e300;
+    for (i = 1; i <= 10; i++)
+        for (j = 0; j <= 10; j++) {
+            double k = tee_k(leg13, 0.1 * i, 0.1 * j, ang, Mode);
+            *ma = fmax(*ma, k);
+            *mi = fmin(*mi, k);
+        }
     *Ii = (ar > 0 && ar <= 1.0) ? 0 : 1;
     *VA = tee_k(leg13, ar > 0 && isfinite(ar) ? ar : 0.1, Qr, ang, Mode);
-    *ma = fmax(k1, k2);
-    *mi = fmin(k1, k2);
     return 0;
 }
 

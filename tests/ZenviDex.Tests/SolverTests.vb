@@ -130,6 +130,9 @@ Public Class SolverTests
         Dim hs = app.HorizontalSeparators.Item("HS")
         Assert.Equal(hs.BodyTemperature, hs.HsepResult().BodyTemperature)
         Assert.True(hs.HsepResult().BodyDensity > 0)
+        ' The equal-size tee mixes well inside the Miller chart.
+        Dim tee = app.Tees.Item("T")
+        Assert.False(tee.BadMiller Or tee.SuspectMiller)
         Assert.Equal(fntEngineStatus.fntHasNoError, app.Solver.EngineStatus())
     End Sub
 
