@@ -1579,7 +1579,7 @@ L0:
         Dim sr As clsSegRes
         Dim PipeIn, Pipe As clsPipe
         Dim Comp() As Double
-        Dim Inward, TotIn, AbsIn, MassIn, RatedIn, HMix, MolWt, Vel, VelB, KinIn, KinBody, KinOut, HStag, Pbody, Temp, TGuess As Double
+        Dim Inward, TotIn, AbsIn, MassIn, RatedIn, HMix, MolWt, Vel, VelB, KinIn, KinBody, HStag, Pbody, TGuess As Double
         Dim RatedKnown, FlashOk, NoVapour As Boolean
         Dim Ph(4) As clsPhase
 
@@ -1672,25 +1672,7 @@ L0:
                     .RatedFlow = RatedIn / MassIn * .MassFlow
                 End If
 
-                KinOut = 0.0#
-                If Solver.UseKineticEnergy = 1 Then
-                    Vel = .Velocity(e)
-                    If Vel = -32767.0# Then Vel = 0.0#
-                    KinOut = 0.5 * Vel ^ 2 * MolWt / 1000
-                End If
-
-                If NoVapour Then
-                    Temp = TempBody
-                    PTFlash(ViewName, modIface.VleMethod(Pipe), Solver.Enthalpy, .PresProp(e), Temp, .Phase(e, 0), .Phase(e, 1), .Phase(e, 2), .Phase(e, 3), .Phase(e, 4))
-                Else
-                    .Phase(e, PhaseConstants.phsFluid).Enthalpy = HStag - KinOut
-                    PHFlash(ViewName, modIface.VleMethod(Pipe), Solver.Enthalpy, .PresProp(e), Temp, .Phase(e, 0), .Phase(e, 1), .Phase(e, 2), .Phase(e, 3), .Phase(e, 4), TempBody)
-                End If
-                .EnthalpyEnergy(e) = .Phase(e, PhaseConstants.phsFluid).Enthalpy * .MolarFlow
-                .Energy(e) = .EnthalpyEnergy(e) + KinOut * .MolarFlow
-                .VapourFraction(e) = .Phase(e, 1).Fraction
-                .Temp(e) = Temp
-                TransportProperties(.PresProp(e), .Temp(e), .Phase(e, 0), .Phase(e, 1), .Phase(e, 2), .Phase(e, 3), .Phase(e, 4))
+                WriteDrumOutlet(Pipe, e, MolWt, HStag, NoVapour, TempBody, ViewName)
             End With
         Next k
 

@@ -1182,7 +1182,7 @@ L0:
         Dim PipeIn, PipeOut As clsPipe
         Dim SrIn, SrOut As clsSegRes
         Dim eIn, eOut As Integer
-        Dim Direction, MolWtIn, MolWt, MassIn, KinIn, KinOut, KinBody, VelB, Vel, HStag, Pbody, Temp, TGuess As Double
+        Dim Direction, MolWtIn, MolWt, MassIn, KinIn, KinBody, VelB, Vel, HStag, Pbody, TGuess As Double
         Dim FlashOk, NoVapour As Boolean
         Dim Ph(4) As clsPhase
 
@@ -1248,25 +1248,7 @@ L0:
                 .RatedFlow = SrIn.RatedFlow / MassIn * .MassFlow
             End If
 
-            KinOut = 0.0#
-            If Solver.UseKineticEnergy = 1 Then
-                Vel = .Velocity(eOut)
-                If Vel = -32767.0# Then Vel = 0.0#
-                KinOut = 0.5 * Vel ^ 2 * MolWt / 1000
-            End If
-
-            If NoVapour Then
-                Temp = TempBody
-                PTFlash(ViewName, modIface.VleMethod(PipeOut), Solver.Enthalpy, .PresProp(eOut), Temp, .Phase(eOut, 0), .Phase(eOut, 1), .Phase(eOut, 2), .Phase(eOut, 3), .Phase(eOut, 4))
-            Else
-                .Phase(eOut, PhaseConstants.phsFluid).Enthalpy = HStag - KinOut
-                PHFlash(ViewName, modIface.VleMethod(PipeOut), Solver.Enthalpy, .PresProp(eOut), Temp, .Phase(eOut, 0), .Phase(eOut, 1), .Phase(eOut, 2), .Phase(eOut, 3), .Phase(eOut, 4), TempBody)
-            End If
-            .EnthalpyEnergy(eOut) = .Phase(eOut, PhaseConstants.phsFluid).Enthalpy * .MolarFlow
-            .Energy(eOut) = .EnthalpyEnergy(eOut) + KinOut * .MolarFlow
-            .VapourFraction(eOut) = .Phase(eOut, 1).Fraction
-            .Temp(eOut) = Temp
-            TransportProperties(.PresProp(eOut), .Temp(eOut), .Phase(eOut, 0), .Phase(eOut, 1), .Phase(eOut, 2), .Phase(eOut, 3), .Phase(eOut, 4))
+            WriteDrumOutlet(PipeOut, eOut, MolWt, HStag, NoVapour, TempBody, ViewName)
         End With
 
         SeparateStream = True

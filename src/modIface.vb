@@ -621,6 +621,36 @@ L0:
         Resume Next
     End Function
     ''' <summary>
+    ''' Writes a knock-out drum's outlet state onto end e of Pipe: the stagnation enthalpy HStag less
+    ''' the outlet kinetic energy, PH-flashed at the end's pressure, or with no vapour a PT flash at
+    ''' TempBody; then the energies, vapour fraction, temperature and transport properties.
+    ''' </summary>
+    Public Sub WriteDrumOutlet(ByRef Pipe As clsPipe, ByVal e As Integer, ByVal MolWt As Double, ByVal HStag As Double, ByVal NoVapour As Boolean, ByVal TempBody As Double, ByVal ViewName As String)
+        Dim KinOut, Vel, Temp As Double
+
+        On Error Resume Next
+        With Pipe.SegRes
+            If Solver.UseKineticEnergy = 1 Then
+                Vel = .Velocity(e)
+                If Vel = -32767.0# Then Vel = 0.0#
+                KinOut = 0.5 * Vel ^ 2 * MolWt / 1000
+            End If
+
+            If NoVapour Then
+                Temp = TempBody
+                PTFlash(ViewName, modIface.VleMethod(Pipe), Solver.Enthalpy, .PresProp(e), Temp, .Phase(e, 0), .Phase(e, 1), .Phase(e, 2), .Phase(e, 3), .Phase(e, 4))
+            Else
+                .Phase(e, PhaseConstants.phsFluid).Enthalpy = HStag - KinOut
+                PHFlash(ViewName, modIface.VleMethod(Pipe), Solver.Enthalpy, .PresProp(e), Temp, .Phase(e, 0), .Phase(e, 1), .Phase(e, 2), .Phase(e, 3), .Phase(e, 4), TempBody)
+            End If
+            .EnthalpyEnergy(e) = .Phase(e, PhaseConstants.phsFluid).Enthalpy * .MolarFlow
+            .Energy(e) = .EnthalpyEnergy(e) + KinOut * .MolarFlow
+            .VapourFraction(e) = .Phase(e, 1).Fraction
+            .Temp(e) = Temp
+            TransportProperties(.PresProp(e), .Temp(e), .Phase(e, 0), .Phase(e, 1), .Phase(e, 2), .Phase(e, 3), .Phase(e, 4))
+        End With
+    End Sub
+    ''' <summary>
     ''' Returns the lowest free slot, or unknown when every slot is in use or ConCount is 0.
     ''' </summary>
     Public Function ConFirstFree(ByRef ConCount As Integer, ByRef Connections() As tObjConn) As Integer
