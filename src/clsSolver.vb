@@ -658,6 +658,7 @@ a6:
             Active = True
 
             If Active = True Then
+                PreProcess()
                 'True Initializations:
                 Dim i As Short
                 Dim Prcy As clsSourceData
@@ -775,6 +776,7 @@ a6:
                 tim2 = TimeOfDay.ToOADate + Today.ToOADate()
 
                 msg = "Calculation Time = " & ((tim2 - tim1) * 86400#) & " s"
+                If DonePrompt Then TraceUpdate(msg)
             End If
 
 ii:

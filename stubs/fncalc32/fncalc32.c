@@ -1251,7 +1251,7 @@ static double elem_dp(int PM, int Ff, const pipe_t *p, const node_t *a, const no
 }
 
 /* The stream's enthalpy: hs[EL], else any other set hs node, else a PT flash at TS[EL] (C) when
-   that is set. clsPipe passes all-zero Enths and Temps today (spec 10.2): then this fails. */
+   that is set. With none of them, this fails. */
 static int known_h(int VL, int EN, int EL, const double *hs, const double *TS, double P, const double *z, double *h)
 {
     int i;

@@ -164,19 +164,24 @@ Public Class NetworkTests
 
     <Fact>
     Public Sub SolverSettingsReachTheBasisReport()
-        Dim app As New ZenviDex.Application
         Dim host As New RecordingCallBack
-        app.SetSolverCallback(host)
-        Dim data As New FNetActXSolverInputData
+        Dim app = GasTree(host)
+        Dim data = Networks.Settings()
         data.AtmosphericPressure = 1.2
         data.AmbientTemperature = 30
         data.LoopIterationLimit = 77
         app.Solver.SetInputData(data)
         app.Solver.SetScenarioAmbientTemperatureOverride(-5)
-        modGlobal.Solver.PreProcess()
+        ' The report opens the run: all its lines come before the sources are calculated.
+        Dim basisBeforeSources = -1
+        host.OnStatus = Sub(m) If basisBeforeSources < 0 Then basisBeforeSources = host.Messages.Count
+        modGlobal.Solver.StartMe(True, True)
+        Assert.Equal(host.Messages.FindAll(Function(m) m.StartsWith("2 Basis: ")).Count, basisBeforeSources)
         Assert.Contains(host.Messages, Function(m) m.Contains("Atmospheric Pressure = 1.20000 bar abs"))
         Assert.Contains(host.Messages, Function(m) m.Contains("Ambient Temperature = -5.00 C"))
         Assert.Contains(host.Messages, Function(m) m.Contains("Loop Iterations  Limit = 77"))
+        Assert.StartsWith("Calculations Started At ", host.Traces.First())
+        Assert.StartsWith("Calculation Time = ", host.Traces.Last())
     End Sub
 
     <Fact>
