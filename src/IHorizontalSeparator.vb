@@ -121,14 +121,7 @@ SubError:
         myHsep.Incomp = hsepData.SwageMethod
         myHsep.IncompTran = hsepData.SwageCompressibleTransition
         myHsep.PartialBody = hsepData.BodyDimension
-        If hsepData.NoVapCompValues IsNot Nothing Then
-            With myHsep.NoVapourComposition
-                ' fntCompBasis starts at fmtMolWt = 0, so this gives the engine's 0 molar, 1 mass.
-                .Basis = hsepData.NoVapCompBasis - fntCompBasis.fntMoles
-                .FractionsFromArray(hsepData.NoVapCompValues)
-                .Normalise()
-            End With
-        End If
+        If hsepData.NoVapCompValues IsNot Nothing Then CompositionFromRecord(myHsep.NoVapourComposition, hsepData.NoVapCompBasis, hsepData.NoVapCompValues)
         Scenarios.DirtyAll(True, Nothing)
     End Sub
     ''' <summary>

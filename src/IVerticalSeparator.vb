@@ -123,14 +123,7 @@ Connect_err:
         myVsep.TwoPhase = vsepData.SwageTwoPhase
         myVsep.Incomp = vsepData.SwageMethod
         myVsep.IncompTran = vsepData.SwageCompressibleTransition
-        If vsepData.NoVapCompValues IsNot Nothing Then
-            With myVsep.NoVapourComposition
-                ' fntCompBasis starts at fmtMolWt = 0, so this gives the engine's 0 molar, 1 mass.
-                .Basis = vsepData.NoVapCompBasis - fntCompBasis.fntMoles
-                .FractionsFromArray(vsepData.NoVapCompValues)
-                .Normalise()
-            End With
-        End If
+        If vsepData.NoVapCompValues IsNot Nothing Then CompositionFromRecord(myVsep.NoVapourComposition, vsepData.NoVapCompBasis, vsepData.NoVapCompValues)
         Scenarios.DirtyAll()
     End Sub
 

@@ -245,6 +245,16 @@ ErrorHandler:
     End Function
 
     ''' <summary>
+    ''' Sets Comp from a record's composition basis and values, normalised.
+    ''' </summary>
+    Public Sub CompositionFromRecord(ByVal Comp As clsComposition, ByVal Basis As Short, ByRef Values() As Double)
+        ' fntCompBasis starts at fmtMolWt = 0, so this gives the engine's 0 molar, 1 mass.
+        Comp.Basis = Basis - fntCompBasis.fntMoles
+        Comp.FractionsFromArray(Values)
+        Comp.Normalise()
+    End Sub
+
+    ''' <summary>
     ''' Copies a source record onto a source's data. An unsized CompValues keeps the composition.
     ''' </summary>
     Public Sub SetSourceData(ByRef SourceData As clsSourceData, ByRef srcData As FNetActXSourceInputData)
@@ -252,10 +262,7 @@ ErrorHandler:
             .Ignored = srcData.Ignored
             If srcData.CompValues IsNot Nothing Then
                 .Basis = srcData.CompBasis
-                ' fntCompBasis starts at fmtMolWt = 0, so this gives the engine's 0 molar, 1 mass.
-                .Composition.Basis = srcData.CompBasis - fntCompBasis.fntMoles
-                .Composition.FractionsFromArray(srcData.CompValues)
-                .Composition.Normalise()
+                CompositionFromRecord(.Composition, srcData.CompBasis, srcData.CompValues)
                 .MolWt = .Composition.MolWt()
             End If
             .Contingency = srcData.Contingency
