@@ -108,6 +108,7 @@ Errh:
     Public Sub SetSolverCallback(ByRef Status As ICallBack)
         On Error GoTo Errh
         If Status Is Nothing Then
+            On Error GoTo 0
             Err.Raise(vbObjectError + 3004, "FlarenetV8.8.Application", "Unable To Set Solver callback")
         Else
             modGlobal.Status = Status
