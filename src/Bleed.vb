@@ -36,7 +36,7 @@ Public Class IBleed
         Scenarios.DirtyAll()
         Exit Sub
 Errh:
-        Resume Next
+        Err.Raise(Err.Number, Err.Source, Err.Description)
     End Sub
 
     Public Sub Connect(ByRef ConnectionIdx As fntNodeEnd, ByRef Pipe As IPipe, ByRef PipeConnectionIdx As fntPipeEnd)
@@ -59,7 +59,7 @@ Errh:
         Scenarios.DirtyAll()
         Exit Sub
 Errh:
-        Resume Next
+        Err.Raise(Err.Number, Err.Source, Err.Description)
     End Sub
 
     ''' <summary>
@@ -191,7 +191,7 @@ Public Class IBleeds
             Key = AddKey(Name2)
             '> Find Bleed By Name
             For Each myO In Nodes
-                If Key = myO.Key Then
+                If Key = myO.Key AndAlso myO.ItemType = ObjectTypeConstants.objFlowBleed Then
                     myBleed = CType(myO, clsBleed)
                     Item = myBleed.Bleed
                     Exit For
@@ -217,7 +217,7 @@ Public Class IBleeds
                 End If
                 If Count = indx Then Exit For
             Next myO
-            If Count Then
+            If Count <> 0 And Count = indx Then
                 myBleed = CType(myO, clsBleed)
                 ItemByIndex = myBleed.Bleed
             End If
@@ -252,9 +252,10 @@ Public Class IBleeds
         If Not IsNothing(Name) Then myBleed.itemName = CStr(Key)
         Nodes.Add(myBleed)
         Scenarios.DirtyAll()
+        Add = myBleed.Bleed
         Exit Function
 Errh:
-        Resume Next
+        Err.Raise(Err.Number, Err.Source, Err.Description)
     End Function
 
     ''' <summary>
@@ -293,7 +294,7 @@ Errh:
         Scenarios.DirtyAll()
         Exit Sub
 Errh:
-        Resume Next
+        Err.Raise(Err.Number, Err.Source, Err.Description)
     End Sub
 
     ''' <summary>
@@ -322,7 +323,7 @@ Errh:
         Scenarios.DirtyAll()
         Exit Sub
 Errh:
-        Resume Next
+        Err.Raise(Err.Number, Err.Source, Err.Description)
     End Sub
 
 
