@@ -61,7 +61,7 @@ Public Class IComponents
         Components.Add(element)
         Exit Sub
 ErrHnd:
-        Resume Next
+        Err.Raise(Err.Number, Err.Source, Err.Description)
     End Sub
 
     Public Sub Delete(ByRef Name As String)
@@ -89,7 +89,7 @@ ErrHnd:
 
         Exit Sub
 ErrHnd:
-        Resume Next
+        Err.Raise(Err.Number, Err.Source, Err.Description)
     End Sub
 
 
@@ -111,7 +111,7 @@ ErrHnd:
 
         Exit Sub
 ErrHnd:
-        Resume Next
+        Err.Raise(Err.Number, Err.Source, Err.Description)
     End Sub
     Public Sub DeleteAll()
 
