@@ -31,7 +31,7 @@ Public Class IConnector
         Scenarios.DirtyAll()
         Exit Sub
 err:
-        Resume Next
+        Err.Raise(Err.Number, Err.Source, Err.Description)
     End Sub
     Public Sub Connect(ByRef ConnectionIdx As fntNodeEnd, ByRef Pipe As IPipe, ByRef PipeConnectionIdx As fntPipeEnd)
 
@@ -52,7 +52,7 @@ err:
         Scenarios.DirtyAll()
         Exit Sub
 err:
-        Resume Next
+        Err.Raise(Err.Number, Err.Source, Err.Description)
     End Sub
     Public Sub Disconnect(ByRef ConnectionIdx As fntNodeEnd)
 
