@@ -24,7 +24,7 @@ Public Class IConnectors
             ' The key must equal a node key exactly. If none matches, Item stays Nothing.
             key = AddKey(UCase(Name))
             For Each lu In Nodes
-                If key = lu.Key Then
+                If key = lu.Key AndAlso lu.ItemType = ObjectTypeConstants.objConnector Then
                     cnt = lu
                     Item = cnt.Connector
                     Exit For
@@ -48,7 +48,7 @@ Public Class IConnectors
                 If PN = indx Then Exit For
             Next
 
-            If PN <> 0 Then
+            If PN = indx AndAlso PN <> 0 Then
                 cnt = lu
                 ItemByIndex = cnt.Connector
             End If
@@ -66,6 +66,7 @@ Public Class IConnectors
             key = AddKey(Name)
             ' Any existing node with this key blocks the add, whatever its kind.
             If Nodes.Index(key) <> -1 Then
+                On Error GoTo 0
                 Err.Raise(vbObjectError + 2362, "Flarenet.Connectors", "Name already exists")
                 Exit Sub
             End If
@@ -92,6 +93,7 @@ err:
         ' The position is read before removal because Remove takes an index.
         ndx = CShort(Nodes.IndexOnKey(key))
         If tmp Is Nothing Then
+            On Error GoTo 0
             Err.Raise(vbObjectError + 2364, "Flarenet.Bleeds", "Invalid Index")
             Exit Sub
         End If
@@ -118,6 +120,7 @@ err:
         tmp = Nodes(indx)
         ndx = indx
         If tmp Is Nothing Then
+            On Error GoTo 0
             Err.Raise(vbObjectError + 2364, "Flarenet.Connectors", "Invalid Index")
             Exit Sub
         End If
