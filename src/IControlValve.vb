@@ -152,7 +152,7 @@ SubError:
         myVlv.ConSet(ConnectionIdx, tmpPipe, PipeConnectionIdx)
         Exit Sub
 SubError:
-        Resume Next
+        Err.Raise(Err.Number, Err.Source, Err.Description)
     End Sub
     ''' <summary>
     ''' Same checks as setConnection, but takes the pipe wrapper instead of a key and rejects a
@@ -175,7 +175,7 @@ SubError:
         myVlv.ConSet(ConnectionIdx, Pipe.PipeRef, PipeConnectionIdx)
         Exit Sub
 SubError:
-        Resume Next
+        Err.Raise(Err.Number, Err.Source, Err.Description)
     End Sub
     Public Sub Disconnect(ByRef ConnectionIdx As Enums.fntNodeEnd)
         ' Nothing happens on an end with nothing attached. ConKill is given the attached item's
