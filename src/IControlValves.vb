@@ -13,7 +13,7 @@ Public Class IControlValves
             Name = UCase(Name)
             myKey = AddKey(Name)
             For Each tmpOp In Nodes
-                If myKey = tmpOp.Key Then
+                If myKey = tmpOp.Key AndAlso tmpOp.ItemType = ObjectTypeConstants.objControlValve Then
                     myitem = CType(tmpOp, clsVlv)
                     tmpvlv = myitem.ControlValve
                     Exit For
@@ -41,7 +41,7 @@ Public Class IControlValves
                 If Count = indx Then Exit For
             Next
             ' Nothing is returned when no control valve was counted.
-            If Not Count = 0 Then
+            If Not Count = 0 AndAlso Count = indx Then
                 myitem = CType(tmpOp, clsVlv)
                 tmpvlv = myitem.ControlValve
             End If
@@ -75,6 +75,7 @@ Public Class IControlValves
         If Not IsNothing(Name) Then
             nName = AddKey(Name)
             If Not Nodes.Index(nName) = -1 Then
+                On Error GoTo 0
                 Err.Raise(-2147219142, "Flarenet.ControlValves", "Name already exists")
                 Exit Sub
             End If
@@ -107,6 +108,7 @@ SubError:
         mycontrolvalve = Nodes.OnKey(delkey)
         idx = Nodes.IndexOnKey(delkey)
         If mycontrolvalve Is Nothing Then
+            On Error GoTo 0
             Err.Raise(-2147219140, "Flarenet.Bleeds", "Invalid Index")
             Exit Sub
         End If
@@ -135,6 +137,7 @@ SubError:
         mycontrolvalve = Nodes.Item(indx)
         idx = indx
         If mycontrolvalve Is Nothing Then
+            On Error GoTo 0
             Err.Raise(-2147219140, "Flarenet.ControlValves", "Invalid Index")
             Exit Sub
         End If
