@@ -75,7 +75,7 @@ SubError:
         Scenarios.DirtyAll(True, Nothing)
         Exit Sub
 SubError:
-        Resume Next
+        Err.Raise(Err.Number, Err.Source, Err.Description)
     End Sub
     Public Sub Connect(ByRef ConnectionIdx As Enums.fntNodeEnd, ByRef Pipe As IPipe, ByRef PipeConnectionIdx As Enums.fntPipeEnd)
         On Error GoTo SubError
@@ -95,7 +95,7 @@ SubError:
         Scenarios.DirtyAll(True, Nothing)
         Exit Sub
 SubError:
-        Resume Next
+        Err.Raise(Err.Number, Err.Source, Err.Description)
     End Sub
     Public Sub Disconnect(ByRef ConnectionIdx As Enums.fntNodeEnd)
         On Error Resume Next
