@@ -14,7 +14,7 @@ Public Class IHorizontalSeparators
             Name = UCase(Name)
             myKey = AddKey(Name)
             For Each tmpOp In Nodes
-                If myKey = tmpOp.Key Then
+                If myKey = tmpOp.Key AndAlso tmpOp.ItemType = ObjectTypeConstants.objHsep Then
                     myitem = CType(tmpOp, clsHSep)
                     tmphs = myitem.Hsep
                     Exit For
@@ -39,7 +39,7 @@ Public Class IHorizontalSeparators
                 End If
                 If Count = indx Then Exit For
             Next
-            If Not Count = 0 Then
+            If Not Count = 0 And Count = indx Then
                 myitem = CType(tmpOp, clsHSep)
                 tmphs = myitem.Hsep
             End If
@@ -74,6 +74,7 @@ Public Class IHorizontalSeparators
         If Not IsNothing(Name) Then
             nName = AddKey(Name)
             If Not Nodes.Index(nName) = -1 Then
+                On Error GoTo 0
                 Err.Raise(-2147219142, "Flarenet.HorizontalSeparators", "Name already exists")
                 Exit Sub
             End If
@@ -100,6 +101,7 @@ SubError:
         myhorizontalseparator = Nodes.OnKey(delkey)
         idx = Nodes.IndexOnKey(delkey)
         If myhorizontalseparator Is Nothing Then
+            On Error GoTo 0
             Err.Raise(-2147219140, "Flarenet.Bleeds", "Invalid Index")
             Exit Sub
         End If
@@ -127,6 +129,7 @@ SubError:
         myhorizontalseparator = Nodes.Item(indx)
         idx = indx
         If myhorizontalseparator Is Nothing Then
+            On Error GoTo 0
             Err.Raise(-2147219140, "Flarenet.HorizontalSeparators", "Invalid Index")
             Exit Sub
         End If
