@@ -40,9 +40,8 @@ Public Class IOrificePlate
         Scenarios.DirtyAll(True, Nothing)
         Exit Sub
 L0:
-        ' Resume Next continues after the failing statement, which after each Err.Raise above is
-        ' its Exit Sub, so the caller never sees these errors.
-        Resume Next
+        ' The error is raised again so the caller sees it.
+        Err.Raise(Err.Number, Err.Source, Err.Description)
     End Sub
 
     Public Sub Disconnect(ByRef ConnectionIdx As ZenviDex.Enums.fntNodeEnd)
