@@ -28,7 +28,7 @@ Public Class IOrificePlates
             Dim ikey As String = AddKey(UCase$(Name))
             Dim it As IUnitOp
             For Each it In Nodes
-                If ikey = it.Key Then
+                If ikey = it.Key AndAlso it.ItemType = 8 Then
                     orif = CType(it, clsOrifice)
                     Item = orif.Orifice
                     Exit For
@@ -50,7 +50,7 @@ Public Class IOrificePlates
                 If it.ItemType = 8 Then n = CShort(n + 1S)
                 If n = indx Then Exit For
             Next it
-            If n Then
+            If n > 0 AndAlso n = indx Then
                 orif = CType(it, clsOrifice)
                 ItemByIndex = orif.Orifice
             End If
@@ -72,6 +72,7 @@ Public Class IOrificePlates
             ikey = AddKey(Name)
             ' Uniqueness is checked against all nodes, not only orifice plates.
             If Nodes.Index(ikey) <> -1 Then
+                On Error GoTo 0
                 Err.Raise(-2147219142, "Flarenet.Orifices", "Name already exists")
                 Exit Sub
             End If
@@ -98,6 +99,7 @@ L0:
 
         'check range
         If orif Is Nothing Then
+            On Error GoTo 0
             Err.Raise(-2147219140, "Flarenet.Orifices", "Invalid Index")
             Exit Sub
         End If
@@ -126,6 +128,7 @@ L0:
         indx2 = indx
         'check range
         If orif Is Nothing Then
+            On Error GoTo 0
             Err.Raise(-2147219140, "Flarenet.Orifices", "Invalid Index")
             Exit Sub
         End If
