@@ -638,8 +638,8 @@ locErr:
         Dim node As IUnitOp
 
 
-        ' Err.Raise here jumps to errLoc, and Resume Next then continues at the following Exit
-        ' Sub. The occupied slot therefore ends the call without an error reaching the caller.
+        ' Err.Raise here jumps to errLoc, which raises the error again for the caller. The
+        ' occupied slot therefore ends the call with an error reaching the caller.
         If myPipe.ConIndex(ConnectionIdx) <> -32767 Then
             Err.Raise(vbObjectError + 891, "Flarenet.Pipe", "Connection Index Not Free", "", 0)
             Exit Sub
@@ -661,13 +661,13 @@ locErr:
 
         Exit Sub
 errLoc:
-        Resume Next
+        Err.Raise(Err.Number, Err.Source, Err.Description)
     End Sub
 
     ''' <summary>
     ''' Same check-and-link as setConnection, but it takes the node's public wrapper object instead
-    ''' of a key. As in setConnection, the raised errors are handled by errLoc and Resume Next,
-    ''' which leads to Exit Sub.
+    ''' of a key. As in setConnection, the raised errors are handled by errLoc, which raises them
+    ''' again for the caller.
     ''' </summary>
     Public Sub Connect(ByRef ConnectionIdx As Enums.fntPipeEnd, ByRef Node As Object, ByRef NodeConnectionIdx As Enums.fntNodeEnd)
         On Error GoTo errLoc
@@ -746,7 +746,7 @@ errLoc:
 
         Exit Sub
 errLoc:
-        Resume Next
+        Err.Raise(Err.Number, Err.Source, Err.Description)
     End Sub
 
 
