@@ -27,8 +27,8 @@ Public Class IReliefValves
             nkey = AddKey(UCase(Name))
 
             For Each UnitOp In Nodes
-                If nkey = UnitOp.Key Then
-                    ' The name must belong to a relief valve, because the match is taken as
+                If nkey = UnitOp.Key AndAlso UnitOp.ItemType = ObjectTypeConstants.objReliefValve Then
+                    ' Only a relief valve matches, because the match is taken as
                     ' clsPsv. Item stays Nothing when nothing matches.
                     clsPsvNd = UnitOp
                     Item = clsPsvNd.ReliefValve
@@ -56,7 +56,7 @@ Public Class IReliefValves
                 End If
             Next
 
-            If Not (i = 0) Then
+            If Not (i = 0) AndAlso i = indx Then
                 clsPsvNd = UnitOp
                 ItemByIndex = clsPsvNd.ReliefValve
             End If
@@ -77,9 +77,9 @@ Public Class IReliefValves
             'Strips spaces and plus signs from input
             TmpTrimmedKey = AddKey(Name)
 
-            ' A duplicate name raises, resumes at Exit Sub and adds nothing, with no error to the
-            ' caller.
+            ' A duplicate name raises an error to the caller and adds nothing.
             If (Nodes.Index(TmpTrimmedKey) <> -1) Then
+                On Error GoTo 0
                 Err.Raise(vbObjectError + 2362, "Flarenet.ReliefValves", "Name already exists", "", 0)
                 Exit Sub
             End If
@@ -105,7 +105,7 @@ FnetErrHandler:
         Dim i As Short
         Dim tmpIdx As Short 'note the search field
 
-        ' Key is "#" plus the upper-case name, untrimmed. An unknown name returns silently.
+        ' Key is "#" plus the upper-case name, untrimmed. An unknown name raises an error.
         Dim tmpPipeKey As String = "#" & UCase(Name)
         Dim clsNd As clsPsv = Nodes.OnKey(tmpPipeKey)
         tmpIdx = Nodes.IndexOnKey(tmpPipeKey)
@@ -131,7 +131,7 @@ FnetErrHandler:
 
         Exit Sub
 FnetErrHandler:
-        Resume Next
+        Err.Raise(Err.Number, Err.Source, Err.Description)
     End Sub
 
     Public Sub DeleteByIndex(ByRef indx As Short)
@@ -140,11 +140,12 @@ FnetErrHandler:
         Dim i As Short
         Dim tmpIdx As Short 'note the search field
 
-        ' An out-of-range index leaves clsNd Nothing. The check below then returns silently.
+        ' An out-of-range index leaves clsNd Nothing. The check below then raises an error.
         Dim clsNd As clsPsv = Nodes(indx)
         tmpIdx = indx
 
         If clsNd Is Nothing Then
+            On Error GoTo 0
             Err.Raise(vbObjectError + 2364, "Flarenet.ReliefValves", "Invalid Index", "", 0)
             Exit Sub
         End If
