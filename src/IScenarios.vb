@@ -134,8 +134,8 @@ AddScenarios_err:
     ''' </summary>
     Public Overloads Sub Delete(ByVal Name As String)
 
-        ' Resume Next continues at the Exit Sub after each Err.Raise below, so those cases end the
-        ' call with the collection unchanged.
+        ' Each Err.Raise below is passed on by the handler, so those cases end the call with an
+        ' error and the collection unchanged.
         On Error GoTo DeleteScenarios_err
         Dim mscenload As String
         Dim i As Short
@@ -184,7 +184,7 @@ AddScenarios_err:
         Exit Sub
 
 DeleteScenarios_err:
-        Resume Next
+        Err.Raise(Err.Number, Err.Source, Err.Description)
 
     End Sub
 
@@ -233,7 +233,7 @@ DeleteScenarios_err:
         Exit Sub
 
 DeleteScenarios_err:
-        Resume Next
+        Err.Raise(Err.Number, Err.Source, Err.Description)
 
     End Sub
 

@@ -158,7 +158,7 @@ Public Class NetworkTests
             names.Add(s.ScenarioRef.itemName)
         Next
         Assert.Equal({"Default Scenario"}, names)
-        app.Scenarios.Delete("Default Scenario")
+        Assert.ThrowsAny(Of Exception)(Sub() app.Scenarios.Delete("Default Scenario"))
         Assert.Equal(1S, app.Scenarios.Count)
     End Sub
 
