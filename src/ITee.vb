@@ -96,8 +96,8 @@ Public Class ITee
         Exit Sub
 
 Set_err:
-        ' After a raise, Resume Next lands on the following Exit Sub, so no connection is made.
-        Resume Next
+        ' Any error is passed on to the caller, so no connection is made.
+        Err.Raise(Err.Number, Err.Source, Err.Description)
 
     End Sub
 
@@ -125,7 +125,7 @@ Set_err:
         Exit Sub
 
 Connect_err:
-        Resume Next
+        Err.Raise(Err.Number, Err.Source, Err.Description)
     End Sub
 
     Public Sub Disconnect(ByRef ConnectionIdx As Enums.fntNodeEnd)

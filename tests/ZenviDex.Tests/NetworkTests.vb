@@ -77,8 +77,8 @@ Public Class NetworkTests
         Assert.Equal("P8:1", Link(app.Tips.Item("TIP").TipRef, 0))
         Assert.Equal("P1:0", Link(app.ReliefValves.Item("PSV").PsvRef, 0))
 
-        ' A taken slot is not given away twice.
-        app.Tees.Item("T").Connect(fntNodeEnd.fntUpstream, P(9), fntPipeEnd.fntDownstream)
+        ' A taken slot is not given away twice, and the caller is told.
+        Assert.ThrowsAny(Of Exception)(Sub() app.Tees.Item("T").Connect(fntNodeEnd.fntUpstream, P(9), fntPipeEnd.fntDownstream))
         Assert.Equal("P1:1", Link(tee, 0))
         Assert.Equal("-" & unknown, Link(P(9).PipeRef, 1))
 
