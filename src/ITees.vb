@@ -26,7 +26,7 @@ Public Class ITees
             ' Returns Nothing when no node has this key.
             tagKey = AddKey(UCase(Name))
             For Each myNode In Nodes
-                If tagKey = myNode.Key Then
+                If tagKey = myNode.Key AndAlso myNode.ItemType = ObjectTypeConstants.objTee Then
                     myTee = myNode
                     Item = myTee.Tee
                     Exit For
@@ -50,7 +50,7 @@ Public Class ITees
                 If i = indx Then Exit For
             Next
 
-            If i <> 0 Then
+            If i <> 0 And i = indx Then
                 myTee = myNode
                 ItemByIndex = myTee.Tee
             End If
@@ -70,6 +70,7 @@ Public Class ITees
         If Not IsNothing(Name) Then
             tagKey = AddKey(Name)
             If Nodes.Index(tagKey) <> -1 Then
+                On Error GoTo 0
                 Err.Raise(-2147219142, "Flarenet.Tees", "Name already exists")
                 Exit Sub
             End If
@@ -95,6 +96,7 @@ Add_err:
         myTee = Nodes.OnKey(tagKey)
         tidx = Nodes.IndexOnKey(tagKey)
         If myTee Is Nothing Then
+            On Error GoTo 0
             Err.Raise(-2147219140, "Flarenet.Tees", "Invalid Index")
             Exit Sub
         End If
@@ -121,6 +123,7 @@ Delete_err:
         myTee = Nodes(indx)
         tidx = indx
         If myTee Is Nothing Then
+            On Error GoTo 0
             Err.Raise(-2147219140, "Flarenet.Tees", "Invalid Index")
             Exit Sub
         End If
