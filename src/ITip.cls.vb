@@ -12,9 +12,9 @@ Public Class ITip
     'Returns the Molecular Weight Of A Pipe Curve   
     Default Public Property CurveMolWt(ByVal Index As Short) As Double
         Get
-            On Error GoTo err_Renamed
             ' Curve indexes are 1-based, from 1 to DpCurves.Count.
             If Index < 1 Or Index > myTip.DpCurves.Count Then Err.Raise(vbObjectError + 2505, "Flarenet.Tip", "Invalid Curve Index") : Return CurveMolWt
+            On Error GoTo err_Renamed
             CurveMolWt = myTip.DpCurves.Item(Index).MolWt
             Exit Property
 err_Renamed:
@@ -26,7 +26,7 @@ err_Renamed:
             myTip.DpCurves.Item(Index).MolWt = Value
             Exit Property
 err_Renamed:
-            Resume Next
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         End Set
     End Property
 
@@ -40,7 +40,7 @@ err_Renamed:
             CurvePointMassFlow = myTip.DpCurves.Item(Index).Points.Item(Which).MassFlow
             Exit Property
 err_Renamed:
-            Resume Next
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         End Get
         Set(ByVal Value As Double)
             On Error GoTo err_Renamed
@@ -52,7 +52,7 @@ err_Renamed:
             myTip.SortCurveOnFlow(myTip.DpCurves.Item(Index).Points)
             Exit Property
 err_Renamed:
-            Resume Next
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         End Set
     End Property
     'Returns The Pressure Drop Of A Points On A Pipe Curve
@@ -64,7 +64,7 @@ err_Renamed:
             CurvePointPressureDrop = myTip.DpCurves.Item(Index).Points.Item(Which).PresDrop
             Exit Property
 err_Renamed:
-            Resume Next
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         End Get
         Set(ByVal Value As Double)
             On Error GoTo err_Renamed
@@ -73,7 +73,7 @@ err_Renamed:
             myTip.DpCurves.Item(Index).Points.Item(Which).PresDrop = Value
             Exit Property
 err_Renamed:
-            Resume Next
+            Err.Raise(Err.Number, Err.Source, Err.Description)
         End Set
     End Property
 
@@ -107,7 +107,7 @@ err_Renamed:
         myTip.DpCurves.Remove(Index)
         Exit Sub
 err_Renamed:
-        Resume Next
+        Err.Raise(Err.Number, Err.Source, Err.Description)
     End Sub
 
     'Add A New Curve Point
@@ -126,7 +126,7 @@ err_Renamed:
         myTip.SortCurveOnFlow(myTip.DpCurves.Item(Index).Points)
         Exit Sub
 err_Renamed:
-        Resume Next
+        Err.Raise(Err.Number, Err.Source, Err.Description)
     End Sub
     'Remove A Curve Point
     Public Sub DeleteCurvePoint(ByVal Index As Short, ByVal Which As Short)
@@ -138,7 +138,7 @@ err_Renamed:
         myTip.DpCurves.Item(Index).Points.Remove(Which)
         Exit Sub
 err_Renamed:
-        Resume Next
+        Err.Raise(Err.Number, Err.Source, Err.Description)
     End Sub
     'Slices Clean
     Public Sub setConnection(ByRef ConnectionIdx As Enums.fntNodeEnd, ByRef Pipekey As String,
@@ -155,7 +155,7 @@ err_Renamed:
         Scenarios.DirtyAll()
         Exit Sub
 err_Renamed:
-        Resume Next
+        Err.Raise(Err.Number, Err.Source, Err.Description)
     End Sub
 
     'Connect A Pipe To A Tip
@@ -169,7 +169,7 @@ err_Renamed:
         Scenarios.DirtyAll()
         Exit Sub
 err_Renamed:
-        Resume Next
+        Err.Raise(Err.Number, Err.Source, Err.Description)
     End Sub
 
     'Slices Clean
@@ -206,7 +206,7 @@ err_Renamed:
         myTip.DpCurves.Item(Index).Points.Add(CurvePoint)
         Exit Sub
 err_Renamed:
-        Resume Next
+        Err.Raise(Err.Number, Err.Source, Err.Description)
     End Sub
 
     'Slices Clean
