@@ -28,7 +28,7 @@ Public Class ITips
             Dim Key As String = UCase(Name)
             sKey = AddKey(Key)
             For Each Node In Nodes
-                If sKey = Node.Key Then
+                If sKey = Node.Key AndAlso Node.ItemType = 1 Then
                     myTip = Node
                     Item = myTip.Tip
                     Exit Property
@@ -52,7 +52,7 @@ Public Class ITips
                 End If
                 If i = indx Then Exit For
             Next Node
-            If i <> 0 Then
+            If i <> 0 And i = indx Then
                 myTip = Node
                 ItemByIndex = myTip.Tip
             End If
@@ -69,8 +69,9 @@ Public Class ITips
             myName = Name
             tName = AddKey(myName)
             If Nodes.Index(tName) <> -1 Then
-                ' The local handler catches this raise and resumes at Exit Sub. A duplicate name
-                ' therefore returns without adding and without an error.
+                ' The local handler is switched off first, so a duplicate name raises to the caller
+                ' without adding.
+                On Error GoTo 0
                 Err.Raise(-2147219142, "Flarenet.Tips", "Name already exists", "", 0)
                 Exit Sub
             End If
@@ -94,6 +95,7 @@ Add_err:
         ' The index is read while the key still resolves, because removal is by index.
         Dim myIndex As Short = Nodes.IndexOnKey(myID)
         If myTip Is Nothing Then
+            On Error GoTo 0
             Err.Raise(-2147219140, "Flarenet.Tips", "Invalid Index", "", 0)
             Exit Sub
         End If
@@ -118,6 +120,7 @@ Delete_err:
         Dim myTip As clsTip = Nodes.Item(indx)
         Dim myIndex As Short = indx
         If myTip Is Nothing Then
+            On Error GoTo 0
             Err.Raise(-2147219140, "Flarenet.Tips", "Invalid Index", "", 0)
             Exit Sub
         End If
