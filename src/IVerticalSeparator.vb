@@ -75,7 +75,7 @@ Result_err:
         Scenarios.DirtyAll()
         Exit Sub
 Connect_err:
-        Resume Next
+        Err.Raise(Err.Number, Err.Source, Err.Description, Err.HelpFile, Err.HelpContext)
     End Sub
     Public Sub Connect(ByRef ConnectionIdx As Enums.fntNodeEnd, ByRef Pipe As IPipe, ByRef PipeConnectionIdx As Enums.fntPipeEnd)
         On Error GoTo Connect_err
@@ -96,7 +96,7 @@ Connect_err:
         Scenarios.DirtyAll()
         Exit Sub
 Connect_err:
-        Resume Next
+        Err.Raise(Err.Number, Err.Source, Err.Description, Err.HelpFile, Err.HelpContext)
     End Sub
 
     Public Sub Disconnect(ByRef ConnectionIdx As Enums.fntNodeEnd)
