@@ -27,7 +27,7 @@ Public Class IVerticalSeparators
             Key = UCase(Name)
             sKey = AddKey(Key)
             For Each Node In Nodes
-                If sKey = Node.Key Then
+                If sKey = Node.Key AndAlso Node.ItemType = 6 Then
                     myVsep = Node
                     Item = myVsep.Vsep
                     Exit Property
@@ -49,7 +49,7 @@ Public Class IVerticalSeparators
                 End If
                 If i = indx Then Exit For
             Next Node
-            If i <> 0 Then
+            If i <> 0 AndAlso i = indx Then
                 myVsep = Node
                 ItemByIndex = myVsep.Vsep
             End If
@@ -69,8 +69,9 @@ Public Class IVerticalSeparators
             myName = Name
             tName = AddKey(myName)
             If Nodes.Index(tName) <> -1 Then
-                ' The local handler catches this raise, so a duplicate returns without adding and
-                ' without an error.
+                ' The local handler is switched off first, so a duplicate raises to the caller
+                ' without adding.
+                On Error GoTo 0
                 Err.Raise(-2147219142, "Flarenet.VerticalSeparators", "Name already exists", "", 0)
                 Exit Sub
             End If
@@ -95,6 +96,7 @@ Add_err:
         ' The index is taken while the key still resolves, because removal is by index.
         Dim myIndex As Short = Nodes.IndexOnKey(myID)
         If myVsep Is Nothing Then
+            On Error GoTo 0
             Err.Raise(-2147219140, "Flarenet.VerticalSeparators", "Invalid Index", "", 0)
             Exit Sub
         End If
@@ -120,6 +122,7 @@ Delete_err:
         Dim myVsep As clsVSep = Nodes.Item(indx)
         Dim myIndex As Short = indx
         If myVsep Is Nothing Then
+            On Error GoTo 0
             Err.Raise(-2147219140, "Flarenet.VerticalSeparators", "Invalid Index", "", 0)
             Exit Sub
         End If
