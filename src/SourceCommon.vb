@@ -9,8 +9,9 @@ Module SourceCommon
     ''' <summary>
     ''' Works out the flange pressure at the source attached through connection 0. It repeats a
     ''' flash and an inlet pressure or choke calculation until pressure and velocity settle, then
-    ''' stores the results and sets the limit warning flags. It returns False only when the segment
-    ''' pressure is still unset; a loop that does not converge still returns True.
+    ''' stores the results and sets the limit warning flags. It returns False when the segment
+    ''' pressure is still unset or a calculation raises an error; a loop that does not converge
+    ''' still returns True.
     ''' </summary>
     Public Function SourcePressure(ByRef obj As IUnitOp, ByRef ValveCount As Short) As Boolean
         Dim Diam As Double
@@ -222,7 +223,7 @@ Module SourceCommon
         Exit Function
 
 ErrorHandler:
-        Resume Next
+        SourcePressure = False
 
     End Function
 
