@@ -1041,7 +1041,7 @@ Partial Public Class clsCon
                 ' Incomp = 4 selects InletPressureIdeal, which takes no angle, TwoPhase or
                 ' IncompTran.
                 If Incomp = 4 Then
-                    thisres.Pres(thisPipeIndex) = InletPressureIdeal(ViewName, pipe.ViewName, OtherPipe.ViewName, pipe.Internal, OtherPipe.Internal, resFlow, otherres.Phase(thisPipeIndex, 0), thisres.Temp(thisPipeIndex), modIface.VleMethod(pipe), otherPresProp, Solver.CheckChoke, vel, sonic, dens, Isothermal, -32767.0#)
+                    thisres.Pres(thisPipeIndex) = InletPressureIdeal(ViewName, pipe.ViewName, OtherPipe.ViewName, pipe.Internal, OtherPipe.Internal, resFlow, thisres.Phase(thisPipeIndex, 0), thisres.Temp(thisPipeIndex), modIface.VleMethod(pipe), otherPresProp, Solver.CheckChoke, vel, sonic, dens, Isothermal, -32767.0#)
                 Else
                     thisres.Pres(thisPipeIndex) = InletPressureSizeChange(ViewName, pipe.ViewName, OtherPipe.ViewName, pipe.Internal, OtherPipe.Internal, c, resFlow, thisres.Phase(thisPipeIndex, 0), thisres.Temp(thisPipeIndex), modIface.VleMethod(pipe), otherPresProp, Solver.CheckChoke, vel, sonic, dens, TwoPhase, Incomp, IncompTran, Isothermal, -32767.0#, False, 0)
                 End If
@@ -1316,7 +1316,7 @@ Partial Public Class clsCon
         StatusUpdate(0, "")
         Exit Function
 L0:
-        Resume Next
+        Balance = 0
     End Function
 
     ''' <summary>
@@ -1346,7 +1346,7 @@ L0:
         BalanceLoop = True
         Exit Function
 L0:
-        Resume Next
+        BalanceLoop = False
     End Function
 
     Public Function clsUnitOp_Balance(ByRef LoopFlag As Boolean) As Short Implements IUnitOp.Balance
