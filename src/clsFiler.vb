@@ -83,6 +83,7 @@ Public Class clsFiler
 		Scenarios.Add(X, "", -32767, -32767)
 
 		Scenarios.Current = 1
+		NewFile = True
 		
 		
 		lclActive = False
