@@ -1494,7 +1494,7 @@ skip:
         StatusUpdate(0, "")
         Exit Function
 L0:
-        Resume Next
+        Balance = 0
     End Function
 
     ''' <summary>
@@ -1563,7 +1563,7 @@ L0:
         BalanceLoop = True
         Exit Function
 L0:
-        Resume Next
+        BalanceLoop = False
     End Function
 
     ''' <summary>
@@ -1891,9 +1891,9 @@ skip:
             For inIdx = 0 To 1
                 If PartialBody = 0 Then
                     If Incomp = 4 Then
-                        PresOut(inIdx) = InletPressureIdeal(ViewName, ViewName, Pin(0).ViewName, VapourDia, inArea(0), FLOWUSED(inIdx), SegIn(inIdx).Phase(idxIn(inIdx), 0), TempBody, modIface.VleMethod(Pin(inIdx)), VelIn(inIdx), Solver.CheckChoke <> 0, VelOut(inIdx), SoundOut(inIdx), DenOut(inIdx), Isothermal, -32767)
+                        PresOut(inIdx) = InletPressureIdeal(ViewName, ViewName, Pin(inIdx).ViewName, VapourDia, inArea(inIdx), FLOWUSED(inIdx), SegIn(inIdx).Phase(idxIn(inIdx), 0), TempBody, modIface.VleMethod(Pin(inIdx)), VelIn(inIdx), Solver.CheckChoke <> 0, VelOut(inIdx), SoundOut(inIdx), DenOut(inIdx), Isothermal, -32767)
                     Else
-                        PresOut(inIdx) = InletPressureSizeChange(ViewName, ViewName, Pin(0).ViewName, VapourDia, inArea(0), 3.141592654, FLOWUSED(inIdx), SegIn(inIdx).Phase(idxIn(inIdx), 0), TempBody, modIface.VleMethod(Pin(inIdx)), VelIn(inIdx), Solver.CheckChoke <> 0, VelOut(inIdx), SoundOut(inIdx), DenOut(inIdx), TwoPhase, Incomp, IncompTran, Isothermal, PresBody, iKnownOutForTee, 0)
+                        PresOut(inIdx) = InletPressureSizeChange(ViewName, ViewName, Pin(inIdx).ViewName, VapourDia, inArea(inIdx), 3.141592654, FLOWUSED(inIdx), SegIn(inIdx).Phase(idxIn(inIdx), 0), TempBody, modIface.VleMethod(Pin(inIdx)), VelIn(inIdx), Solver.CheckChoke <> 0, VelOut(inIdx), SoundOut(inIdx), DenOut(inIdx), TwoPhase, Incomp, IncompTran, Isothermal, PresBody, iKnownOutForTee, 0)
                     End If
                 Else
                     If TotalInFlow > 0 Then
@@ -1910,9 +1910,9 @@ skip:
                         BestPseudoPressure = 0.000001
                     End If
                     If Incomp = 4 Then
-                        PresOut(inIdx) = InletPressureIdeal(ViewName, ViewName, Pin(0).ViewName, BestPseudoPressure, inArea(0), FLOWUSED(inIdx), SegIn(inIdx).Phase(idxIn(inIdx), 0), TempBody, modIface.VleMethod(Pin(inIdx)), PresOut(inIdx), Solver.CheckChoke <> 0, VelOut(inIdx), SoundOut(inIdx), DenOut(inIdx), Isothermal, -32767)
+                        PresOut(inIdx) = InletPressureIdeal(ViewName, ViewName, Pin(inIdx).ViewName, BestPseudoPressure, inArea(inIdx), FLOWUSED(inIdx), SegIn(inIdx).Phase(idxIn(inIdx), 0), TempBody, modIface.VleMethod(Pin(inIdx)), VelIn(inIdx), Solver.CheckChoke <> 0, VelOut(inIdx), SoundOut(inIdx), DenOut(inIdx), Isothermal, -32767)
                     Else
-                        PresOut(inIdx) = InletPressureSizeChange(ViewName, ViewName, Pin(0).ViewName, BestPseudoPressure, inArea(0), 3.141592654, FLOWUSED(inIdx), SegIn(inIdx).Phase(idxIn(inIdx), 0), TempBody, modIface.VleMethod(Pin(inIdx)), PresOut(inIdx), Solver.CheckChoke <> 0, VelOut(inIdx), SoundOut(inIdx), DenOut(inIdx), TwoPhase, Incomp, IncompTran, Isothermal, PresBody, iKnownOutForTee, 0)
+                        PresOut(inIdx) = InletPressureSizeChange(ViewName, ViewName, Pin(inIdx).ViewName, BestPseudoPressure, inArea(inIdx), 3.141592654, FLOWUSED(inIdx), SegIn(inIdx).Phase(idxIn(inIdx), 0), TempBody, modIface.VleMethod(Pin(inIdx)), VelIn(inIdx), Solver.CheckChoke <> 0, VelOut(inIdx), SoundOut(inIdx), DenOut(inIdx), TwoPhase, Incomp, IncompTran, Isothermal, PresBody, iKnownOutForTee, 0)
                     End If
                 End If
                 ' Only inlet 0 sets PresBody. The outlet pass below reads PresBody, so the outlet
