@@ -1146,8 +1146,9 @@ Partial Public Class clsOrifice
             diaPipeInside = pipeInside.Internal
 
             ' An explicit Diameter takes precedence over DratioIn, and DratioIn over
-            ' DratioOut. Both ratios scale diaPipe, the internal diameter of the pipe on the
-            ' unknown side. With Diameter unset, DratioIn at its 0.9 default and diaPipe 100,
+            ' DratioOut. DratioIn scales diaPipe, the internal diameter of the pipe on the
+            ' unknown side, and DratioOut scales the downstream pipe on connection 1. With
+            ' Diameter unset, DratioIn at its 0.9 default and diaPipe 100,
             ' the orifice is 90. DratioOut is reached only when DratioIn has been set to
             ' -32767.
             If Not (Diameter = -32767) Then
@@ -1156,7 +1157,7 @@ Partial Public Class clsOrifice
                 If Not (DratioIn = -32767) Then
                     diaOrifice = DratioIn * diaPipe
                 Else
-                    diaOrifice = DratioOut * diaPipe
+                    diaOrifice = DratioOut * ConObject(1).Internal
                 End If
             End If
 
@@ -1516,7 +1517,7 @@ Partial Public Class clsOrifice
         StatusUpdate(0, "")
         Exit Function
 L0:
-        Resume Next
+        Balance = 0
     End Function
 
     ''' <summary>
@@ -1546,7 +1547,7 @@ L0:
         BalanceLoop = True
         Exit Function
 L0:
-        Resume Next
+        BalanceLoop = False
     End Function
 
     ''' <summary>
@@ -1825,9 +1826,9 @@ L0:
             End If
         End If
 
-        ' The attenuation is subtracted after the two sources are combined. It also applies
-        ' when the outlet holds -255, which moves the value off that marker.
-        If Not CustomAIVAttenuation = -32767 Then
+        ' The attenuation is subtracted after the two sources are combined. It is not applied
+        ' when the outlet holds -255, so that marker is kept.
+        If Not CustomAIVAttenuation = -32767 AndAlso Not Outlet.SPL(OutIdx) = -255 Then
 
             Outlet.SPL(OutIdx) -= CustomAIVAttenuation
 
