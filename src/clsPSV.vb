@@ -342,9 +342,10 @@ Err0:
 
         ' Acoustic sound power from flow, pressure drop and temperature over molecular weight. For
         ' example, 36000/3600 = 10 kg/s, pd 1000 kPa, ps 500 kPa, 400 K and MolWt 20 give Pw = 100
-        ' * 0.0825 * 36.4 ≈ 300, so the next line gives SPL ≈ 24.8 + 126 ≈ 150.8. When pd equals
-        ' ps, Pw is zero and Log10 returns negative infinity.
+        ' * 0.0825 * 36.4 ≈ 300, so the SPL line gives SPL ≈ 24.8 + 126 ≈ 150.8. A Pw that is not
+        ' positive, as with no flow or no pressure drop, makes no noise and gives -255.
         Pw = massFlowVapor ^ 2 * ((pd - ps) / pd) ^ 3.6 * (ts / MolWeight) ^ 1.2
+        If Not (Pw > 0) Then SourceData.SPL = -255 : Return True
         SourceData.SPL = 10 * Log10(Pw) + 126
         'SPL CORRECTION FACTOR + 0.1 dBA FOR IPIECE USED IN IME AIV ANALYSIS
         If Solver.IsEnergyInstituteAIV Then SourceData.SPL += 0.1
@@ -1176,8 +1177,9 @@ Err0:
         'CONS
         lclConnections(0).Con = CopyFrom.ConObject(0)
         lclConnections(0).Idx = CopyFrom.ConIndex(0)
-        ' Pipes are appended after those already present, including the one added by the
-        ' constructor. Anything beyond three is dropped by AddInletPipe.
+        ' Pipes already present, including the one added by the constructor, are cleared first.
+        ' Anything beyond three is dropped by AddInletPipe.
+        Me.ClearInletPipes()
         NumInPipes = From.InletPipesCount()
         For i As Integer = 0 To NumInPipes - 1
             ' Each inlet pipe is rebuilt field by field, so the copy owns separate clsInletPipe

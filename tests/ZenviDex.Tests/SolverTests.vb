@@ -164,6 +164,15 @@ Public Class SolverTests
         Assert.InRange(spl(0).SPL, 100, 200)
         Assert.True(spl(1).SPL < spl(0).SPL)
         Assert.True(p4.PipeResult().EndResults(1).SPL < spl(0).SPL)
+
+        ' A valve that relieves nothing makes no noise (-255), and its pipe carries none on.
+        app.ReliefValves.Item("PSV2").SetInputData(Source(0, 10, 40, 0.9, 0.1, 0, 0))
+        Assert.True(Rate(app, "Default Scenario"))
+        Dim psv2 = app.ReliefValves.Item("PSV2")
+        psv2.PreGetResultInitialize("Default Scenario")
+        Assert.Equal(-255, psv2.PsvResult().SPL)
+        app.Pipes.Item("P2").PreGetResultInitialize("Default Scenario")
+        Assert.Equal(-255, app.Pipes.Item("P2").PipeResult().EndResults(1).SPL)
     End Sub
 
     <Fact>
