@@ -1316,7 +1316,7 @@ Partial Public Class clsPipe
 
 				If Solver.RatedFlow = 1 And TailPipe = 1 Then
 
-					If .MolarFlow <> 0 Then
+					If .RatedFlow <> 0 Then
 						vs = .RatedFlow
 
 					Else
