@@ -423,12 +423,15 @@ Private Function WorthStarting() As Boolean
     On Error Resume Next
 
     Dim lclSource As clsSourceData
+    Dim lclCanCalc As Boolean
     WorthStarting = False
     For Each lclSource In SourceData
         ' A source counts only when it is not ignored, has a positive mass flow, and its node can
         ' calculate. An empty SourceData gives False.
         If lclSource.Ignored = 0 And lclSource.MassFlow > 0 Then
-            If Nodes.OnKey(lclSource.Key).CanCalc Then
+            lclCanCalc = False
+            lclCanCalc = Nodes.OnKey(lclSource.Key).CanCalc
+            If lclCanCalc Then
                 WorthStarting = True
                 Exit For
             End If
