@@ -75,12 +75,13 @@ Partial Public Class clsSolver
         Dim II As Integer
         II = 0
         Dim DS As Short = 0
+        Dim TearFound As Boolean = False
         For Each Unt In CalcSeq
             II = II + 1
             With Unt
                 ' The scan stops at the first unit that has three connections and is a tear. DS
                 ' counts the separators and tanks that come before it.
-                If .ConCount = 3 Then If .IsTear Then Exit For
+                If .ConCount = 3 Then If .IsTear Then TearFound = True : Exit For
                 If .ItemType = ObjectTypeConstants.objVsep Or .ItemType = ObjectTypeConstants.objHsep Then
                     DS = DS + 1
                     AnalyseSeparatorsInLoops = II
@@ -100,7 +101,7 @@ Partial Public Class clsSolver
                 End If
             End With
         Next II
-        LoopSeps = TotalSeps - DS - SepsEnd
+        If TearFound Then LoopSeps = TotalSeps - DS - SepsEnd Else LoopSeps = 0
     End Function
 
     'Set sequence for each unit op
@@ -289,6 +290,7 @@ ITERATION_LOOP:
         ' threshold of 4e-18.
         If SAD <= CRL02 * CRL02 * SX Then
             LoopRet = 0
+            If Not IsLoopConverged() Then LoopRet = -4
             Call DiagnosticMessage("Solved At Minimum", Enums.fntMsgType.fntMessage, 1, 1)
             GoTo TheEnd
         End If
@@ -425,6 +427,7 @@ LINEAR_SEARCH_LOOP:
         If SAD <= CRL02 ^ 2 * SX Then
             Call DiagnosticMessage("Solved At Minimum", Enums.fntMsgType.fntMessage, 1, 1)
             LoopRet = 0
+            If Not IsLoopConverged() Then LoopRet = -4
             GoTo TheEnd
         End If
 
