@@ -313,7 +313,7 @@ Public Class ChokeResult
                                 Dim ind = -32767
                                 ' If both pipe ends touch this unit, end 1 wins.
                                 For j = 0 To 1
-                                    If uo.ConObject(j).ViewName.Equals(unitop.ViewName) Then
+                                    If uo.ConObject(j) IsNot Nothing AndAlso uo.ConObject(j).ViewName.Equals(unitop.ViewName) Then
                                         ind = j
                                     End If
                                 Next
