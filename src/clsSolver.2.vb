@@ -540,6 +540,8 @@ Partial Public Class clsSolver
                                         Exit For
                                     End If
                                 Next k
+                                n = 0
+                                j = 0
                                 If cen = True Then
                                     n = 0
                                     j = 0
