@@ -82,9 +82,8 @@ Partial Public Class clsSolver
             Next
 
             j = 0
-            ' Repeats until a pass assigns as many flows as the pass before, which includes a pass
-            ' that assigns none. Only flows still at -32767 are set, so known flows are never
-            ' changed.
+            ' Repeats until a pass assigns no flows. Only flows still at -32767 are set, so known
+            ' flows are never changed.
             Do
                 j = NGood
                 NGood = 0
@@ -150,7 +149,7 @@ Partial Public Class clsSolver
                     End If
 
                 Next Pipe
-            Loop Until NGood = j
+            Loop Until NGood = 0
 
             NGood = 0
             Do
@@ -190,7 +189,7 @@ Partial Public Class clsSolver
                 CausedRecycle = True
                 NastyJacobian = True
                 If Minimisation = False Then
-                    desc = "Recycle (Balance) At : " & Trim$(CalcSeq.Item(i).ViewName)
+                    desc = "Recycle (Balance) At : " & Trim$(CalcSeq.Item(i + 1).ViewName)
                     Severity = Enums.fntMsgType.fntMessage
                     DiagnosticMessage(desc, Severity, EchoLoops, 1)
                 End If
@@ -421,6 +420,7 @@ Partial Public Class clsSolver
                 Next i
 
                 If OK Then
+                    BalanceLoop = 1
                     Exit For
                 End If
 
