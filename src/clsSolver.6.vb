@@ -209,6 +209,7 @@ Partial Public Class clsSolver
                 If Not FailedUnits(i) Then
 
                     With U
+                            Finished = False
                             Finished = .Pressure
                             If Not Finished Then
                                 Fails = Fails + 1
@@ -455,7 +456,7 @@ Kick:
 
                 Stop4 = 3.0 * Stop1 * ScaledStep3 - Math.Abs(RelTol * ScaledStep3)
 
-                If Testrange < Stop4 Then
+                If Testrange > Stop4 Then
                     Testrange = Stop4
 
                 End If
@@ -687,7 +688,7 @@ Lab1:
         index = 0
         For Each Sce In Scenarios
 
-            If Not Active Then Exit Sub
+            If Not Active Then Exit For
 
             If Sce.DoMe Then
                 NoPoint(index) = False
@@ -712,7 +713,7 @@ Lab1:
                     LoopCount(index) = Analyse(2, True, BadSepCount(index))
                 End If
 
-                If Not Active Then Exit Sub
+                If Not Active Then Exit For
 
                 ' For NoLoop or CantSolve nothing is stored and every slot for the scenario is
                 ' cleared.
