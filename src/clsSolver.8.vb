@@ -277,8 +277,8 @@ Partial Public Class clsSolver
                 Next i
                 If (test < TolMin) Then
 
-                    modGlobal.TraceUpdate("Solved At Minimum")
-                    EquationsOk = True
+                    modGlobal.TraceUpdate("Failed At Minimum")
+                    EquationsOk = False
                     Exit For
                 End If
                 DoQRDecomposition = True
