@@ -178,6 +178,7 @@ Partial Public Class clsSolver
                                 Case Else
                                     If .Ignored = 1 Then
                                         .CanCalc = False
+                                        TempItems.Remove(.Key)
                                         RtnCode = RtnCode + 1
                                     Else
                                         For IT = 1 To .ConCount
@@ -337,7 +338,6 @@ Partial Public Class clsSolver
                 End If
                 objitem = Nothing
             Next Ncode
-            NNzero = 0
         Loop While NNzero <> 0
         CalcSeq = Nothing
         CalcSeq = New Collection()
@@ -580,7 +580,7 @@ Partial Public Class clsSolver
                                                 TearPipes.Add(Pipe, obj1.Key)
                                                 p1(0).IsTear = True
                                                 TearFound = True
-                                            ElseIf (dL2 > dL1) And (p1(1).SegRes.CannotTear = 0) Then
+                                            ElseIf (dL2 < dL1) And (p1(1).SegRes.CannotTear = 0) Then
                                                 Pipe = p1(1)
                                                 TearPipes.Add(Pipe, obj1.Key)
                                                 p1(1).IsTear = True
@@ -738,8 +738,11 @@ EndFunction:
         If Not tracesequence Then Exit Sub
         StrText = "Calculation Sequence For Scenario " & Scenarios.Active.itemName
         TraceUpdate(StrText)
-        StrText = String.Format("{0:000}", i) & UnitOp.ViewName
-        TraceUpdate(StrText)
+        For i = 1 To CalcSeq.Count
+            UnitOp = CalcSeq(i)
+            StrText = String.Format("{0:000}", i) & UnitOp.ViewName
+            TraceUpdate(StrText)
+        Next i
     End Sub
 
     Private Sub EchoTearsToTrace()
@@ -748,13 +751,15 @@ EndFunction:
         Dim pipe As clsPipe
         StrText = "Tear Pipes For Scenario " & Scenarios.Active.itemName
         TraceUpdate(StrText)
-        StrText = Pad(pipe.ViewName) & " : Estimated Flow = " & String.Format("{0:0.000}", pipe.SegRes.TestFlow(0)) & " kgmole/hr"
-        TraceUpdate(StrText)
-        ' 2.2046 converts kg to lb. For example, 10 kgmole/hr becomes 22.046 lbmole/hr.
-        StrText = Pad(pipe.ViewName) & " : Estimated Flow = " & String.Format("{0:0.000}", pipe.SegRes.TestFlow(0) * 2.2046) & " lbmole/hr"
-        TraceUpdate(StrText)
-        StrText = pipe.ViewName
-        TraceUpdate(StrText)
+        For Each pipe In TearPipes
+            StrText = Pad(pipe.ViewName) & " : Estimated Flow = " & String.Format("{0:0.000}", pipe.SegRes.TestFlow(0)) & " kgmole/hr"
+            TraceUpdate(StrText)
+            ' 2.2046 converts kg to lb. For example, 10 kgmole/hr becomes 22.046 lbmole/hr.
+            StrText = Pad(pipe.ViewName) & " : Estimated Flow = " & String.Format("{0:0.000}", pipe.SegRes.TestFlow(0) * 2.2046) & " lbmole/hr"
+            TraceUpdate(StrText)
+            StrText = pipe.ViewName
+            TraceUpdate(StrText)
+        Next pipe
     End Sub
 
     Private Sub EchoTearsToMessages()
