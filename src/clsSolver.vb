@@ -754,7 +754,7 @@ a6:
                             If bn Then Scen.Dirty = False
                             ' On abort, the current scenario is restored before the jump so the
                             ' selection is left as it was.
-                            If Not Active Then Scenarios.Current = Sc : GoTo ii
+                            If Not Active Then Scenarios.Current = Sc : modFittings.Terminate() : GoTo ii
                         End If
                         ' Z follows each scenario's zero-based position, including the skipped
                         ' ones, so results line up with their scenario.
