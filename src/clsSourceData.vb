@@ -675,6 +675,8 @@ Partial Public Class clsSourceData
 
             ' Without a diameter change, the section's end pressure is the pipe result itself.
             tprestemp = naPresOld
+            KbContr = 0
+            tempPid = 0
 
             'to account for varying internal diameter
             'this check/validation could be done outside the loop
@@ -695,7 +697,7 @@ Partial Public Class clsSourceData
                     ' by reference.
                     If LossMethod = 1 Then
                         If Incomp = 4 Then
-                            tprestemp = InletPressureIdeal(itemName, "28C6E0AF-33E0-47EC-915B-E658D8F30F49_" & ia - 1, "28C6E0AF-33E0-47EC-915B-E658D8F30F49" & ia, prevInternal, curInternal, vflow, phases(0), naTempOld, modIface.VleMethod(Me), naPresOld, Solver.CheckChoke, tempPid, DeltaP, KbContr, Isothermal)
+                            tprestemp = InletPressureIdeal(itemName, "28C6E0AF-33E0-47EC-915B-E658D8F30F49_" & ia - 1, "28C6E0AF-33E0-47EC-915B-E658D8F30F49_" & ia, prevInternal, curInternal, vflow, phases(0), naTempOld, modIface.VleMethod(Me), naPresOld, Solver.CheckChoke, tempPid, DeltaP, KbContr, Isothermal)
                         Else
                             tprestemp = InletPressureSizeChange(itemName, "28C6E0AF-33E0-47EC-915B-E658D8F30F49_" & ia - 1, "28C6E0AF-33E0-47EC-915B-E658D8F30F49_" & ia, prevInternal, curInternal, 3.141592654, vflow, phases(0), naTempOld, modIface.VleMethod(Me), naPresOld, Solver.CheckChoke, tempPid, DeltaP, KbContr, TwoPhase, Incomp, IncompTran, Isothermal, naPresOld)
                         End If
@@ -733,7 +735,7 @@ Partial Public Class clsSourceData
             ' Total drop adds the change in the term 0.000005 x density x velocity squared to the
             ' static drop. It uses the pipe's Velocity1 with the bypass feed density, minus
             ' KbContr x tempPid squared. KbContr and tempPid are written only by the size-change
-            ' calls, so otherwise they hold zero or whatever an earlier section left. Example:
+            ' calls and are reset to zero for each section, so otherwise they are zero. Example:
             ' density 5, velocity 20, KbContr 0 gives 0.000005 x 5 x 400 = 0.01 added to the
             ' static drop.
             naDpTotal(ia) = naDPStatic(ia) + 0.000005 * (tDenEx * tdpcos ^ 2 - KbContr * tempPid ^ 2)
