@@ -76,8 +76,9 @@ Implements IUnitOp
             If CustomAIVAttenuation <> -32767 AndAlso MillerSPL <> -255 Then
                 MillerSPL -= CustomAIVAttenuation
             End If
-            OutletlMiller(0).SegRes.SPL(OutletlMillerIdx(0)) = MillerSPL
+            If OutletlMiller.Count > 0 Then OutletlMiller(0).SegRes.SPL(OutletlMillerIdx(0)) = MillerSPL
         Else
+            If ValidMiller.Count = 0 Then Return False
             Dim MillSpl2 = ValidMiller(0).SegRes.SPL(ValidMillerIdx(0))
             If MillSpl2 <> -255 Then
                 If ValidMiller(0).SegRes.MachNoUsed(ValidMillerIdx(0)) > 0.999 Then MillSpl2 += 6
