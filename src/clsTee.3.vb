@@ -323,7 +323,7 @@ Partial Public Class clsTee
                             End If
 
                             If Incomp = 4 Then
-                                PresBodyVec(LoopCounter - 1) = InletPressureIdeal(Me.ViewName, InPipe(LoopCounter - 1).ViewName, Me.ViewName, Din(LoopCounter - 1), DinU, MassFlowIn(LoopCounter - 1), PhaseOut, TinKas(LoopCounter - 1), VleMethod(LstInlet.Item(LoopCounter)), PresBodyVec(LoopCounter - 1), Solver.CheckChoke, VelIn(LoopCounter - 1), SonicIn(LoopCounter - 1), DenIn(LoopCounter - 1), Isothermal)
+                                PresBodyVec(LoopCounter - 1) = InletPressureIdeal(Me.ViewName, InPipe(LoopCounter - 1).ViewName, Me.ViewName, Din(LoopCounter - 1), DinU, MassFlowIn(LoopCounter - 1), Inphase(LoopCounter - 1), TinKas(LoopCounter - 1), VleMethod(LstInlet.Item(LoopCounter)), PresBodyVec(LoopCounter - 1), Solver.CheckChoke, VelIn(LoopCounter - 1), SonicIn(LoopCounter - 1), DenIn(LoopCounter - 1), Isothermal)
                             Else
                                 PresBodyVec(LoopCounter - 1) = InletPressureSizeChange(Me.ViewName, InPipe(LoopCounter - 1).ViewName, Me.ViewName, Din(LoopCounter - 1), DinU, 3.141592654, MassFlowIn(LoopCounter - 1), Inphase(LoopCounter - 1), TinKas(LoopCounter - 1), VleMethod(LstInlet.Item(LoopCounter)), PresBodyVec(LoopCounter - 1), Solver.CheckChoke, VelIn(LoopCounter - 1), SonicIn(LoopCounter - 1), DenIn(LoopCounter - 1), TwoPhase, Incomp, IncompTran, Isothermal, PresBodyVec(LoopCounter - 1))
                             End If
