@@ -26,8 +26,8 @@ Partial Public Class clsTee
         Dim Temp As Double, Frac As Double, TotalRated As Double
         Dim SegRes(1) As clsSegRes, SegResB(1) As clsSegRes
 
-        ' Any runtime error resumes at the next statement, so later steps run on whatever values
-        ' were already stored.
+        ' Any runtime error stops the balance and returns 0, so later steps do not run on stale
+        ' or partial values.
         On Error GoTo L1
 
         ' Set the initial flow in the tee branches
@@ -324,6 +324,7 @@ Partial Public Class clsTee
             PipeList.Item(1).SegRes.MolWt / 1000 Else KinEnergy = 0
             EB = PipeList.Item(1).SegRes.Phase(ConList(1), PhaseConstants.phsFluid).Enthalpy + KinEnergy
             EnthalpyMix = EB * Abs(PipeList.Item(1).SegRes.MolarFlow)
+            Temp = PipeList.Item(1).SegRes.Temp(ConList(1))
 
             With BadPipeList.Item(1).SegRes
                 ' Sets outlet 1 at tee body conditions for the body flash. The loop below then
@@ -364,7 +365,8 @@ exitporcedure:
         BadConList = Nothing
         Exit Function
 L1:
-        Resume Next
+        BalanceNormal = 0
+        Resume exitporcedure
     End Function
 
 End Class
