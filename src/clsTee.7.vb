@@ -363,6 +363,8 @@ Partial Public Class clsTee
 
                     End With
 
+                    CntlTemp = ExitStreamsInFlow(1).SegRes.Temp(ExitStreamsNoFlowIdx(1))
+
                     For iOutlet = 1 To 2
                         With ExitStreamsNoFlow(iOutlet).SegRes
                             ' this could knock-on to the other connected streams
