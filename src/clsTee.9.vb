@@ -308,6 +308,7 @@ Partial Public Class clsTee
                     ' Both outlets get the inlet's total energy per mole less their own kinetic
                     ' energy, so the split keeps specific energy unchanged.
                     .Phase(tmpFlowOutIdx(j), PhaseConstants.phsFluid).Enthalpy = ho - Ko
+                    T = tmpFlowIn(1).SegRes.Temp(tmpFlowInIdx(1))
 
                     UpdateOk = PHFlash(ViewName, modIface.VleMethod(tmpFlowOut(j)), Solver.Enthalpy, .PresProp(tmpFlowOutIdx(j)), T, .Phase(tmpFlowOutIdx(j), 0),
                                             .Phase(tmpFlowOutIdx(j), 1), .Phase(tmpFlowOutIdx(j), 2), .Phase(tmpFlowOutIdx(j), 3),
@@ -331,10 +332,9 @@ Partial Public Class clsTee
         BalanceLoop = True
         Exit Function
 
-' Any runtime error resumes at the next statement, so the method still sets BlDone and returns
-' True after a failed step.
+' Any runtime error ends the method with False, and BlDone stays unset.
 ErrHandler:
-        Resume Next
+        BalanceLoop = False
     End Function
 
 End Class
