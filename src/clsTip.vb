@@ -378,10 +378,9 @@ Partial Public Class clsTip
 
         Exit Function
 
-' Any failing statement is skipped and execution carries on, so a partial result can come back
-' with Balance still 0.
+' Any failing statement ends the balance with Balance 0.
 Err_Renamed:
-        Resume Next
+        Balance = 0
     End Function
 
     Public Property ChokeMethod() As Integer
@@ -1158,8 +1157,8 @@ Err_Renamed:
         sglArea = Area(SourcePipe.Internal)
 
         ' Rated flow is used only when the solver asks for it and the tip is fed from a tail pipe.
-        ' sglMassFlow drives density and velocity, while the curve lookup reads the magnitude of
-        ' SegRes.MassFlow, so reverse flow gives the same curve drop.
+        ' sglMassFlow drives density and velocity, and the curve lookup reads the magnitude of
+        ' sglMassFlow, so reverse flow gives the same curve drop.
         If Solver.RatedFlowNodes = 1 And FlowFromTailPipe(Me, SourcePipe) = True Then
             'Use rated flow (i.e for pressure drop calcs)
             sglMassFlow = SegRes.RatedFlow
@@ -1211,7 +1210,7 @@ Err_Renamed:
             Mw = SegRes.MolWt
 
             'Get the mass flow
-            MFlow = Abs(SegRes.MassFlow)
+            MFlow = Abs(sglMassFlow)
 
 
             nC = DpCurves.Count
@@ -1706,7 +1705,7 @@ Err_Renamed:
 
 
 Err_Renamed:
-        Resume Next
+        BalanceLoop = False
     End Function
 
     Public Sub SetPartialEquationCoefficients(ByRef ne As Short, ByRef NZ As Short, ByRef A() As tLinearEquationEntry, ByRef b() As Double) Implements IUnitOp.SetPartialEquationCoefficients
