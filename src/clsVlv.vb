@@ -625,7 +625,7 @@ Partial Public Class clsVlv
             Return FlowPath
         End Get
         Set(ByVal Value As Dictionary(Of String, IUnitOp))
-            FlowPath = Nothing
+            FlowPath = Value
         End Set
     End Property
 
@@ -877,8 +877,9 @@ Partial Public Class clsVlv
             lclConnections(0).Con = .ConObject(0)
             lclConnections(0).Idx = .ConIndex(0)
 
-            ' Pipes are appended after any already held (a new instance already holds one).
-            ' AddInletPipe drops anything beyond the third.
+            ' Pipes already held (a new instance already holds one) are cleared first, so the
+            ' copy holds exactly the pipes of From. AddInletPipe drops anything beyond the third.
+            ClearInletPipes()
             For j = 0 To From.InletPipesCount - 1
                 Pipe = New clsInletPipe
                 Pipe.Length = From.GetInletPipe(j).Length
