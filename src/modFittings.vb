@@ -730,7 +730,7 @@ EarlyExit:
                 ' and velocity.
                 NewInlet = PresOut
                 'no point returning bad values, so return good guesses...
-                DensityIn = OutletEnd.Fluid.density
+                DensityIn = OutletEnd.density
                 VelIn = InletEnd.MassFlow / (3600 * OutletEnd.density * InletEnd.Area)
             End If
         End If
@@ -1759,7 +1759,7 @@ ERR_HANDLER:
                     bfinish = upstreampressure
                     If System.Math.Abs(upstreampressure - UpMid) > System.Math.Abs(UpMid - UpDown) Then
                         ax = UpMid
-                        cx = UpMid + goldright * (UpMid - UpDown)
+                        cx = UpMid + goldright * (upstreampressure - UpMid)
                     Else
                         cx = UpMid
                         ax = UpMid - goldright * (UpMid - UpDown)
