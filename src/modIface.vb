@@ -1052,7 +1052,7 @@ L0:
                 '
                 idxEnd = InStr(1, Txt, vbCr) - 1
                 If idxEnd = -1 Then
-                    idxEnd = Len(Trim(Txt))
+                    idxEnd = Len(Txt)
                 End If
                 TextLine = Mid(Txt, 1, idxEnd)
                 Exit Function
@@ -1202,9 +1202,9 @@ L0:
         ChDir(StartDir)
 
         Dim FileToCheck As String
-        If Right(StartDir, 0) = ":" Then
+        If Right(StartDir, 1) = ":" Then
             FileToCheck = StartDir & "\fncalc32.dll"
-        ElseIf Right(StartDir, 0) = "\" Then
+        ElseIf Right(StartDir, 1) = "\" Then
             FileToCheck = StartDir & "fncalc32.dll"
         Else
             FileToCheck = StartDir & "\fncalc32.dll"
