@@ -198,6 +198,8 @@ Module modPhysProp
         PhaseF.Entropy = savedEnts
         If PS_Flash <> 0 Or tk = -32767 Then
             Fails = True
+        Else
+            Temp = tk - 273.16
         End If
         Call ExtractFlashResults(Pres, tk, PhaseF, PhaseV, PhaseL, PhaseW, PhaseM)
         If Not Fails Then
@@ -275,7 +277,7 @@ Module modPhysProp
             Next i
         End With
         PV_Flash = Prop3(vle, Enthalpy, tk, pkpa, gblFluidComps(0), gblVapourComps(0), gblLightComps(0), gblHeavyComps(0), gblMixedComps(0), Phases(0), fractions(0), hh(0), ss(0), cc(0), Vv(0), mm(0), -32767, PhysPropTol, 0)
-        Temp = tk - 273.16
+        If tk <> -32767 Then Temp = tk - 273.16
         Fails = False
         If PV_Flash <> 0 Then Fails = True
         Call ExtractFlashResults(Pres, tk, PhaseF, PhaseV, PhaseL, PhaseW, PhaseM)
