@@ -89,7 +89,7 @@ Partial Module modPsvSize
 				' Example: a 100 mm bore with a 5 mm wall gives od 4.331 in and t 0.197 in, so od
 				' / 2t = 11. Carbon steel below 200 F then gives 0.85 * 18750 / 10.6 = 1503 psi,
 				' which is 103.7 bar gauge. The lower of this and Pa wins.
-				If AllowedBp > Pa Then
+				If AllowedBp + Solver.AtmosphericPressure > Pa Then
 					AllowableBackpressure = Pa
 				Else
 					AllowableBackpressure = AllowedBp + Solver.AtmosphericPressure
@@ -421,6 +421,9 @@ Partial Module modPsvSize
 				q = System.Math.Abs(q)
 				r = E
 				E = D
+			Else
+				P = 0
+				q = 0
 			End If
 			
 			'-------------------------------------------------------------------
@@ -651,7 +654,7 @@ Partial Module modPsvSize
 						ElseIf SourceData.SizeMethod = 2 Then 
 							SourceData.RatedFlow = RatedValveFlowApi2000(Valve.MAWP, Valve.ValveType, Valve.ValveCount, Valve.ValveArea, SourceData, InitProp)
 						ElseIf SourceData.SizeMethod = 3 Then 
-							SourceData.RatedFlow = RatedValveFlowApi1993(Valve.MAWP, Valve.ValveType, Valve.ValveCount, Valve.ValveArea, SourceData, InitProp)
+							SourceData.RatedFlow = RatedValveFlowAPI351(Valve.MAWP, Valve.ValveType, Valve.ValveCount, Valve.ValveArea, SourceData, InitProp)
 						Else
 							If Solver.Enthalpy = 0 Then
 								SourceData.RatedFlow = RatedValveFlowApi2000(Valve.MAWP, Valve.ValveType, Valve.ValveCount, Valve.ValveArea, SourceData, InitProp)
@@ -671,7 +674,7 @@ Partial Module modPsvSize
 					ElseIf Valve.SourceData.SizeMethod = 2 Then 
 						Valve.SourceData.RatedFlow = RatedValveFlowApi2000(Valve.MAWP, Valve.ValveType, Valve.ValveCount, Valve.ValveArea, Valve.SourceData, InitProp)
 					ElseIf Valve.SourceData.SizeMethod = 3 Then 
-						Valve.SourceData.RatedFlow = RatedValveFlowApi1993(Valve.MAWP, Valve.ValveType, Valve.ValveCount, Valve.ValveArea, Valve.SourceData, InitProp)
+						Valve.SourceData.RatedFlow = RatedValveFlowAPI351(Valve.MAWP, Valve.ValveType, Valve.ValveCount, Valve.ValveArea, Valve.SourceData, InitProp)
 					Else
 						If Solver.Enthalpy = 0 Then
 							Valve.SourceData.RatedFlow = RatedValveFlowApi2000(Valve.MAWP, Valve.ValveType, Valve.ValveCount, Valve.ValveArea, Valve.SourceData, InitProp)
@@ -1298,8 +1301,8 @@ L0:
 						status = PHFlash(Trim(TrimKey(SourceData.itemName)), VleMethod(SourceData), Solver.Enthalpy, Pc, Vfrac1, Phases2(0), Phases2(1), Phases2(2), Phases2(3), Phases2(4), -32767)
 						If Phases2(1).Fraction > Phases(1).Fraction Then
 							VapFrac = Phases2(1).MolWt * Phases2(1).Fraction / (Phases2(0).MolWt * Phases2(0).Fraction)
-							CP = Phases(1).HeatCap * 0.238845897 / Phases2(1).MolWt
-							KFV = Phases(1).HeatCap / (Phases(1).HeatCap - 8.314)
+							CP = Phases2(1).HeatCap * 0.238845897 / Phases2(1).MolWt
+							KFV = Phases2(1).HeatCap / (Phases2(1).HeatCap - 8.314)
 							Pc = P1 * ((2 / (KFV + 1)) ^ (KFV / (KFV - 1)))
 							Wt = Phases2(1).MolWt
 							Z = SourceData.PresIn * Wt / (0.08314 * Tstart * Phases(1).density)
@@ -2357,9 +2360,10 @@ L0:
 				TRankine = Tflash * 1.8
 				VapTerm = FlowLb / (Cg * Kd * P1 * Kb) * System.Math.Sqrt(TRankine * Z / VapMw)
 			Else
+				P1 = Pflash * 14.5037626
+				P2 = SourceData.PresAllow * 14.5037626
 				If P1 > P2 Then
-					P1 = Pflash * 14.5037626
-					P2 = SourceData.PresAllow * 14.5037626
+					FlowLb = VapFlow * 2.2046
 					PRatio = P2 / P1
 					Kd = 0.975
 					F2 = System.Math.Sqrt(KRatio / (KRatio - 1) * PRatio ^ (2 / KRatio) * (1 - PRatio ^ ((KRatio - 1) / KRatio)) / (1 - PRatio))
@@ -2379,7 +2383,7 @@ L0:
 			P2 = SourceData.PresAllow * 14.5037626
 			If ValveType = 0 Then
 				If SourceData.KbUser = -32767 Then
-					Kb = BPCF(SetPres, ValveType, ValveCount, SourceData, False, Api520Year.api1976)
+					Kb = BPCF(SetPres, ValveType, ValveCount, SourceData, True, Api520Year.api1976)
 				Else
 					Kb = SourceData.KbUser
 				End If
@@ -2393,7 +2397,7 @@ L0:
 				' This is the equivalent diameter in metres of the total area in mm2, as sqrt(4 *
 				' A * 1e-6 / pi).
 				Dia = System.Math.Sqrt(0.000004 * ValveCount * ValveArea / 3.141592654)
-				Velocity = FlowGuess / (3600 * LiqDens * Dia)
+				Velocity = FlowGuess / (3600 * LiqDens * 3.141592654 * Dia ^ 2 / 4)
 				Re = LiqDens * Dia * Velocity / (LiqVisc * 0.001)
 				' Kv is a fit in ln Re, held within 0.29 to 1.
 				Kv = -2.181 + 2.603 * System.Math.Log(Re) - 0.8 * System.Math.Log(Re) ^ 2 + 0.107 * System.Math.Log(Re) ^ 3 - 0.005 * System.Math.Log(Re) ^ 4
