@@ -38,8 +38,7 @@ Public Class IPipes
     End Function
 
     ''' <summary>
-    ''' Errors go to a handler that resumes at the next line. A duplicate name therefore lands on
-    ''' Exit Sub: nothing is added and no error reaches the caller.
+    ''' A duplicate name raises an error to the caller, and nothing is added.
     ''' </summary>
     Public Sub Add(Optional ByVal Name As String = "")
         On Error GoTo FnetErrHandler
@@ -51,6 +50,7 @@ Public Class IPipes
             TmpTrimmedKey = AddKey(Name)
 
             If (Pipes.Index(TmpTrimmedKey) <> -1) Then
+                On Error GoTo 0
                 Err.Raise(vbObjectError + 862, "Flarenet.Pipes", "Name already exists", "", 0)
                 Exit Sub
             End If
@@ -81,8 +81,9 @@ FnetErrHandler:
         Dim clsNd As clsPipe = Pipes.OnKey(tmpPipeKey)
         tmpIdx = Pipes.IndexOnKey(tmpPipeKey)
 
-        ' An unknown name raises, resumes at Exit Sub and returns silently.
+        ' An unknown name raises an error to the caller.
         If clsNd Is Nothing Then
+            On Error GoTo 0
             Err.Raise(vbObjectError + 864, "Flarenet.Pipes", "Invalid Index", "", 0)
             Exit Sub
         End If
@@ -113,11 +114,12 @@ FnetErrHandler:
         Dim i As Short
         Dim tmpIdx As Short 'note the search field
 
-        ' An out-of-range index leaves clsNd Nothing. The check below then returns silently.
+        ' An out-of-range index leaves clsNd Nothing. The check below then raises an error.
         Dim clsNd As clsPipe = Pipes(indx)
         tmpIdx = indx
 
         If clsNd Is Nothing Then
+            On Error GoTo 0
             Err.Raise(vbObjectError + 864, "Flarenet.Pipes", "Invalid Index", "", 0)
             Exit Sub
         End If
