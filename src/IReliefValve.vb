@@ -141,9 +141,8 @@ FnetErrHandler:
 
         Exit Sub
 FnetErrHandler:
-        ' Raised errors resume at Exit Sub, so a taken end returns with no connection made and no
-        ' error raised.
-        Resume Next
+        ' Raised errors are passed on, so a taken end returns an error with no connection made.
+        Err.Raise(Err.Number, Err.Source, Err.Description)
     End Sub
 
     Public Sub Connect(ByRef ConnectionIdx As ZenviDex.Enums.fntNodeEnd, ByRef Pipe As IPipe, ByRef PipeConnectionIdx As ZenviDex.Enums.fntPipeEnd)
@@ -166,7 +165,7 @@ FnetErrHandler:
         Scenarios.DirtyAll()
         Exit Sub
 FnetErrHandler:
-        Resume Next
+        Err.Raise(Err.Number, Err.Source, Err.Description)
     End Sub
 
     Public Sub Disconnect(ByRef ConnectionIdx As ZenviDex.Enums.fntNodeEnd)
