@@ -1237,7 +1237,7 @@ Partial Public Class clsBleed
         StatusUpdate(0, "")
         Exit Function
 L0:
-        Resume Next
+        Balance = 0
     End Function
 
     ''' <summary>
@@ -1267,7 +1267,7 @@ L0:
         BalanceLoop = True
         Exit Function
 L0:
-        Resume Next
+        BalanceLoop = False
     End Function
 
     Public Function clsUnitOp_Balance(ByRef LoopFlag As Boolean) As Short Implements IUnitOp.Balance
