@@ -1136,7 +1136,7 @@ Partial Public Class clsVSep
         StatusUpdate(0, "")
         Exit Function
 L0:
-        Resume Next
+        Balance = 0
     End Function
 
     ''' <summary>
@@ -1166,7 +1166,7 @@ L0:
         BalanceLoop = True
         Exit Function
 L0:
-        Resume Next
+        BalanceLoop = False
     End Function
 
     ''' <summary>
