@@ -39,7 +39,7 @@ Public Class NetworkTests
         app.Tees.Add("T")
         app.Connectors.Add("C")
         app.OrificePlates.Add("OP")
-        app.Bleeds.Add("B")
+        Assert.Same(app.Bleeds.Add("B").BleedRef, app.Bleeds.Item("B").BleedRef)
         app.HorizontalSeparators.Add("HS")
         app.VerticalSeparators.Add("VS")
         For Each count As Short In {app.ReliefValves.Count, app.ControlValves.Count, app.Tips.Count, app.Tees.Count,
@@ -48,6 +48,11 @@ Public Class NetworkTests
             Assert.Equal(1S, count)
         Next
         Assert.Equal(10S, app.Pipes.Count)
+        ' A name is taken once, and a lookup finds only items of its own kind.
+        Assert.ThrowsAny(Of Exception)(Sub() app.Tees.Add("T"))
+        Assert.Equal(1S, app.Tees.Count)
+        Assert.Null(app.Tees.ItemByIndex(2))
+        Assert.Null(app.Connectors.Item("T"))
 
         Dim P = Function(n As Integer) app.Pipes.Item("P" & n)
         app.ReliefValves.Item("PSV").Connect(fntNodeEnd.fntUpstream, P(1), fntPipeEnd.fntUpstream)
