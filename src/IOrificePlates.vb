@@ -13,7 +13,7 @@ Public Class IOrificePlates
             Dim n As Integer
             Dim it As IUnitOp
             For Each it In Nodes
-                If it.ItemType = 8 Then n = n + 1
+                If it.ItemType = ObjectTypeConstants.objOrificePlate Then n = n + 1
             Next
             Count = CShort(n)
         End Get
@@ -28,7 +28,7 @@ Public Class IOrificePlates
             Dim ikey As String = AddKey(UCase$(Name))
             Dim it As IUnitOp
             For Each it In Nodes
-                If ikey = it.Key AndAlso it.ItemType = 8 Then
+                If ikey = it.Key AndAlso it.ItemType = ObjectTypeConstants.objOrificePlate Then
                     orif = CType(it, clsOrifice)
                     Item = orif.Orifice
                     Exit For
@@ -47,7 +47,7 @@ Public Class IOrificePlates
             Dim it As IUnitOp
             Dim orif As clsOrifice
             For Each it In Nodes
-                If it.ItemType = 8 Then n = CShort(n + 1S)
+                If it.ItemType = ObjectTypeConstants.objOrificePlate Then n = CShort(n + 1S)
                 If n = indx Then Exit For
             Next it
             If n > 0 AndAlso n = indx Then

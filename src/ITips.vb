@@ -11,7 +11,7 @@ Public Class ITips
             Dim Node As IUnitOp
             Dim cnt As Short = 0
             For Each Node In Nodes
-                If Node.ItemType = 1 Then
+                If Node.ItemType = ObjectTypeConstants.objTip Then
                     cnt = cnt + 1
                 End If
             Next Node
@@ -28,7 +28,7 @@ Public Class ITips
             Dim Key As String = UCase(Name)
             sKey = AddKey(Key)
             For Each Node In Nodes
-                If sKey = Node.Key AndAlso Node.ItemType = 1 Then
+                If sKey = Node.Key AndAlso Node.ItemType = ObjectTypeConstants.objTip Then
                     myTip = Node
                     Item = myTip.Tip
                     Exit Property
@@ -47,7 +47,7 @@ Public Class ITips
             Dim myTip As clsTip
             Dim i As Short = 0
             For Each Node In Nodes
-                If Node.ItemType = 1 Then
+                If Node.ItemType = ObjectTypeConstants.objTip Then
                     i = i + 1
                 End If
                 If i = indx Then Exit For

@@ -11,7 +11,7 @@ Public Class IVerticalSeparators
             Dim Node As IUnitOp
             Dim cnt As Short = 0
             For Each Node In Nodes
-                If Node.ItemType = 6 Then
+                If Node.ItemType = ObjectTypeConstants.objVsep Then
                     cnt = cnt + 1
                 End If
             Next Node
@@ -27,7 +27,7 @@ Public Class IVerticalSeparators
             Key = UCase(Name)
             sKey = AddKey(Key)
             For Each Node In Nodes
-                If sKey = Node.Key AndAlso Node.ItemType = 6 Then
+                If sKey = Node.Key AndAlso Node.ItemType = ObjectTypeConstants.objVsep Then
                     myVsep = Node
                     Item = myVsep.Vsep
                     Exit Property
@@ -44,7 +44,7 @@ Public Class IVerticalSeparators
             Dim myVsep As clsVSep
             Dim i As Short = 0
             For Each Node In Nodes
-                If Node.ItemType = 6 Then
+                If Node.ItemType = ObjectTypeConstants.objVsep Then
                     i = i + 1
                 End If
                 If i = indx Then Exit For

@@ -965,7 +965,7 @@ Partial Public Class clsCon
         On Error Resume Next
 
         ' ItemType is 2 here and in clsUnitOp_ItemType; the two must stay equal.
-        ItemType = 2
+        ItemType = ObjectTypeConstants.objConnector
     End Function
 
     Public Function Pressure() As Boolean
@@ -1270,7 +1270,7 @@ Partial Public Class clsCon
     End Function
 
     Public Function clsUnitOp_ItemType() As Integer Implements IUnitOp.ItemType
-        clsUnitOp_ItemType = 2
+        clsUnitOp_ItemType = ObjectTypeConstants.objConnector
     End Function
 
     Public Function clsUnitOp_Pressure() As Boolean Implements IUnitOp.Pressure

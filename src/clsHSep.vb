@@ -1039,7 +1039,7 @@ skip:
     End Sub
     Public Function ItemType() As Integer
         On Error Resume Next
-        ItemType = 7
+        ItemType = ObjectTypeConstants.objHsep
     End Function
     ''' <summary>
     ''' The choke flag is cleared before each pressure step. A tear node is added to

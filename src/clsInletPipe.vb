@@ -126,6 +126,6 @@ out:
     End Sub
     Public Function ItemType() As Integer
         On Error Resume Next
-        ItemType = 10
+        ItemType = ObjectTypeConstants.objInletPipe
     End Function
 End Class

@@ -1036,7 +1036,7 @@ Partial Public Class clsOrifice
         On Error Resume Next
 
 
-        ItemType = 8
+        ItemType = ObjectTypeConstants.objOrificePlate
 
     End Function
 

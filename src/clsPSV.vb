@@ -1211,7 +1211,7 @@ Err0:
 
     Public Function ItemType() As Integer
         On Error Resume Next
-        ItemType = 4
+        ItemType = ObjectTypeConstants.objReliefValve
     End Function
 
 

@@ -1160,7 +1160,7 @@ Partial Public Class clsPipe
 	End Function
 
 	Public Function ItemType() As Integer
-		ItemType = 0
+		ItemType = ObjectTypeConstants.ObjPipe
 	End Function
 
 	Public Sub Noise()
@@ -2156,7 +2156,7 @@ Partial Public Class clsPipe
 	End Function
 
 	Public Function clsUnitOp_ItemType() As Integer Implements IUnitOp.ItemType
-		clsUnitOp_ItemType = 0
+		clsUnitOp_ItemType = ObjectTypeConstants.ObjPipe
 	End Function
 
 	Public Function clsUnitOp_Pressure() As Boolean Implements IUnitOp.Pressure
@@ -2508,7 +2508,7 @@ NotReady:
 		' If the upstream segment is a feed or equipment then initialise the SPL
 		up = ConObject(BalEnd)
 		' Item types 4 and 5 supply the starting SPL from their source data.
-		If up.ItemType = 4 Or up.ItemType = 5 Then
+		If up.ItemType = ObjectTypeConstants.objReliefValve Or up.ItemType = ObjectTypeConstants.objControlValve Then
 			SegRes.SPL(BalEnd) = up.SourceData.SPL
 		End If
 

@@ -891,7 +891,7 @@ Partial Public Class clsTee
         FlowKnown = PipeCount
     End Function
     Public Function ItemType() As Integer
-        ItemType = 3
+        ItemType = ObjectTypeConstants.objTee
     End Function
     Public Function Pressure() As Boolean
         On Error Resume Next

@@ -1121,7 +1121,7 @@ Err_Renamed:
 
     Public Function ItemType() As Integer
         On Error Resume Next
-        ItemType = 1
+        ItemType = ObjectTypeConstants.objTip
     End Function
 
     Public Function Pressure() As Boolean

@@ -739,7 +739,7 @@ Partial Public Class clsVSep
 
     Public Function ItemType() As Integer
         On Error Resume Next
-        ItemType = 6
+        ItemType = ObjectTypeConstants.objVsep
     End Function
 
     ''' <summary>

@@ -905,7 +905,7 @@ Partial Public Class clsVlv
 
     Public Function ItemType() As Integer
         On Error Resume Next
-        ItemType = 5
+        ItemType = ObjectTypeConstants.objControlValve
     End Function
 
     Public Function Pressure() As Boolean

@@ -281,7 +281,7 @@ Partial Module modPsvSize
 		For Node = 1 To Nodes.Sources.Count
 			vlv = Nodes.Sources.Item(Node).NodeObject
 			' ItemType 4 is the same test CalculateMAWP uses before treating an item as clsPsv.
-			If vlv.ItemType = 4 Then
+			If vlv.ItemType = ObjectTypeConstants.objReliefValve Then
 				' -32767 means the valve has no area yet, so there is nothing to rate.
 				If Not vlv.ValveArea = - 32767 Then
 					
@@ -829,7 +829,7 @@ Partial Module modPsvSize
 		Dim PS As Double
 		Dim PP As Double ''Pressure rise above PS
 		' Only ItemType 4 valves are changed; other items are left as they are.
-		If Valve.ItemType = 4 Then
+		If Valve.ItemType = ObjectTypeConstants.objReliefValve Then
 			With CType(Valve, clsPsv)
 				' This is the reverse of RelievingPressure, taking the relieving gauge pressure
 				' back to the set gauge pressure.
