@@ -1792,8 +1792,8 @@ skip:
         Dim InP As Double
         Dim InP2 As Double
         Dim VapourDia As Double
-        Dim outArea(1) As Double
-        Dim inArea(1) As Double
+        Dim outDia(1) As Double
+        Dim inDia(1) As Double
         Dim inIdx As Integer
         Dim P(1) As clsPipe
         Dim Pin(1) As clsPipe
@@ -1803,14 +1803,14 @@ skip:
         Dim SegOut(1) As clsSegRes
         Dim Phase(4) As clsPhase
         Dim TotalInFlow As Double
-        Dim BestPseudoPressure As Double
+        Dim PseudoDiameter As Double
         Dim DenOut(1) As Double
         Dim SoundOut(1) As Double
         Dim VelOut(1) As Double
         Dim FlowArea As Double
 
         Dim PresOut(1) As Double
-        Dim VelIn(1) As Double
+        Dim PresIn(1) As Double
 
         On Error GoTo skip
         InitPhases(Phase)
@@ -1840,9 +1840,9 @@ skip:
 
         AreaIdeal = VapourSpace(0.001 * Diameter, 0.001 * LiquidLevel)
 
-        outArea(0) = P(0).Internal
-        inArea(0) = Pin(0).Internal
-        inArea(1) = Pin(1).Internal
+        outDia(0) = P(0).Internal
+        inDia(0) = Pin(0).Internal
+        inDia(1) = Pin(1).Internal
 
         VapourDia = 1000 * System.Math.Sqrt(4 * AreaIdeal / 3.141592654)
         Dim FlowOutUsed(1) As Double
@@ -1869,11 +1869,11 @@ skip:
 
         ' Absolute values are used, so inlet flow sign does not affect the total or the shares.
         TotalInFlow = System.Math.Abs(FLOWUSED(0)) + System.Math.Abs(FLOWUSED(1))
-        ' VelIn holds the pressures at the two inlet ends. If either is still -32767, the method
+        ' PresIn holds the pressures at the two inlet ends. If either is still -32767, the method
         ' returns 0 before touching PresBody or the outlet.
-        VelIn(0) = SegIn(0).Pres(idxIn(0))
-        VelIn(1) = SegIn(1).Pres(idxIn(1))
-        If VelIn(0) = -32767 Or VelIn(1) = -32767 Then
+        PresIn(0) = SegIn(0).Pres(idxIn(0))
+        PresIn(1) = SegIn(1).Pres(idxIn(1))
+        If PresIn(0) = -32767 Or PresIn(1) = -32767 Then
             PressureCalcTee = 0.0#
             Exit Function
         End If
@@ -1891,9 +1891,9 @@ skip:
             For inIdx = 0 To 1
                 If PartialBody = 0 Then
                     If Incomp = 4 Then
-                        PresOut(inIdx) = InletPressureIdeal(ViewName, ViewName, Pin(inIdx).ViewName, VapourDia, inArea(inIdx), FLOWUSED(inIdx), SegIn(inIdx).Phase(idxIn(inIdx), 0), TempBody, modIface.VleMethod(Pin(inIdx)), VelIn(inIdx), Solver.CheckChoke <> 0, VelOut(inIdx), SoundOut(inIdx), DenOut(inIdx), Isothermal, -32767)
+                        PresOut(inIdx) = InletPressureIdeal(ViewName, ViewName, Pin(inIdx).ViewName, VapourDia, inDia(inIdx), FLOWUSED(inIdx), SegIn(inIdx).Phase(idxIn(inIdx), 0), TempBody, modIface.VleMethod(Pin(inIdx)), PresIn(inIdx), Solver.CheckChoke <> 0, VelOut(inIdx), SoundOut(inIdx), DenOut(inIdx), Isothermal, -32767)
                     Else
-                        PresOut(inIdx) = InletPressureSizeChange(ViewName, ViewName, Pin(inIdx).ViewName, VapourDia, inArea(inIdx), 3.141592654, FLOWUSED(inIdx), SegIn(inIdx).Phase(idxIn(inIdx), 0), TempBody, modIface.VleMethod(Pin(inIdx)), VelIn(inIdx), Solver.CheckChoke <> 0, VelOut(inIdx), SoundOut(inIdx), DenOut(inIdx), TwoPhase, Incomp, IncompTran, Isothermal, PresBody, iKnownOutForTee, 0)
+                        PresOut(inIdx) = InletPressureSizeChange(ViewName, ViewName, Pin(inIdx).ViewName, VapourDia, inDia(inIdx), 3.141592654, FLOWUSED(inIdx), SegIn(inIdx).Phase(idxIn(inIdx), 0), TempBody, modIface.VleMethod(Pin(inIdx)), PresIn(inIdx), Solver.CheckChoke <> 0, VelOut(inIdx), SoundOut(inIdx), DenOut(inIdx), TwoPhase, Incomp, IncompTran, Isothermal, PresBody, iKnownOutForTee, 0)
                     End If
                 Else
                     If TotalInFlow > 0 Then
@@ -1901,18 +1901,18 @@ skip:
                         ' share of total inflow, clamped between 0.000001 and VapourDia. For
                         ' example, with VapourDia 800 and a 25% share, the result is 800·√0.25 =
                         ' 400.
-                        BestPseudoPressure = VapourDia * Math.Sqrt(System.Math.Abs(FLOWUSED(inIdx) / TotalInFlow))
-                        If BestPseudoPressure > VapourDia Then BestPseudoPressure = VapourDia
-                        If BestPseudoPressure < 0.000001 Then BestPseudoPressure = 0.000001
+                        PseudoDiameter = VapourDia * Math.Sqrt(System.Math.Abs(FLOWUSED(inIdx) / TotalInFlow))
+                        If PseudoDiameter > VapourDia Then PseudoDiameter = VapourDia
+                        If PseudoDiameter < 0.000001 Then PseudoDiameter = 0.000001
                     Else
                         ' With zero total inflow both inlets fall back to the minimum diameter.
                         ' This keeps the square root from dividing by zero.
-                        BestPseudoPressure = 0.000001
+                        PseudoDiameter = 0.000001
                     End If
                     If Incomp = 4 Then
-                        PresOut(inIdx) = InletPressureIdeal(ViewName, ViewName, Pin(inIdx).ViewName, BestPseudoPressure, inArea(inIdx), FLOWUSED(inIdx), SegIn(inIdx).Phase(idxIn(inIdx), 0), TempBody, modIface.VleMethod(Pin(inIdx)), VelIn(inIdx), Solver.CheckChoke <> 0, VelOut(inIdx), SoundOut(inIdx), DenOut(inIdx), Isothermal, -32767)
+                        PresOut(inIdx) = InletPressureIdeal(ViewName, ViewName, Pin(inIdx).ViewName, PseudoDiameter, inDia(inIdx), FLOWUSED(inIdx), SegIn(inIdx).Phase(idxIn(inIdx), 0), TempBody, modIface.VleMethod(Pin(inIdx)), PresIn(inIdx), Solver.CheckChoke <> 0, VelOut(inIdx), SoundOut(inIdx), DenOut(inIdx), Isothermal, -32767)
                     Else
-                        PresOut(inIdx) = InletPressureSizeChange(ViewName, ViewName, Pin(inIdx).ViewName, BestPseudoPressure, inArea(inIdx), 3.141592654, FLOWUSED(inIdx), SegIn(inIdx).Phase(idxIn(inIdx), 0), TempBody, modIface.VleMethod(Pin(inIdx)), VelIn(inIdx), Solver.CheckChoke <> 0, VelOut(inIdx), SoundOut(inIdx), DenOut(inIdx), TwoPhase, Incomp, IncompTran, Isothermal, PresBody, iKnownOutForTee, 0)
+                        PresOut(inIdx) = InletPressureSizeChange(ViewName, ViewName, Pin(inIdx).ViewName, PseudoDiameter, inDia(inIdx), 3.141592654, FLOWUSED(inIdx), SegIn(inIdx).Phase(idxIn(inIdx), 0), TempBody, modIface.VleMethod(Pin(inIdx)), PresIn(inIdx), Solver.CheckChoke <> 0, VelOut(inIdx), SoundOut(inIdx), DenOut(inIdx), TwoPhase, Incomp, IncompTran, Isothermal, PresBody, iKnownOutForTee, 0)
                     End If
                 End If
                 ' Only inlet 0 sets PresBody. The outlet pass below reads PresBody, so the outlet
@@ -1925,9 +1925,9 @@ skip:
                 End If
 
                 If Incomp = 4 Then
-                    PresOut(inIdx) = InletPressureIdeal(ViewName, P(0).ViewName, ViewName, outArea(0), VapourDia, FlowOutUsed(0), SegOut(0).Phase(idxOut(0), 0), SegOut(0).Temp(idxOut(0)), modIface.VleMethod(Pin(inIdx)), PresOut(inIdx), Solver.CheckChoke <> 0, VelOut(inIdx), SoundOut(inIdx), DenOut(inIdx), Isothermal, -32767)
+                    PresOut(inIdx) = InletPressureIdeal(ViewName, P(0).ViewName, ViewName, outDia(0), VapourDia, FlowOutUsed(0), SegOut(0).Phase(idxOut(0), 0), SegOut(0).Temp(idxOut(0)), modIface.VleMethod(Pin(inIdx)), PresOut(inIdx), Solver.CheckChoke <> 0, VelOut(inIdx), SoundOut(inIdx), DenOut(inIdx), Isothermal, -32767)
                 Else
-                    PresOut(inIdx) = InletPressureSizeChange(ViewName, P(0).ViewName, ViewName, outArea(0), VapourDia, 3.141592654, FlowOutUsed(0), SegOut(0).Phase(idxOut(0), 0), SegOut(0).Temp(idxOut(0)), modIface.VleMethod(Pin(inIdx)), PresOut(inIdx), Solver.CheckChoke <> 0, VelOut(inIdx), SoundOut(inIdx), DenOut(inIdx), TwoPhase, Incomp, IncompTran, Isothermal, PresBody, iKnownOutForTee, 0)
+                    PresOut(inIdx) = InletPressureSizeChange(ViewName, P(0).ViewName, ViewName, outDia(0), VapourDia, 3.141592654, FlowOutUsed(0), SegOut(0).Phase(idxOut(0), 0), SegOut(0).Temp(idxOut(0)), modIface.VleMethod(Pin(inIdx)), PresOut(inIdx), Solver.CheckChoke <> 0, VelOut(inIdx), SoundOut(inIdx), DenOut(inIdx), TwoPhase, Incomp, IncompTran, Isothermal, PresBody, iKnownOutForTee, 0)
                 End If
                 ' Only the inlet 0 pass writes density, velocity, speed of sound and pressure to
                 ' the outlet end. The inlet 1 pass leaves the outlet segment untouched.
@@ -1949,13 +1949,13 @@ skip:
             'loss equation just for kf
             For inIdx = 0 To 2 - 1
                 If inIdx = 0 Then
-                    PresOut(inIdx) = InletPressureChokeOnly(ViewName, P(0).ViewName, outArea(0), FlowOutUsed(0), SegOut(0).Phase(idxOut(0), 0), SegOut(0).Temp(idxOut(0)), modIface.VleMethod(P(0)), VelIn(inIdx), Solver.CheckChoke <> 0, VelOut(0), SoundOut(0), DenOut(0))
+                    PresOut(inIdx) = InletPressureChokeOnly(ViewName, P(0).ViewName, outDia(0), FlowOutUsed(0), SegOut(0).Phase(idxOut(0), 0), SegOut(0).Temp(idxOut(0)), modIface.VleMethod(P(0)), PresIn(inIdx), Solver.CheckChoke <> 0, VelOut(0), SoundOut(0), DenOut(0))
 
                     AreaIdeal = P(0).Internal
                     FlowArea = Area(AreaIdeal)
                     ' In the choke-only branch there is no loss across the body. Only the outlet
                     ' end is checked for choking.
-                    PresBody = VelIn(0)
+                    PresBody = PresIn(0)
                     InP = PresBody
                     SegOut(0).Phase(idxOut(0), 0).density = DenOut(0)
                     SegOut(0).Velocity(idxOut(0)) = Math.Abs(SegOut(0).MassFlow) / (FlowArea * 3600 * DenOut(0))
@@ -1965,7 +1965,7 @@ skip:
                     SegOut(0).Pres(idxOut(0)) = PresOut(0)
                 Else
                     'have combined condition not ut middle = p2_starm * area2/area1
-                    InP2 = VelIn(1)
+                    InP2 = PresIn(1)
                 End If
             Next inIdx
         End If
