@@ -127,8 +127,8 @@ Partial Public Class clsTee
         ' Assume flows further downstream are established 
         ' need to check if any are ready as now calc order is not set
         BalanceNormal = 0
-        If PipeList.Count = 0 Then GoTo exitporcedure
-        If BadPipeList.Count = 0 Then GoTo exitporcedure
+        If PipeList.Count = 0 Then GoTo exitprocedure
+        If BadPipeList.Count = 0 Then GoTo exitprocedure
 
         ' Material balance
         If PipeList.Count = 1 And BadPipeList.Count = 1 And GoodConnections = 3 Then
@@ -357,7 +357,7 @@ Partial Public Class clsTee
             Next I
         End If
 
-exitporcedure:
+exitprocedure:
         ' Every exit, including early ones, releases the four lists here.
         PipeList = Nothing
         ConList = Nothing
@@ -366,7 +366,7 @@ exitporcedure:
         Exit Function
 L1:
         BalanceNormal = 0
-        Resume exitporcedure
+        Resume exitprocedure
     End Function
 
 End Class

@@ -68,7 +68,7 @@ L0:
 
     End Sub
 
-    Private Sub FitLinier(ByRef x() As Double, ByRef Y() As Double, ByRef a As Double, ByRef b As Double)
+    Private Sub FitLinear(ByRef x() As Double, ByRef Y() As Double, ByRef a As Double, ByRef b As Double)
         On Error Resume Next
 
         a = (Y(2) - Y(1)) / (x(2) - x(1))
