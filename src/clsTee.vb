@@ -912,7 +912,8 @@ Partial Public Class clsTee
 
         PressureAnalyse(ItemNames, FlowDir, CalcDone, Que)
         BodyDia = BodyDiameter()
-        ' More collected item names than finished calculations selects the mixer path. Otherwise
+        ' PressureAnalyse fills ItemNames with the inlets and CalcDone with the outlets. At least as
+        ' many inlets as outlets, one in and one out included, selects the mixer path. Otherwise
         ' the tee path runs and the node is queued on the tear list when one exists.
         If ItemNames.Count >= CalcDone.Count Then
             Error_Renamed = PressureCalcMixer(ItemNames, FlowDir, CalcDone, Que, BodyDia)
