@@ -543,8 +543,6 @@ Partial Public Class clsSolver
                                 n = 0
                                 j = 0
                                 If cen = True Then
-                                    n = 0
-                                    j = 0
                                     For k = 0 To 2
                                         If Not Nde.ConObject(k) Is Nothing Then
                                             If Nde.ConObject(k).AnalysisDir = TAIL Then
