@@ -73,12 +73,13 @@ Public Class clsComponents
         Call Dispose()
     End Sub
     ''' <summary>
-    ''' The item goes into both lists first, so NoComps includes it. Then each source composition,
-    ''' separator no-vapour composition and, when phase properties are shown, each segment phase
-    ''' composition gains one trailing fraction.
+    ''' The item goes into both lists first, so NoComps includes it. lclCol keys it by its upper-case
+    ''' name, which Item looks up for a string key. Then each source composition, separator
+    ''' no-vapour composition and, when phase properties are shown, each segment phase composition
+    ''' gains one trailing fraction.
     ''' </summary>
     Public Function Add(ByRef Item As clsComponent) As clsComponent
-        lclCol.Add(Item)
+        lclCol.Add(Item, UCase(Item.itemName))
         Components.Add(Item)
         Add = Item
         Dim NoComps As Integer = lclCol.Count

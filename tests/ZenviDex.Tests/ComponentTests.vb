@@ -12,6 +12,7 @@ Public Class ComponentTests
         app.HorizontalSeparators.Add("HS")
         app.Components.Add(1, "Methane", False)
         app.Components.Add(2, "Propane", False)
+        Assert.Equal("Propane", Components("propane").itemName)
         Dim vs As clsVSep = app.VerticalSeparators.Item("VS").VsepRef
         Dim hs As clsHSep = app.HorizontalSeparators.Item("HS").HsepRef
         Dim sourceCounts = Function() From i In Enumerable.Range(1, Scenarios.Count)
