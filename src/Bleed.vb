@@ -305,8 +305,9 @@ Errh:
         Dim ic As Short
         Dim iconn As Short
         On Error GoTo Errh
-        Dim myBleed As clsBleed = CType(Nodes(indx), clsBleed)
-        iconn = indx
+        ' indx counts bleeds only, as in ItemByIndex. iconn is that bleed's position in Nodes.
+        Dim myBleed As clsBleed = ItemByIndex(indx)?.BleedRef
+        iconn = Nodes.IndexOnKey(myBleed?.Key)
         If myBleed Is Nothing Then
             Err.Raise(vbObjectError + 2364, "Flarenet.Bleeds", "Invalid Index")
             Exit Sub

@@ -115,10 +115,9 @@ err:
 
         On Error GoTo err
 
-        ' indx here is a position in Nodes across all node kinds. In ItemByIndex it counts
-        ' connectors only.
-        tmp = Nodes(indx)
-        ndx = indx
+        ' indx counts connectors only, as in ItemByIndex. ndx is that connector's position in Nodes.
+        tmp = ItemByIndex(indx)?.ConnectorRef
+        ndx = Nodes.IndexOnKey(tmp?.Key)
         If tmp Is Nothing Then
             On Error GoTo 0
             Err.Raise(vbObjectError + 2364, "Flarenet.Connectors", "Invalid Index")

@@ -134,8 +134,9 @@ SubError:
         Dim idx As Short
         Dim ctr As Short
         Dim mycontrolvalve As clsVlv
-        mycontrolvalve = Nodes.Item(indx)
-        idx = indx
+        ' indx counts control valves only, as in ItemByIndex. idx is that valve's position in Nodes.
+        mycontrolvalve = ItemByIndex(indx)?.VlvRef
+        idx = Nodes.IndexOnKey(mycontrolvalve?.Key)
         If mycontrolvalve Is Nothing Then
             On Error GoTo 0
             Err.Raise(-2147219140, "Flarenet.ControlValves", "Invalid Index")

@@ -126,8 +126,10 @@ SubError:
         Dim idx As Short
         Dim ctr As Short
         Dim myhorizontalseparator As clsHSep
-        myhorizontalseparator = Nodes.Item(indx)
-        idx = indx
+        ' indx counts horizontal separators only, as in ItemByIndex. idx is that separator's
+        ' position in Nodes.
+        myhorizontalseparator = ItemByIndex(indx)?.HsepRef
+        idx = Nodes.IndexOnKey(myhorizontalseparator?.Key)
         If myhorizontalseparator Is Nothing Then
             On Error GoTo 0
             Err.Raise(-2147219140, "Flarenet.HorizontalSeparators", "Invalid Index")

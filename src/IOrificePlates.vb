@@ -124,8 +124,10 @@ L0:
         On Error GoTo L0
         Dim i As Short, indx2 As Short
         Dim orif As clsOrifice
-        orif = CType(Nodes(indx), clsOrifice)
-        indx2 = indx
+        ' indx counts orifice plates only, as in ItemByIndex. indx2 is that plate's position in
+        ' Nodes.
+        orif = ItemByIndex(indx)?.OrificeRef
+        indx2 = Nodes.IndexOnKey(orif?.Key)
         'check range
         If orif Is Nothing Then
             On Error GoTo 0

@@ -140,9 +140,10 @@ FnetErrHandler:
         Dim i As Short
         Dim tmpIdx As Short 'note the search field
 
-        ' An out-of-range index leaves clsNd Nothing. The check below then raises an error.
-        Dim clsNd As clsPsv = Nodes(indx)
-        tmpIdx = indx
+        ' indx counts relief valves only, as in ItemByIndex, and tmpIdx is that valve's position in
+        ' Nodes. An out-of-range index leaves clsNd Nothing. The check below then raises an error.
+        Dim clsNd As clsPsv = ItemByIndex(indx)?.PsvRef
+        tmpIdx = Nodes.IndexOnKey(clsNd?.Key)
 
         If clsNd Is Nothing Then
             On Error GoTo 0

@@ -118,10 +118,9 @@ Delete_err:
     Public Sub DeleteByIndex(ByRef indx As Short)
         Dim i As Short, tidx As Short, myTee As clsTee
         On Error GoTo Delete_err
-        ' Unlike ItemByIndex, indx here is a position in the whole Nodes collection, not among
-        ' tees only.
-        myTee = Nodes(indx)
-        tidx = indx
+        ' indx counts tees only, as in ItemByIndex. tidx is that tee's position in Nodes.
+        myTee = ItemByIndex(indx)?.TeeRef
+        tidx = Nodes.IndexOnKey(myTee?.Key)
         If myTee Is Nothing Then
             On Error GoTo 0
             Err.Raise(-2147219140, "Flarenet.Tees", "Invalid Index")

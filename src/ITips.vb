@@ -116,9 +116,9 @@ Delete_err:
     Public Sub DeleteByIndex(ByRef indx As Short)
         On Error GoTo Delete_err
         Dim Idx As Short
-        ' indx addresses the whole Nodes collection, not the tip-only count used by ItemByIndex.
-        Dim myTip As clsTip = Nodes.Item(indx)
-        Dim myIndex As Short = indx
+        ' indx counts tips only, as in ItemByIndex. myIndex is that tip's position in Nodes.
+        Dim myTip As clsTip = ItemByIndex(indx)?.TipRef
+        Dim myIndex As Short = Nodes.IndexOnKey(myTip?.Key)
         If myTip Is Nothing Then
             On Error GoTo 0
             Err.Raise(-2147219140, "Flarenet.Tips", "Invalid Index", "", 0)

@@ -118,9 +118,10 @@ Delete_err:
     Public Sub DeleteByIndex(ByRef indx As Short)
         On Error GoTo Delete_err
         Dim Idx As Short
-        ' indx addresses all of Nodes, not the separator-only count used by ItemByIndex.
-        Dim myVsep As clsVSep = Nodes.Item(indx)
-        Dim myIndex As Short = indx
+        ' indx counts vertical separators only, as in ItemByIndex. myIndex is that separator's
+        ' position in Nodes.
+        Dim myVsep As clsVSep = ItemByIndex(indx)?.VsepRef
+        Dim myIndex As Short = Nodes.IndexOnKey(myVsep?.Key)
         If myVsep Is Nothing Then
             On Error GoTo 0
             Err.Raise(-2147219140, "Flarenet.VerticalSeparators", "Invalid Index", "", 0)

@@ -125,8 +125,9 @@ Public Class NetworkTests
         Assert.Equal(0S, app.Tees.Count)
         Assert.Equal("-" & unknown, Link(p2, 1))
 
+        ' The control valve is the first of its kind, behind the relief valve in the node list.
+        app.ControlValves.DeleteByIndex(1)
         app.ReliefValves.Delete("PSV")
-        app.ControlValves.DeleteByIndex(Nodes.Index("#CV"))
         Assert.Equal(0S, app.ReliefValves.Count)
         Assert.Equal(0S, app.ControlValves.Count)
         Assert.Equal("-" & unknown, Link(p2, 0))
