@@ -1034,10 +1034,11 @@ Partial Public Class clsCon
             Pressure = False
         Else
 
-            ' Calculate upstream pressure based upon downstream pressure
-            If LossMethod = 0 Then
+            ' Calculate upstream pressure based upon downstream pressure. Every LossMethod but 1
+            ' takes the choke-only calculation, as in the separators.
+            If LossMethod <> 1 Then
                 thisres.Pres(thisPipeIndex) = InletPressureChokeOnly(ViewName, pipe.ViewName, pipe.Internal, resFlow, thisres.Phase(thisPipeIndex, 0), thisres.Temp(thisPipeIndex), modIface.VleMethod(pipe), otherPresProp, Solver.CheckChoke, vel, sonic, dens)
-            ElseIf LossMethod = 1 Then
+            Else
                 ' Incomp = 4 selects InletPressureIdeal, which takes no angle, TwoPhase or
                 ' IncompTran.
                 If Incomp = 4 Then
@@ -1045,8 +1046,6 @@ Partial Public Class clsCon
                 Else
                     thisres.Pres(thisPipeIndex) = InletPressureSizeChange(ViewName, pipe.ViewName, OtherPipe.ViewName, pipe.Internal, OtherPipe.Internal, c, resFlow, thisres.Phase(thisPipeIndex, 0), thisres.Temp(thisPipeIndex), modIface.VleMethod(pipe), otherPresProp, Solver.CheckChoke, vel, sonic, dens, TwoPhase, Incomp, IncompTran, Isothermal, -32767.0#, False, 0)
                 End If
-            Else
-                ' Now carry out the choke calcs in post balance calculations
             End If
 
 

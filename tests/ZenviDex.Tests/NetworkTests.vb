@@ -208,6 +208,9 @@ Public Class NetworkTests
         Dim cv As clsSourceData = app.ControlValves.Item("CV").VlvRef.SourceData
         Assert.Equal({5000.0, 8.0, 1.0}, {cv.MassFlow, cv.PresIn, cv.Composition(1)})
         Assert.Equal(16.043, cv.MolWt, 3)
+        ' A connector loss method other than 0 or 1 rates the connector choke-only.
+        app.Connectors.Item("C").SetInputData(New FNetActXConnectorInputData With {.Name = "C",
+            .Angle = Networks.Unknown, .Length = Networks.Unknown, .LossMethod = 2, .CustomAIVAttenuation = Networks.Unknown})
 
         modGlobal.Solver.StartMe(False, True)
         Dim Area = Function(mm As Double) Math.PI / 4 * (mm / 1000) ^ 2
@@ -220,6 +223,9 @@ Public Class NetworkTests
         p6.PreGetResultInitialize("Default Scenario")
         Dim body = app.VerticalSeparators.Item("VS").VsepResult()
         Assert.Equal(p6.MassFlow / 3600 / body.BodyDensity / Area(1500), body.BodyVelocity, 2)
+        Dim p3 = app.Pipes.Item("P3")
+        p3.PreGetResultInitialize("Default Scenario")
+        Assert.True(p3.PresStatic(0) > p3.PresStatic(1) And p3.Velocity(1) < 100)
         ' The inlet line of PSV2 loses pressure.
         Dim psv2 = app.ReliefValves.Item("PSV2")
         psv2.PreGetResultInitialize("Default Scenario")
