@@ -9,9 +9,8 @@ Partial Public Class clsTee
 
     ''' <summary>
     ''' Balances the tee when the known and unknown streams are not in the usual orientation.
-    ''' Returns 1 once unknown flows are set, and 0 when no pattern matches or the recycle check
-    ''' fails. Under Resume Next, a failing step does not stop the function; the next statement
-    ''' runs.
+    ''' Returns 1 once unknown flows are set, and 0 when no pattern matches, the recycle check
+    ''' fails or a step raises a runtime error, as in BalanceNormal.
     ''' </summary>
     Private Function BalanceWithLoopedSeparators() As Short
 
@@ -24,7 +23,7 @@ Partial Public Class clsTee
         Dim CntlTemp As Double
         Dim VelRatio As Double
 
-        On Error Resume Next
+        On Error GoTo L1
 
         InitPhases(Ph)
 
@@ -51,7 +50,7 @@ Partial Public Class clsTee
                         ' not -32767. All other calculable streams are unknowns.
                         If .Idx = 1 And tmpPipe.SegRes.MolarFlow > 0 And (Not tmpPipe.SegRes.Phase(.Idx).Composition(1) = -32767) Then
                             ' Both collections are keyed by pipe name. A second connection to the
-                            ' same pipe fails the Add and, under Resume Next, is left out.
+                            ' same pipe fails the Add, which ends the balance with 0.
                             ExitStreamsInFlow.Add(tmpPipe, tmpPipe.itemName)
                             ExitStreamsNoFlowIdx.Add(.Idx, tmpPipe.itemName)
                         ElseIf .Idx = 0 And tmpPipe.SegRes.MolarFlow < 0 And (Not tmpPipe.SegRes.MolarFlow = -32767) And (Not tmpPipe.SegRes.Phase(.Idx).Composition(1) = -32767) Then
@@ -400,11 +399,15 @@ Partial Public Class clsTee
 
         End If
 
+exitprocedure:
         ExitStreamsInFlow = Nothing
         ExitStreamsNoFlow = Nothing
         ExitStreamsNoFlowIdx = Nothing
         ExitStreamsNoFlowVector = Nothing
-
+        Exit Function
+L1:
+        BalanceWithLoopedSeparators = 0
+        Resume exitprocedure
     End Function
 
 End Class
